@@ -213,6 +213,42 @@ Public Class BExConstants
 
     Public Const cParameterCmd As String = "CMD"
 
+    ''' <summary>
+    ''' Parameter names (PN_) and command values (PV_) under the names BExDimensions, BExException
+    ''' and BExRequest use; each one sends the same text as the constant it is set to.
+    ''' </summary>
+    Public Const PN_CMD As String = cParameterCmd
+    Public Const PN_WORKBOOK_NAME As String = cParameterApplicationName
+    Public Const PN_DATA_PROVIDER As String = cParameterDataProviderName
+    Public Const PN_IOBJNM As String = cParameterIObjnm
+    Public Const PN_AXIS As String = cParameterAxis
+    Public Const PN_POSITION As String = cParameterPosition
+    Public Const PN_ALL As String = cParameterAll
+    Public Const PN_EXCEPTION_ID As String = cExceptionId
+    Public Const PN_ACTIVE As String = cParameterActive
+    Public Const PN_DESCRIPTION As String = cParameterDescription
+    Public Const PN_EXC_AFT_LISTCALC As String = cParameterExceptionAfterListCalc
+    Public Const PN_ALERT_LEVEL As String = cParameterAlertLevel
+    Public Const PN_OPERATOR As String = cParameterOperator
+    Public Const PN_VALUE_HIGH As String = cParameterValueHigh
+    Public Const PN_VALUE_LOW As String = cParameterValueLow
+    Public Const PN_STRUCTURE_MEMBER As String = cParameterStructureMember
+    Public Const PN_STRUCTURE_NAME As String = cParameterStructureName
+    Public Const PN_EXCABSREL As String = "EXCABSREL"
+    Public Const PN_OPT As String = cParameterOpt
+    Public Const PN_VALUE As String = cParameterValue
+    Public Const PV_EXCHANGE As String = cCMDExchange
+    Public Const PV_SET_NAV_STATE As String = cCMDSetNavState
+    Public Const PV_SWITCH_AXES As String = cCMDSwitchAxes
+    Public Const PV_SET_EXCEPTION_STATE As String = cCMDSetExceptionState
+    Public Const PV_SET_EXCEPTION As String = cCMDSetException
+    Public Const PV_REMOVE_EXCEPTION As String = cCMDRemoveException
+    ''' <summary>
+    ''' The index of a parameter that carries a single value, as the two-argument BExParameter.Add
+    ''' uses.
+    ''' </summary>
+    Public Const GuidNullTie As Integer = 0
+
 
     Public Const cCmdSetFormula As String = "SET_FORMULA"
 
@@ -1800,4 +1836,29 @@ Public Class BExConstants
         Public Const cUhrydrill As String = "U"
     End Class
 
+End Class
+
+''' <summary>
+''' The operators of exception terms, as the texts the server takes.
+''' </summary>
+Friend NotInheritable Class BExExcOperatorEnum
+    Public Const BT As String = BExConstants.cOperatorBetween
+    Public Const NB As String = BExConstants.cOperatorNotBetween
+    Public Const EQ As String = BExConstants.cOperatorEqual
+    Public Const NE As String = BExConstants.cOperatorNotEqual
+    Public Const LT As String = BExConstants.cOperatorLesser
+    Public Const LE As String = BExConstants.cOperatorLesserOrEqual
+    Public Const GT As String = BExConstants.cOperatorGreater
+    Public Const GE As String = BExConstants.cOperatorGreaterOrEqual
+End Class
+
+''' <summary>
+''' The options of exception restrictions on characteristics, as the texts the server takes.
+''' </summary>
+Friend NotInheritable Class BExChaResOptionEnum
+    Public Const AL As String = BExConstants.cOperatorEverything
+    Public Const AG As String = BExConstants.cOperatorTotalsOnly
+    Public Const NA As String = BExConstants.cOperatoreEverythingExceptTotals
+    Public Const EQ As String = BExConstants.cOperatorFixedValue
+    Public Const HL As String = BExConstants.cOperatorLevel
 End Class

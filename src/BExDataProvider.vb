@@ -1182,8 +1182,8 @@ Public Class BExDataProvider
                         Next
 
                     Else
-                        If Not lHidden.Contains(lMember.UniqueName) Then
-                            lHidden.Add(lMember.UniqueName)
+                        If Not lHidden.Contains(lMember.ElementUID) Then
+                            lHidden.Add(lMember.ElementUID)
                         End If
                     End If
                 Next lMember

@@ -12,7 +12,7 @@ Imports System.Runtime.InteropServices
 ''</example>
 ''</H>
 '**
-<Guid("29151B95-7974-4FA3-BBAB-456B5FF45F5A"), ClassInterface(ClassInterfaceType.None), ComClass(BExDimensions.ClassId, BExDimensions.InterfaceId, BExDimensions.EventsId)> _
+<ComClass(BExDimensions.ClassId, BExDimensions.InterfaceId, BExDimensions.EventsId)> _
 Public Class BExDimensions
     Implements System.Collections.IEnumerable
 
@@ -330,9 +330,9 @@ Public Class BExDimensions
 #Region "IEnumerable Member"
 
     ''' <summary>
-    ''' DispId -4 is the COM enumerator id, which lets COM clients use For Each on this object.
+    ''' ComClass gives GetEnumerator the COM enumerator id -4, which lets COM clients use For Each
+    ''' on this object.
     ''' </summary>
-    <DispId(-4)> _
     Public Function GetEnumerator() As System.Collections.IEnumerator Implements System.Collections.IEnumerable.GetEnumerator
         Dim temp As BExDimension
         Dim result As New SortedList(pDic.Count)

@@ -1854,9 +1854,9 @@ Partial Public Class BExGrid
 
             ' The change log receives the previously logged entry, the currently displayed
             ' value, and the cell's result column and row.
-            cBExAddChangeResult = DataProvider.ChangeLog.AddChange(iValue, DataProvider.ChangeLog.Item(intColumn, intRow), Data(intColumn, intRow), Me.CellColumn(intColumn, intRow), Me.CellRow(intColumn, intRow), "F"c)
+            cBExAddChangeResult = DataProvider.ChangeLog.AddChange(iValue, DataProvider.ChangeLog(intColumn, intRow), Data(intColumn, intRow), Me.CellColumn(intColumn, intRow), Me.CellRow(intColumn, intRow), "F"c)
             If cBExAddChangeResult.nValueSyntaxCorrect Then
-                Return DataProvider.ChangeLog.Item(intColumn, intRow)
+                Return DataProvider.ChangeLog(intColumn, intRow)
             Else
                 Return "#NI"
             End If
@@ -1975,7 +1975,7 @@ Partial Public Class BExGrid
                 Else
 
                     If FirstDataCell.X = -1 And FirstDataCell.Y = -1 Then
-                        If (Me.DataProvider.Request.Dimensions.ColumnDimensions.Count = 0) Then
+                        If (CType(Me.DataProvider.Request.Dimensions.ColumnDimensions, ICollection).Count = 0) Then
                             Return 0
                         Else
                             Return iX
@@ -2081,7 +2081,7 @@ Partial Public Class BExGrid
 
                 If FirstDataCell.X = -1 And FirstDataCell.Y = -1 Then
 
-                    If (DataProvider.Request.Dimensions.RowDimensions.Count = 0) Then
+                    If (CType(DataProvider.Request.Dimensions.RowDimensions, ICollection).Count = 0) Then
                         Return 0
                     Else
                         Return iY
@@ -2369,7 +2369,7 @@ Partial Public Class BExGrid
             If pGrids(0, iX).DATACELLTYPE = BExCellType.StructureMember Then
 
                 Try
-                    cInputable = DataProvider.Request.Cells.Item(pGrids(0, iX).ChavlInt, "0000000000000000000000000").Inputable
+                    cInputable = DataProvider.Request.Cells(pGrids(0, iX).ChavlInt, "0000000000000000000000000").Inputable
 
                 Catch ex As Exception
                     cInputable = False

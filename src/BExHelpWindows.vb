@@ -70,9 +70,9 @@ Public Class BExHelpWindows
                 If ex.InnerException IsNot Nothing AndAlso
                     (TypeOf ex.InnerException Is Communication.BExRfcException OrElse
                      TypeOf ex.InnerException Is Communication.BExRfcRuntimeException) Then
-                    Throw New BExApplication.BExConnectionLostException(ex.InnerException)
+                    Throw New BExApplication.BExConnectionLostException(ex.InnerException, Nothing)
                 Else
-                    Throw New BExApplication.BExConnectionLostException(ex)
+                    Throw New BExApplication.BExConnectionLostException(ex, Nothing)
                 End If
 
             Catch ex As Exception
@@ -110,9 +110,9 @@ Public Class BExHelpWindows
                 If ex.InnerException IsNot Nothing AndAlso
                     (TypeOf ex.InnerException Is Communication.BExRfcException OrElse
                      TypeOf ex.InnerException Is Communication.BExRfcRuntimeException) Then
-                    Throw New BExApplication.BExConnectionLostException(ex.InnerException)
+                    Throw New BExApplication.BExConnectionLostException(ex.InnerException, Nothing)
                 Else
-                    Throw New BExApplication.BExConnectionLostException(ex)
+                    Throw New BExApplication.BExConnectionLostException(ex, Nothing)
                 End If
 
             Catch ex As Exception
@@ -151,9 +151,9 @@ Public Class BExHelpWindows
                 If ex.InnerException IsNot Nothing AndAlso
                     (TypeOf ex.InnerException Is Communication.BExRfcException OrElse
                      TypeOf ex.InnerException Is Communication.BExRfcRuntimeException) Then
-                    Throw New BExApplication.BExConnectionLostException(ex.InnerException)
+                    Throw New BExApplication.BExConnectionLostException(ex.InnerException, Nothing)
                 Else
-                    Throw New BExApplication.BExConnectionLostException(ex)
+                    Throw New BExApplication.BExConnectionLostException(ex, Nothing)
                 End If
 
             Catch ex As Exception
@@ -469,7 +469,7 @@ Public Class BExHelpWindows
                         ' selector as the node name. Without an active hierarchy name, the
                         ' hierarchy flag is cleared so the row is not treated as a hierarchy
                         ' selection.
-                        If lFilter.Operator = OlapBapi.OlapbapiOperatorEnum.Between AndAlso lFilter.High <> "" Then
+                        If lFilter.Operator = BExFilters.BExOperator.Between AndAlso lFilter.High <> "" Then
                             lselectedvalue.NodeIObjName = lFilter.High
                             If iDimension.HierarchyName = "" Then
                                 'Attention: hierarchy is set to no hierarchy calculation ... 20040217

@@ -5,7 +5,6 @@ Option Explicit On
 ''' Wrapper class for API user. This class gives information about properties of the current query and the workbook/Webapplication.
 ''' </summary>
 ''' <remarks></remarks>
-<System.Runtime.InteropServices.Guid(BExProperties.ClassId), System.Runtime.InteropServices.ClassInterface(System.Runtime.InteropServices.ClassInterfaceType.None)> _
 <Microsoft.VisualBasic.ComClass(BExProperties.ClassId, BExProperties.InterfaceId, BExProperties.EventsId)> _
 Public Class BExProperties
 

@@ -132,7 +132,7 @@ Imports com.sap.bi.et.selector.dialog
         Catch ex As Exception
             ' This entry uses event ID 1 and category 0 and is the only one logged with Error
             ' type.
-            psLog.WriteEntry("Registration of BEXAPI did not succeed", EventLogEntryType.Error, 1, 0)
+            psLog.WriteEntry("Registration of BEXAPI did not succeed", EventLogEntryType.Error, 1, CShort(0))
             Trace.WriteLine("Registration of BEXAPI did not succeed")
             Trace.WriteLine("Exception:" + ex.ToString() + vbCr + ex.StackTrace)
         End Try
@@ -190,7 +190,7 @@ Imports com.sap.bi.et.selector.dialog
             End If
 
         Catch ex As Exception
-            psLog.WriteEntry("Un-Registering of BEXAPI did not succeed", EventLogEntryType.Error, 1, 0)
+            psLog.WriteEntry("Un-Registering of BEXAPI did not succeed", EventLogEntryType.Error, 1, CShort(0))
             Trace.WriteLine("Un-Registering of BEXAPI did not succeed")
             Trace.WriteLine("Exception:" + ex.Message + vbCr + ex.StackTrace)
         End Try

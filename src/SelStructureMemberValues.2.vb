@@ -11,31 +11,9 @@ Imports com.sap.bi.et.selector.api
 ''' collection object extends the capabilities of the BEx Selector object model, by a indexed
 ''' based data access.
 ''' </summary>
-Friend Class SelStructureMemberValues
+Partial Friend Class SelStructureMemberValues
     Inherits CollectionBase
     Implements ISelSelectionValues
-
-    ''' <summary>
-    ''' Hash table to access the values via key, which is the internal value.
-    ''' </summary>
-    Private pHashTable As New Hashtable
-
-    Friend Sub New()
-    End Sub
-
-    Default Public ReadOnly Property Item(ByVal iKey As String) As ISelSelectionValue Implements ISelSelectionValues.Item
-        Get
-            ' A missing key returns Nothing rather than throwing.
-            Return CType(pHashTable(iKey), ISelSelectionValue)
-        End Get
-    End Property
-
-    Default Public ReadOnly Property Item(ByVal iIndex As Integer) As ISelSelectionValue Implements ISelSelectionValues.Item
-        Get
-            ' An index outside 0 to Count - 1 throws.
-            Return CType(List(iIndex), ISelSelectionValue)
-        End Get
-    End Property
 
     Public Sub Add(ByVal iSelectionValue As ISelSelectionValue) Implements ISelSelectionValues.Add
         ' A value whose internal value is already present is ignored, so the first one added
@@ -46,11 +24,6 @@ Friend Class SelStructureMemberValues
             pHashTable.Add(iSelectionValue.InternalValue, iSelectionValue)
             List.Add(iSelectionValue)
         End If
-    End Sub
-
-    Public Sub Remove(ByVal iSelectionValue As ISelSelectionValue) Implements ISelSelectionValues.Remove
-        pHashTable.Remove(iSelectionValue.InternalValue)
-        List.Remove(iSelectionValue)
     End Sub
 
     Public Function Contains(ByVal iKey As String) As Boolean Implements ISelSelectionValues.Contains
@@ -64,10 +37,4 @@ Friend Class SelStructureMemberValues
         End Get
     End Property
 
-    ''' <summary>
-    ''' The result is empty; no values are copied.
-    ''' </summary>
-    Public Function CreateSelectionValues() As ISelSelectionValues Implements ISelSelectionValues.CreateSelectionValues
-        Return New SelStructureMemberValues
-    End Function
 End Class

@@ -1,7 +1,7 @@
 ''' <summary>
 ''' Container class for SelStructureMemberValue
 ''' </summary>
-Friend Class SelStructureMemberValues
+Partial Friend Class SelStructureMemberValues
     Inherits CollectionBase
     Implements com.sap.bi.et.selector.api.ISelSelectionValues
 
@@ -22,30 +22,6 @@ Friend Class SelStructureMemberValues
 #End Region
 
 #Region "Public methods"
-    Public Sub Add(ByVal iSelectionValue As com.sap.bi.et.selector.api.ISelSelectionValue) Implements com.sap.bi.et.selector.api.ISelSelectionValues.Add
-        ' A value whose InternalValue is already present is dropped silently, and the first one
-        ' added stays.
-        If Not pHashTable.Contains(iSelectionValue.InternalValue) Then
-            Try
-                pHashTable.Add(iSelectionValue.InternalValue, iSelectionValue)
-            Catch ex As Exception
-                'nop
-            End Try
-            List.Add(iSelectionValue)
-        End If
-    End Sub
-
-
-    Public ReadOnly Property Count() As Integer Implements com.sap.bi.et.selector.api.ISelSelectionValues.Count
-        Get
-            Return List.Count
-        End Get
-    End Property
-
-    Public Function Contains(ByVal iKey As String) As Boolean Implements com.sap.bi.et.selector.api.ISelSelectionValues.Contains
-        Return pHashTable.Contains(iKey)
-    End Function
-
     'exclude from API
     Public Function CreateSelectionValues() As com.sap.bi.et.selector.api.ISelSelectionValues Implements com.sap.bi.et.selector.api.ISelSelectionValues.CreateSelectionValues
         ' Returns a new empty collection, not a copy of this one.

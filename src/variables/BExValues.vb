@@ -131,8 +131,8 @@ Namespace variables
         ''' and several matching entries all append to the same list.
         ''' </summary>
         Friend Sub VariableValueFactory(ByVal iVarDefn As BExVariable, ByRef iVarValues As ArrayList)
-            Dim oVarValue As com.sap.bi.et.analyzer.api.interop.BExDeSer_VariableValues
-            Dim oValue As com.sap.bi.et.analyzer.api.interop.BExDeSer_Value
+            Dim oVarValue As com.sap.bi.et.analyzer.api.variables.BExDeSer_VariableValues
+            Dim oValue As com.sap.bi.et.analyzer.api.variables.BExDeSer_Value
 
             oVariableValues = New ArrayList
             For Each oVarValue In iVarValues
@@ -193,7 +193,7 @@ Namespace variables
                                 Case BExVariable.VariableParameterSelection.ValueSet
 
                                     Dim i As Integer = 0
-                                    Dim oFixValue As com.sap.bi.et.analyzer.api.interop.BExDeSer_Value = Nothing
+                                    Dim oFixValue As com.sap.bi.et.analyzer.api.variables.BExDeSer_Value = Nothing
                                     For Each oValue In oVarValue.Values
                                         ' Counts the members read, so an empty set can be detected
                                         ' after the loop.

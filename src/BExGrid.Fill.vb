@@ -1,0 +1,128 @@
+Option Explicit On
+
+Imports System.Globalization
+Imports com.sap.bi.et.Communication.RSR_XLS_RFC
+
+''' <summary>
+''' The part of BExGrid that fills the grid from the server's result tables and grows it for new
+''' planning lines.
+''' </summary>
+Partial Public Class BExGrid
+
+    ''' <summary>
+    ''' The SID and mass routes: the five tables are flattened into grid lines, with their ids
+    ''' resolved through BExBuffer, and loaded as on the classic route.
+    ''' </summary>
+    Friend Sub CreateFromDeSerAbapS(ByVal iGridCha As RSR_NET_GRID_CHA_STable, ByVal iGridChaVL As RSR_NET_GRID_CHAVL_STable, ByVal iGridData As RSR_NET_GRID_DATA_STable, ByVal iGridError As RSR_NET_GRID_ERROR_STable, ByVal iGridFormat As RSR_NET_GRID_FORMAT_STable, ByVal iMaxX As Integer, ByVal iMaxY As Integer)
+
+        CreateFromDeSerAbap(ConvertFromDeSerAbapS(iGridCha, iGridChaVL, iGridData, iGridError, iGridFormat), iMaxX, iMaxY)
+
+    End Sub
+
+    ''' <summary>
+    ''' Stores each server line at its 1-based X and Y: the raw line in pGrid, the typed line in
+    ''' pGrids and the cell value in pData. Members are registered and the sort icons added
+    ''' before the line is converted, so the converted level includes the icon's indent.
+    ''' </summary>
+    Private Sub CreateFromDeSerAbapLoop(ByVal iGrid As RRX_XLS_GRIDTable, ByVal iSortSymbols As Boolean, ByVal iNumberFormatInfo As NumberFormatInfo)
+
+        Dim cGridS As BExDeSer_GridS
+
+        pGrid = CType(Array.CreateInstance(GetType(RRX_XLS_GRID), pRows, pColumns), RRX_XLS_GRID(,))
+
+        For Each cGrid As RRX_XLS_GRID In iGrid
+
+            ' Lines outside the announced size are dropped.
+            If cGrid.X < 1 OrElse cGrid.Y < 1 OrElse cGrid.X > pColumns OrElse cGrid.Y > pRows Then
+                Continue For
+            End If
+
+            CreateFromDeSerAbapLoopAddMember(cGrid)
+            ModifyGridIcons(iSortSymbols, cGrid)
+
+            cGridS = pGrids(cGrid.Y - 1, cGrid.X - 1)
+            ConvertToDeSerGridLine(cGrid, cGridS)
+            pGrids(cGrid.Y - 1, cGrid.X - 1) = cGridS
+
+            ModifyGridDataCell(cGrid, iNumberFormatInfo)
+            pGrid(cGrid.Y - 1, cGrid.X - 1) = cGrid
+
+        Next
+
+    End Sub
+
+    ''' <summary>
+    ''' Inserts iNumber rows before the 0-based row iPos. The new rows copy the grid line of the
+    ''' reference row and take input, as appended rows do; the rows below move down.
+    ''' </summary>
+    Friend Sub InsertRows(ByVal iPos As Integer, ByVal iNumber As Integer)
+
+        Dim newData As Object(,) = CType(Array.CreateInstance(GetType(Object), pRows + iNumber, pColumns), Object(,))
+        Dim newGridS As BExDeSer_GridS(,) = CType(Array.CreateInstance(GetType(BExDeSer_GridS), pRows + iNumber, pColumns), BExDeSer_GridS(,))
+        Dim lSource As Integer
+
+        For intRow As Integer = 0 To pRows + iNumber - 1
+            For intColumn As Integer = 0 To pColumns - 1
+                If intRow >= iPos AndAlso intRow < iPos + iNumber Then
+                    newData(intRow, intColumn) = Nothing
+                    newGridS(intRow, intColumn) = pGrids(pRefRow, intColumn)
+                    newGridS(intRow, intColumn).X = intColumn
+                    newGridS(intRow, intColumn).Y = intRow
+                    newGridS(intRow, intColumn).INPUT = True
+                Else
+                    lSource = If(intRow < iPos, intRow, intRow - iNumber)
+                    newData(intRow, intColumn) = pData(lSource, intColumn)
+                    newGridS(intRow, intColumn) = pGrids(lSource, intColumn)
+                End If
+            Next
+        Next
+
+        pData = newData
+        pGrids = newGridS
+        pRows = pRows + iNumber
+
+    End Sub
+
+    ''' <summary>
+    ''' Grows the grid by iNumber columns at the right. Each new column copies the grid line of
+    ''' the reference column and takes input.
+    ''' </summary>
+    Friend Sub AppendColumns(ByVal iNumber As Integer)
+
+        InsertColumns(pColumns, iNumber)
+
+    End Sub
+
+    ''' <summary>
+    ''' Inserts iNumber columns before the 0-based column iPos, copied from the reference column
+    ''' like AppendRows copies the reference row; the columns to the right move over.
+    ''' </summary>
+    Friend Sub InsertColumns(ByVal iPos As Integer, ByVal iNumber As Integer)
+
+        Dim newData As Object(,) = CType(Array.CreateInstance(GetType(Object), pRows, pColumns + iNumber), Object(,))
+        Dim newGridS As BExDeSer_GridS(,) = CType(Array.CreateInstance(GetType(BExDeSer_GridS), pRows, pColumns + iNumber), BExDeSer_GridS(,))
+        Dim lSource As Integer
+
+        For intRow As Integer = 0 To pRows - 1
+            For intColumn As Integer = 0 To pColumns + iNumber - 1
+                If intColumn >= iPos AndAlso intColumn < iPos + iNumber Then
+                    newData(intRow, intColumn) = Nothing
+                    newGridS(intRow, intColumn) = pGrids(intRow, pRefColumn)
+                    newGridS(intRow, intColumn).X = intColumn
+                    newGridS(intRow, intColumn).Y = intRow
+                    newGridS(intRow, intColumn).INPUT = True
+                Else
+                    lSource = If(intColumn < iPos, intColumn, intColumn - iNumber)
+                    newData(intRow, intColumn) = pData(intRow, lSource)
+                    newGridS(intRow, intColumn) = pGrids(intRow, lSource)
+                End If
+            Next
+        Next
+
+        pData = newData
+        pGrids = newGridS
+        pColumns = pColumns + iNumber
+
+    End Sub
+
+End Class
