@@ -1,0 +1,424 @@
+' The stand-in back-end server's commands for sessions and data providers: INIT, GET_TEMPLATE,
+' SET/RESET/REMOVE_DATA_PROVIDER, the data provider flags, PAGE_FREE, and the services for
+' statistics events, currency translations and message long texts.
+Imports System.Collections.Generic
+Imports System.Globalization
+Imports System.Xml.Linq
+Imports com.sap.bi.et.Communication.RSR_XLS_RFC
+
+Namespace BackendStandIn
+
+    ''' <summary>
+    ''' A query view saved on the server: its query and navigation.
+    ''' </summary>
+    Public Class SavedView
+        Public Name As String
+        Public Text As String
+        Public Query As QueryDefinition
+        Public Navigation As NavigationState
+        Public Owner As String
+    End Class
+
+    Partial Public Class BackendServer
+
+        Private Sub HandleCore(ByVal iCall As ServerCall)
+            Dim lRequest As ServerRequest = iCall.Request
+            Dim lApplication As String = lRequest("APPLICATION")
+            iCall.Handled = True
+            If lApplication = "SERVICES" Then
+                Select Case iCall.Command
+                    Case "STATISTIC_EVENT"
+                        Return
+                    Case "GET_CURRENCY_TRANSLATION"
+                        iCall.Output = CurrencyTranslations()
+                        Return
+                End Select
+            ElseIf lApplication = "GET_MESSAGE_INFO" Then
+                iCall.Output = MessageInfo(lRequest)
+                Return
+            ElseIf lApplication = "" Then
+                Dim lWorkbook As WorkbookState = Workbook(lRequest("WORKBOOK_NAME"))
+                Select Case iCall.Command
+                    Case "INIT"
+                        Init(lWorkbook, lRequest, iCall.Messages)
+                        Return
+                    Case "GET_TEMPLATE"
+                        Dim lProviders As New List(Of String)(lRequest.Rows("PROCESS_DATA_PROVIDER").Values)
+                        iCall.Output = WritePage(lWorkbook, lProviders)
+                        Return
+                    Case "SET_DATA_PROVIDER", "RESET_DATA_PROVIDER"
+                        SetDataProvider(lWorkbook, lRequest, iCall.Messages)
+                        Return
+                    Case "REMOVE_DATA_PROVIDER"
+                        Dim lDp As DataProviderState = lWorkbook.DataProvider(lRequest("DATA_PROVIDER"))
+                        If lDp IsNot Nothing Then
+                            lWorkbook.DataProviders.Remove(lDp)
+                            lWorkbook.Renumber()
+                        End If
+                        Return
+                    Case "SET_PROVIDE_RESULT_OFFLINE", "SET_REFERENCE_VIEW"
+                        Dim lDp As DataProviderState = KnownDataProvider(lWorkbook, iCall)
+                        If lDp IsNot Nothing Then
+                            If iCall.Command = "SET_REFERENCE_VIEW" Then
+                                lDp.ReferenceView = lRequest("RQV") = "X"
+                            Else
+                                lDp.ResultOffline = lRequest("PROFF") = "X"
+                            End If
+                        End If
+                        Return
+                    Case "PAGE_FREE"
+                        FreeWorkbook(lWorkbook.Name)
+                        Return
+                End Select
+            End If
+            iCall.Handled = False
+        End Sub
+
+        ''' <summary>
+        ''' The data provider the command names; Nothing with a message when the workbook has no
+        ''' such data provider.
+        ''' </summary>
+        Friend Function KnownDataProvider(ByVal iWorkbook As WorkbookState, ByVal iCall As ServerCall) As DataProviderState
+            Dim lDp As DataProviderState = iWorkbook.DataProvider(iCall.Request("DATA_PROVIDER"))
+            If lDp Is Nothing Then AddMessage(iCall.Messages, "008", iCall.Request("DATA_PROVIDER"))
+            Return lDp
+        End Function
+
+        ''' <summary>
+        ''' The query of a name; "!PROVIDER" stands for the default query of an InfoProvider:
+        ''' its first characteristic on the rows, its key figures on the columns.
+        ''' </summary>
+        Friend Function FindQuery(ByVal iName As String) As QueryDefinition
+            Dim lQuery As QueryDefinition = Nothing
+            If iName Is Nothing Then Return Nothing
+            If Model.Queries.TryGetValue(iName, lQuery) Then Return lQuery
+            If iName.StartsWith("!") AndAlso Model.InfoProviders.ContainsKey(iName.Substring(1)) Then
+                Dim lProvider As InfoProvider = Model.InfoProviders(iName.Substring(1))
+                lQuery = New QueryDefinition With {.Name = iName, .Text = lProvider.Text, .InfoProvider = lProvider.Name, .Author = "", _
+                                                   .StructureName = "KEYFIGURES", .StructureText = "Key Figures"}
+                lQuery.Columns.Add(lQuery.StructureName)
+                For Each lColumn As String In lProvider.Columns
+                    If Model.KeyFigures.ContainsKey(lColumn) Then
+                        lQuery.Members.Add(New StructureMember With {.Name = lColumn, .Text = Model.KeyFigures(lColumn).Text, .KeyFigure = lColumn})
+                    ElseIf lQuery.Rows.Count = 0 Then
+                        lQuery.Rows.Add(lColumn)
+                    Else
+                        lQuery.Free.Add(lColumn)
+                    End If
+                Next
+                Return lQuery
+            End If
+            Return Nothing
+        End Function
+
+        ''' <summary>
+        ''' A data provider on a query with the query's start navigation.
+        ''' </summary>
+        Friend Function NewDataProvider(ByVal iName As String, ByVal iQuery As QueryDefinition) As DataProviderState
+            pNextHandle += 1
+            Dim lDp As New DataProviderState With {.Name = iName, .Query = iQuery, .InfoCube = iQuery.InfoProvider, .Handle = pNextHandle, .InputMode = iQuery.InputReady}
+            Dim lNav As NavigationState = lDp.Navigation
+            Dim lPosition As Integer
+            For Each lAxis As KeyValuePair(Of String, List(Of String)) In New KeyValuePair(Of String, List(Of String))() { _
+                    New KeyValuePair(Of String, List(Of String))("Y", iQuery.Rows), New KeyValuePair(Of String, List(Of String))("X", iQuery.Columns), _
+                    New KeyValuePair(Of String, List(Of String))("", iQuery.Free)}
+                lPosition = 0
+                For Each lName As String In lAxis.Value
+                    lPosition += 1
+                    Dim lDimension As New DimensionState With {.Name = lName, .Axis = lAxis.Key, .Position = lPosition, .IsStructure = lName = iQuery.StructureName}
+                    If Not lDimension.IsStructure AndAlso Model.Characteristics(lName).Hierarchies.Count > 0 Then
+                        lDimension.HierarchyName = Model.Characteristics(lName).Hierarchies(0).Name
+                    End If
+                    lNav.Dimensions(lName) = lDimension
+                Next
+            Next
+            For Each lMember As StructureMember In iQuery.Members
+                lNav.Members.Add(lMember.Clone())
+            Next
+            For Each lElement As XElement In iQuery.Definitions
+                lNav.Definitions.Add(ReadDefinition(lElement))
+            Next
+            lDp.StartState = lNav.Clone()
+            Return lDp
+        End Function
+
+        ''' <summary>
+        ''' A condition or exception of the data file.
+        ''' </summary>
+        Private Shared Function ReadDefinition(ByVal iElement As XElement) As Definition
+            Dim lDefinition As New Definition With {.Id = ServerModel.Attr(iElement, "name"), .Description = ServerModel.Attr(iElement, "text"), .IsStatic = True}
+            If iElement.Name.LocalName = "condition" Then
+                lDefinition.Kind = "1"
+                lDefinition.Active = ServerModel.Attr(iElement, "active") = "X"
+                lDefinition.Terms.Add(New DefinitionTerm With {.Member = ServerModel.Attr(iElement, "member"), .Opt = ServerModel.Attr(iElement, "operator"), _
+                                                               .Low = ServerModel.Attr(iElement, "low"), .High = ServerModel.Attr(iElement, "high")})
+            Else
+                lDefinition.Kind = "2"
+                lDefinition.Active = ServerModel.Attr(iElement, "active") <> ""
+                For Each lTerm As XElement In iElement.Elements("term")
+                    lDefinition.Terms.Add(New DefinitionTerm With {.Member = ServerModel.Attr(iElement, "member"), .Opt = ServerModel.Attr(lTerm, "operator"), _
+                                                                   .Low = ServerModel.Attr(lTerm, "low"), .High = ServerModel.Attr(lTerm, "high"), _
+                                                                   .AlertLevel = ServerModel.Attr(lTerm, "level")})
+                Next
+            End If
+            Return lDefinition
+        End Function
+
+        ''' <summary>
+        ''' SET_DATA_PROVIDER and RESET_DATA_PROVIDER: assigns a query, an InfoProvider, a saved
+        ''' view, a copy of another data provider or the definition of an offline one.
+        ''' </summary>
+        Private Sub SetDataProvider(ByVal iWorkbook As WorkbookState, ByVal iRequest As ServerRequest, ByVal tMessages As BICS_PROV_T_MESSAGE)
+            Dim lName As String = iRequest("DATA_PROVIDER")
+            Dim lOld As DataProviderState = iWorkbook.DataProvider(lName)
+            Dim lDp As DataProviderState = Nothing
+            Dim lCopy As DataProviderState = iWorkbook.DataProvider(iRequest("COPY_DP"))
+            Dim lDefinition As XElement = Nothing
+            If iRequest("QUERRY_VIEW_DEFINITION") <> "" Then
+                lDefinition = XElement.Parse(iRequest("QUERRY_VIEW_DEFINITION"))
+            End If
+            If iRequest("DATA_PROVIDER_ID") <> "" Then
+                Dim lView As SavedView = FindView(iRequest("DATA_PROVIDER_ID"))
+                If lView Is Nothing Then
+                    AddMessage(tMessages, "001", iRequest("DATA_PROVIDER_ID"))
+                    Return
+                End If
+                lDp = NewDataProvider(lName, lView.Query)
+                lDp.Navigation = lView.Navigation.Clone()
+                lDp.ViewId = lView.Name
+                lDp.ViewText = lView.Text
+            Else
+                Dim lQueryName As String = iRequest("QUERY")
+                If lQueryName = "" AndAlso lDefinition IsNot Nothing Then lQueryName = Child(lDefinition, "QUERY")
+                If lQueryName = "" AndAlso lCopy IsNot Nothing Then lQueryName = lCopy.Query.Name
+                ' An InfoProvider comes as "PROVIDER/!PROVIDER".
+                If lQueryName.Contains("/") Then lQueryName = lQueryName.Substring(lQueryName.IndexOf("/"c) + 1)
+                Dim lQuery As QueryDefinition = FindQuery(lQueryName)
+                If lQuery Is Nothing Then
+                    AddMessage(tMessages, "001", lQueryName)
+                    Return
+                End If
+                lDp = NewDataProvider(lName, lQuery)
+                If lCopy IsNot Nothing AndAlso lCopy.Query Is lQuery Then
+                    lDp.Navigation = lCopy.Navigation.Clone()
+                    lDp.InputMode = lCopy.InputMode
+                End If
+                lDp.GenUniId = iRequest("GENUNIID")
+            End If
+            If lDefinition IsNot Nothing Then ApplyDataProviderDefinition(lDp, lDefinition)
+            lDp.ResultOffline = iRequest("PROFF") = "X"
+            lDp.ReferenceView = iRequest("RQV") = "X"
+            lDp.CellLimit = iRequest("CELL_LIMIT")
+            If lOld IsNot Nothing Then
+                lDp.Position = lOld.Position
+                iWorkbook.DataProviders.Remove(lOld)
+            Else
+                lDp.Position = If(iRequest("POSITION") = "", iWorkbook.DataProviders.Count, CInt(Val(iRequest("POSITION"))))
+                For Each lOther As DataProviderState In iWorkbook.DataProviders
+                    If lOther.Position >= lDp.Position Then lOther.Position += 1
+                Next
+            End If
+            iWorkbook.DataProviders.Add(lDp)
+            iWorkbook.Renumber()
+            ApplyVariableValuesFromRequest(iWorkbook, iRequest)
+            UpdateSubmitted(iWorkbook)
+        End Sub
+
+        ''' <summary>
+        ''' A variable value that comes with the assignment (VAR_NAME, VAR_VALUE).
+        ''' </summary>
+        Private Sub ApplyVariableValuesFromRequest(ByVal iWorkbook As WorkbookState, ByVal iRequest As ServerRequest)
+            If iRequest("VAR_NAME") <> "" Then
+                iWorkbook.VariableValues(iRequest("VAR_NAME")) = New List(Of Selection)(New Selection() {New Selection With {.Low = iRequest("VAR_VALUE")}})
+            End If
+        End Sub
+
+        ''' <summary>
+        ''' The variables count as submitted when every mandatory variable of the workbook's
+        ''' queries has a value.
+        ''' </summary>
+        Friend Sub UpdateSubmitted(ByVal iWorkbook As WorkbookState)
+            Dim lSubmitted As Boolean = True
+            For Each lVariable As KeyValuePair(Of QueryVariable, QueryDefinition) In WorkbookVariables(iWorkbook)
+                Dim lValues As List(Of Selection) = Nothing
+                If lVariable.Key.Mandatory AndAlso Not (iWorkbook.VariableValues.TryGetValue(lVariable.Key.Name, lValues) AndAlso lValues.Count > 0) Then
+                    lSubmitted = False
+                End If
+            Next
+            iWorkbook.VariablesSubmitted = lSubmitted
+        End Sub
+
+        Friend Function FindView(ByVal iName As String) As SavedView
+            Dim lView As Object = Nothing
+            If Store.Objects("VIEW").TryGetValue(If(iName, ""), lView) Then Return CType(lView, SavedView)
+            Return Nothing
+        End Function
+
+        Private Shared Function Child(ByVal iElement As XElement, ByVal iName As String) As String
+            Dim lChild As XElement = iElement.Element(iName)
+            If lChild Is Nothing Then Return ""
+            Return lChild.Value
+        End Function
+
+        ''' <summary>
+        ''' INIT: (re)builds the workbook from the page the front end sends: data providers it
+        ''' does not have yet are set from their query, or view, and the navigation their
+        ''' definition carries; variable values come from the page when the workbook has none.
+        ''' </summary>
+        Private Sub Init(ByVal iWorkbook As WorkbookState, ByVal iRequest As ServerRequest, ByVal tMessages As BICS_PROV_T_MESSAGE)
+            Dim lPage As XElement = Nothing
+            If iRequest("PAGE_DEFINITION") <> "" Then lPage = XElement.Parse(iRequest("PAGE_DEFINITION"))
+            If lPage IsNot Nothing Then
+                Dim lProviders As XElement = lPage.Element("T_DATAPROVIDER")
+                If lProviders IsNot Nothing Then
+                    For Each lDefinition As XElement In lProviders.Elements("RSR_SX_DATAPROVIDER")
+                        Dim lName As String = Child(lDefinition, "NAME")
+                        If iWorkbook.DataProvider(lName) IsNot Nothing Then Continue For
+                        Dim lDp As DataProviderState = Nothing
+                        Dim lView As SavedView = FindView(Child(lDefinition, "QUERY_VIEW"))
+                        If lView IsNot Nothing Then
+                            lDp = NewDataProvider(lName, lView.Query)
+                            lDp.Navigation = lView.Navigation.Clone()
+                            lDp.ViewId = lView.Name
+                            lDp.ViewText = lView.Text
+                        Else
+                            Dim lQuery As QueryDefinition = FindQuery(Child(lDefinition, "QUERY"))
+                            If lQuery Is Nothing Then
+                                AddMessage(tMessages, "001", Child(lDefinition, "QUERY"))
+                                Continue For
+                            End If
+                            lDp = NewDataProvider(lName, lQuery)
+                        End If
+                        ApplyDataProviderDefinition(lDp, lDefinition)
+                        lDp.Position = If(Child(lDefinition, "POSITION") = "", iWorkbook.DataProviders.Count, CInt(Val(Child(lDefinition, "POSITION"))))
+                        iWorkbook.DataProviders.Add(lDp)
+                    Next
+                    iWorkbook.Renumber()
+                End If
+                Dim lContainer As XElement = lPage.Element("S_VARIABLECONTAINER")
+                If lContainer IsNot Nothing AndAlso iWorkbook.VariableValues.Count = 0 Then
+                    ReadVariableValues(iWorkbook, lContainer)
+                End If
+            End If
+            UpdateSubmitted(iWorkbook)
+            For Each lDp As DataProviderState In iWorkbook.DataProviders
+                lDp.LastRefreshed = DateTime.Now
+            Next
+        End Sub
+
+        ''' <summary>
+        ''' Takes the values of a CONTAINER's T_VALUE rows as the workbook's variable values.
+        ''' </summary>
+        Friend Sub ReadVariableValues(ByVal iWorkbook As WorkbookState, ByVal iContainer As XElement)
+            Dim lValues As XElement = iContainer.Element("T_VALUE")
+            If lValues Is Nothing Then Return
+            For Each lValue As XElement In lValues.Elements("RSR_S_VARIABLE_VALUES")
+                Dim lVarId As XElement = lValue.Element("VAR_ID")
+                If lVarId Is Nothing Then Continue For
+                Dim lSelections As New List(Of Selection)
+                Dim lRanges As XElement = lValue.Element("VALUES")
+                If lRanges IsNot Nothing Then
+                    For Each lRange As XElement In lRanges.Elements("RSRRANGEEXT")
+                        Dim lLow As String = Child(lRange, "LOW")
+                        If lLow = "" Then lLow = Child(lRange, "LOW_EXT")
+                        If lLow.Trim() = "" Then Continue For
+                        lSelections.Add(New Selection With {.Sign = If(Child(lRange, "SIGN") = "", "I", Child(lRange, "SIGN")), _
+                                                            .Opt = If(Child(lRange, "OPT") = "", "EQ", Child(lRange, "OPT")), .Low = lLow, .High = Child(lRange, "HIGH")})
+                    Next
+                End If
+                If lSelections.Count > 0 Then iWorkbook.VariableValues(Child(lVarId, "VNAM")) = lSelections
+            Next
+        End Sub
+
+        ''' <summary>
+        ''' The navigation a data provider's definition (RSR_SX_DATAPROVIDER) carries: axes and
+        ''' positions, presentations, hierarchies, sorting and filters of its dimensions, and the
+        ''' visibility and order of its structure members.
+        ''' </summary>
+        Private Sub ApplyDataProviderDefinition(ByVal iDp As DataProviderState, ByVal iDefinition As XElement)
+            iDp.ResultOffline = Child(iDefinition, "PROFF") = "X"
+            iDp.ReferenceView = Child(iDefinition, "RQV") = "X"
+            iDp.CellLimit = Child(iDefinition, "CELL_LIMIT")
+            Dim lRequest As XElement = iDefinition.Element("REQUEST")
+            If lRequest Is Nothing OrElse lRequest.Element("DIM") Is Nothing OrElse Not lRequest.Element("DIM").HasElements Then Return
+            Dim lNav As NavigationState = iDp.Navigation
+            For Each lDim As XElement In lRequest.Element("DIM").Elements("RRX_XLS_DIM")
+                Dim lDimension As DimensionState = Nothing
+                If Not lNav.Dimensions.TryGetValue(Child(lDim, "IOBJNM"), lDimension) Then Continue For
+                lDimension.Axis = If(Child(lDim, "AXIS") = "X" OrElse Child(lDim, "AXIS") = "Y", Child(lDim, "AXIS"), "")
+                lDimension.Position = CInt(Val(Child(lDim, "POSIT")))
+                If Not lDimension.IsStructure AndAlso Child(lDim, "IOBJPRSNT") <> "" Then lDimension.Presentation = Child(lDim, "IOBJPRSNT")
+                lDimension.HierarchyActive = Child(lDim, "HRY_ACTIVE") = "X"
+                If Child(lDim, "HIENM") <> "" Then lDimension.HierarchyName = Child(lDim, "HIENM")
+                lDimension.Suppression = Child(lDim, "NOSUMS")
+                If Child(lDim, "S_TYP") <> "" Then lDimension.SortType = Child(lDim, "S_TYP")
+                If Child(lDim, "S_DIR") <> "" Then lDimension.SortDirection = Child(lDim, "S_DIR")
+                lDimension.SortObject = Child(lDim, "S_OBJ")
+                lDimension.Filters.Clear()
+            Next
+            For Each lAxis As String In New String() {"X", "Y", ""}
+                NavigationState.Renumber(lNav.AxisDimensions(lAxis))
+            Next
+            Dim lCons As XElement = lRequest.Element("CON")
+            Dim lFacs As XElement = lRequest.Element("FAC")
+            If lCons IsNot Nothing AndAlso lFacs IsNot Nothing Then
+                For Each lCon As XElement In lCons.Elements("RRX_CON")
+                    Dim lDimension As DimensionState = Nothing
+                    If Child(lCon, "CONTYPE") <> "3" OrElse Not lNav.Dimensions.TryGetValue(Child(lCon, "IOBJNM"), lDimension) OrElse lDimension.IsStructure Then Continue For
+                    For Each lFac As XElement In lFacs.Elements("RRX_FAC")
+                        If Child(lFac, "ELTUID") <> Child(lCon, "ELTUID") Then Continue For
+                        Dim lLow As String = If(Child(lFac, "LOW") <> "", Child(lFac, "LOW"), Child(lFac, "LOWEXT"))
+                        lDimension.Filters.Add(New Selection With {.Sign = If(Child(lFac, "SIGN") = "E", "E", "I"), .Opt = If(Child(lFac, "OPT") = "", "EQ", Child(lFac, "OPT")), _
+                                                                   .Low = lLow, .High = If(Child(lFac, "HIGH") <> "", Child(lFac, "HIGH"), Child(lFac, "HIGHEXT"))})
+                    Next
+                Next
+            End If
+            Dim lMems As XElement = lRequest.Element("MEM")
+            If lMems IsNot Nothing Then
+                Dim lOrder As New List(Of KeyValuePair(Of Integer, StructureMember))
+                For Each lMem As XElement In lMems.Elements("RSR_XLS_S_MEM")
+                    Dim lMember As StructureMember = lNav.Member(Child(lMem, "CHAVL"))
+                    If lMember Is Nothing Then Continue For
+                    lMember.Hidden = Child(lMem, "HIDDEN") = "X" OrElse Child(lMem, "HIDDEN") = "Y"
+                    lOrder.Add(New KeyValuePair(Of Integer, StructureMember)(CInt(Val(Child(lMem, "POSIT"))), lMember))
+                Next
+                If lOrder.Count = lNav.Members.Count Then
+                    lOrder.Sort(Function(a, b) a.Key.CompareTo(b.Key))
+                    lNav.Members.Clear()
+                    For Each lEntry As KeyValuePair(Of Integer, StructureMember) In lOrder
+                        lNav.Members.Add(lEntry.Value)
+                    Next
+                End If
+            End If
+        End Sub
+
+        Private Function CurrencyTranslations() As String
+            Dim lCurrencies As New XElement("CURRENCY")
+            Dim lTranslations As New XElement("TRANSLATION")
+            For Each lObject As XElement In Model.Objects
+                Select Case lObject.Name.LocalName
+                    Case "currency"
+                        lCurrencies.Add(E("RSW0_S_CURRENCIES", E("WAERS", ServerModel.Attr(lObject, "key")), E("TXTLG", ServerModel.Attr(lObject, "text"))))
+                    Case "translation"
+                        lTranslations.Add(E("RSW0_S_CURRENCIECONVERSIONS", E("CTTNM", ServerModel.Attr(lObject, "name")), _
+                                            E("TCUR", ServerModel.Attr(lObject, "currency")), E("TXTLG", ServerModel.Attr(lObject, "text"))))
+                End Select
+            Next
+            Return E("PAGE", lCurrencies, lTranslations).ToString(SaveOptions.DisableFormatting)
+        End Function
+
+        ''' <summary>
+        ''' The long text of a message, its variables filled in, as item rows.
+        ''' </summary>
+        Private Function MessageInfo(ByVal iRequest As ServerRequest) As String
+            Dim lText As String = MessageLongText(iRequest("MSGID"), iRequest("MSGNO"))
+            If lText Is Nothing Then Return ""
+            For i As Integer = 1 To 4
+                lText = lText.Replace("&" & i.ToString(CultureInfo.InvariantCulture), iRequest("MSGV" & i.ToString(CultureInfo.InvariantCulture)))
+            Next
+            Return E("DATA", E("item", E("TDFORMAT", ""), E("TDLINE", lText))).ToString(SaveOptions.DisableFormatting)
+        End Function
+
+    End Class
+
+End Namespace

@@ -1,0 +1,628 @@
+' Computes the result of a data provider on the stand-in back-end server: the fact rows that pass
+' the query's filters, the data provider's filters and the variable values, aggregated along the
+' characteristics and structure members on the rows and columns, laid out as the result grid.
+Imports System.Collections.Generic
+Imports System.Globalization
+
+Namespace BackendStandIn
+
+    ''' <summary>
+    ''' One position on an axis for one dimension: a characteristic value (or hierarchy node),
+    ''' a result, or a structure member.
+    ''' </summary>
+    Public Class AxisEntry
+        Public Dimension As DimensionState
+        Public Key As String = ""
+        Public Text As String = ""
+        Public IsResult As Boolean
+        ''' <summary>
+        ''' Keys this entry stands for: the value itself, or the leaves under a hierarchy node;
+        ''' Nothing for a result (all keys).
+        ''' </summary>
+        Public Keys As HashSet(Of String)
+        Public Member As StructureMember
+        Public Level As Integer
+        Public NodeIobjnm As String = ""
+        Public DrillState As String = ""
+        ''' <summary>
+        ''' An empty position below a result of an outer dimension.
+        ''' </summary>
+        Public IsEmpty As Boolean
+    End Class
+
+    Public Class AxisTuple
+        Public Entries As New List(Of AxisEntry)
+
+        Public Function Member() As StructureMember
+            For Each lEntry As AxisEntry In Entries
+                If lEntry.Member IsNot Nothing Then Return lEntry.Member
+            Next
+            Return Nothing
+        End Function
+
+        Public Function IsResult() As Boolean
+            For Each lEntry As AxisEntry In Entries
+                If lEntry.IsResult Then Return True
+            Next
+            Return False
+        End Function
+    End Class
+
+    ''' <summary>
+    ''' One step of a formula: operator and two operands, each a structure member (ELEMENT), a
+    ''' number (CONSTANT), another step (FORMULA) or nothing (NULL).
+    ''' </summary>
+    Public Class FormulaStep
+        Public Number As Integer
+        Public [Operator] As String
+        Public Operand1 As String = ""
+        Public Type1 As String = ""
+        Public Operand2 As String = ""
+        Public Type2 As String = ""
+    End Class
+
+    Partial Public Class BackendServer
+
+        Friend Const cOverallResult As String = "Overall Result"
+        Friend Const cResult As String = "Result"
+
+        ''' <summary>
+        ''' The fact rows the data provider reads: those of its InfoProvider with the session's
+        ''' unsaved planning values, restricted by the query's fixed filters, the variable values
+        ''' and the filters of the data provider.
+        ''' </summary>
+        Friend Function SelectFacts(ByVal iWorkbook As WorkbookState, ByVal iDp As DataProviderState) As List(Of FactRow)
+            Dim lResult As New List(Of FactRow)
+            Dim lRestrictions As New Dictionary(Of String, List(Of List(Of Selection)))
+            Dim lAdd As Action(Of String, List(Of Selection)) = Sub(iCha, iSelections)
+                                                                     If Not lRestrictions.ContainsKey(iCha) Then lRestrictions(iCha) = New List(Of List(Of Selection))
+                                                                     lRestrictions(iCha).Add(iSelections)
+                                                                 End Sub
+            For Each lFilter As KeyValuePair(Of String, String) In iDp.Query.Filters
+                lAdd(lFilter.Key, New List(Of Selection)(New Selection() {New Selection With {.Low = lFilter.Value}}))
+            Next
+            For Each lVariable As QueryVariable In iDp.Query.Variables
+                Dim lValues As List(Of Selection) = Nothing
+                If iWorkbook.VariableValues.TryGetValue(lVariable.Name, lValues) AndAlso lValues.Count > 0 Then
+                    lAdd(lVariable.Characteristic, lValues)
+                End If
+            Next
+            For Each lDimension As DimensionState In iDp.Navigation.Dimensions.Values
+                If Not lDimension.IsStructure AndAlso lDimension.Filters.Count > 0 Then
+                    lAdd(lDimension.Name, ExpandNodes(lDimension, lDimension.Filters))
+                End If
+            Next
+            For Each lFact As FactRow In Facts(iDp.Query.InfoProvider)
+                Dim lPasses As Boolean = True
+                For Each lEntry As KeyValuePair(Of String, List(Of List(Of Selection))) In lRestrictions
+                    For Each lSelections As List(Of Selection) In lEntry.Value
+                        If Not Selection.Passes(lSelections, lFact.Key(lEntry.Key)) Then lPasses = False
+                    Next
+                Next
+                If lPasses Then lResult.Add(lFact)
+            Next
+            Return lResult
+        End Function
+
+        ''' <summary>
+        ''' A filter on a hierarchy node stands for the values below it.
+        ''' </summary>
+        Private Function ExpandNodes(ByVal iDimension As DimensionState, ByVal iSelections As List(Of Selection)) As List(Of Selection)
+            Dim lCha As Characteristic = Model.Characteristics(iDimension.Name)
+            Dim lResult As New List(Of Selection)
+            For Each lSelection As Selection In iSelections
+                Dim lNode As HierarchyNode = Nothing
+                For Each lHierarchy As Hierarchy In lCha.Hierarchies
+                    If lNode Is Nothing Then lNode = lHierarchy.Root.Find(lSelection.Low)
+                Next
+                If lNode IsNot Nothing AndAlso Not lNode.IsLeaf AndAlso lSelection.Opt = "EQ" Then
+                    For Each lLeaf As String In lNode.Leaves()
+                        lResult.Add(New Selection With {.Sign = lSelection.Sign, .Low = lLeaf})
+                    Next
+                Else
+                    lResult.Add(lSelection)
+                End If
+            Next
+            Return lResult
+        End Function
+
+        ''' <summary>
+        ''' The positions of an axis: every combination of the members of its dimensions that
+        ''' has fact rows, with a result after the members of each dimension but the last.
+        ''' </summary>
+        Friend Function BuildTuples(ByVal iDp As DataProviderState, ByVal iAxis As List(Of DimensionState), ByVal iFacts As List(Of FactRow)) As List(Of AxisTuple)
+            Dim lTuples As New List(Of AxisTuple)
+            If iAxis.Count = 0 Then
+                lTuples.Add(New AxisTuple)
+                Return lTuples
+            End If
+            Expand(iDp, iAxis, 0, iFacts, New List(Of AxisEntry), lTuples)
+            Dim lFirst As DimensionState = iAxis(0)
+            If Not lFirst.IsStructure AndAlso ShowsResult(lFirst, Nothing) Then
+                Dim lTotal As New AxisTuple
+                lTotal.Entries.Add(New AxisEntry With {.Dimension = lFirst, .IsResult = True, .Text = cOverallResult})
+                For i As Integer = 1 To iAxis.Count - 1
+                    lTotal.Entries.Add(New AxisEntry With {.Dimension = iAxis(i), .IsEmpty = True})
+                Next
+                ' A structure further in keeps its members on the result.
+                lTuples.AddRange(WithMembers(iDp, iAxis, lTotal))
+            End If
+            Return lTuples
+        End Function
+
+        Private Function WithMembers(ByVal iDp As DataProviderState, ByVal iAxis As List(Of DimensionState), ByVal iTuple As AxisTuple) As List(Of AxisTuple)
+            Dim lResult As New List(Of AxisTuple)
+            lResult.Add(iTuple)
+            For i As Integer = 0 To iAxis.Count - 1
+                If iAxis(i).IsStructure AndAlso iTuple.Entries(i).IsEmpty Then
+                    Dim lExpanded As New List(Of AxisTuple)
+                    For Each lTuple As AxisTuple In lResult
+                        For Each lMember As StructureMember In VisibleMembers(iDp)
+                            Dim lCopy As New AxisTuple
+                            lCopy.Entries.AddRange(lTuple.Entries)
+                            lCopy.Entries(i) = MemberEntry(iAxis(i), lMember)
+                            lExpanded.Add(lCopy)
+                        Next
+                    Next
+                    lResult = lExpanded
+                End If
+            Next
+            Return lResult
+        End Function
+
+        Private Shared Function ShowsResult(ByVal iDimension As DimensionState, ByVal iMembers As List(Of AxisEntry)) As Boolean
+            Select Case iDimension.Suppression
+                Case "U" : Return False
+                Case "C" : Return iMembers Is Nothing OrElse iMembers.Count > 1
+                Case Else : Return True
+            End Select
+        End Function
+
+        Private Sub Expand(ByVal iDp As DataProviderState, ByVal iAxis As List(Of DimensionState), ByVal iIndex As Integer, ByVal iFacts As List(Of FactRow), ByVal iPrefix As List(Of AxisEntry), ByVal cTuples As List(Of AxisTuple))
+            Dim lDimension As DimensionState = iAxis(iIndex)
+            Dim lMembers As List(Of AxisEntry) = Members(iDp, lDimension, iFacts)
+            For Each lEntry As AxisEntry In lMembers
+                Dim lFacts As List(Of FactRow) = If(lEntry.Keys Is Nothing, iFacts, iFacts.FindAll(Function(f) lEntry.Keys.Contains(f.Key(lDimension.Name))))
+                Dim lPrefix As New List(Of AxisEntry)(iPrefix)
+                lPrefix.Add(lEntry)
+                If iIndex = iAxis.Count - 1 Then
+                    Dim lTuple As New AxisTuple
+                    lTuple.Entries.AddRange(lPrefix)
+                    cTuples.Add(lTuple)
+                Else
+                    Expand(iDp, iAxis, iIndex + 1, lFacts, lPrefix, cTuples)
+                    Dim lNext As DimensionState = iAxis(iIndex + 1)
+                    If Not lNext.IsStructure AndAlso Not lDimension.IsStructure AndAlso ShowsResult(lNext, Members(iDp, lNext, lFacts)) Then
+                        Dim lSubtotal As New AxisTuple
+                        lSubtotal.Entries.AddRange(lPrefix)
+                        lSubtotal.Entries.Add(New AxisEntry With {.Dimension = lNext, .IsResult = True, .Text = cResult})
+                        For i As Integer = iIndex + 2 To iAxis.Count - 1
+                            lSubtotal.Entries.Add(New AxisEntry With {.Dimension = iAxis(i), .IsEmpty = True})
+                        Next
+                        cTuples.AddRange(WithMembers(iDp, iAxis, lSubtotal))
+                    End If
+                End If
+            Next
+        End Sub
+
+        Friend Function VisibleMembers(ByVal iDp As DataProviderState) As List(Of StructureMember)
+            Return iDp.Navigation.Members.FindAll(Function(m) Not m.Hidden)
+        End Function
+
+        Private Shared Function MemberEntry(ByVal iDimension As DimensionState, ByVal iMember As StructureMember) As AxisEntry
+            Return New AxisEntry With {.Dimension = iDimension, .Key = iMember.Name, .Text = MemberText(iMember), .Member = iMember}
+        End Function
+
+        ''' <summary>
+        ''' The members of a dimension shown for the given fact rows, in display order.
+        ''' </summary>
+        Friend Function Members(ByVal iDp As DataProviderState, ByVal iDimension As DimensionState, ByVal iFacts As List(Of FactRow)) As List(Of AxisEntry)
+            Dim lResult As New List(Of AxisEntry)
+            If iDimension.IsStructure Then
+                For Each lMember As StructureMember In VisibleMembers(iDp)
+                    lResult.Add(MemberEntry(iDimension, lMember))
+                Next
+                Return lResult
+            End If
+            Dim lCha As Characteristic = Model.Characteristics(iDimension.Name)
+            Dim lBooked As New HashSet(Of String)
+            For Each lFact As FactRow In iFacts
+                lBooked.Add(lFact.Key(iDimension.Name))
+            Next
+            Dim lHierarchy As Hierarchy = lCha.FindHierarchy(iDimension.HierarchyName)
+            If iDimension.HierarchyActive AndAlso lHierarchy IsNot Nothing Then
+                AddNodes(iDimension, lHierarchy.Root, lBooked, lResult)
+                Return lResult
+            End If
+            For Each lKey As String In lBooked
+                lResult.Add(New AxisEntry With {.Dimension = iDimension, .Key = lKey, .Text = lCha.TextOf(lKey), .Keys = New HashSet(Of String)(New String() {lKey}), .NodeIobjnm = iDimension.Name})
+            Next
+            SortEntries(iDp, iDimension, lResult, iFacts)
+            Return lResult
+        End Function
+
+        Private Sub AddNodes(ByVal iDimension As DimensionState, ByVal iNode As HierarchyNode, ByVal iBooked As HashSet(Of String), ByVal cResult As List(Of AxisEntry))
+            Dim lLeaves As New HashSet(Of String)(iNode.Leaves())
+            lLeaves.IntersectWith(iBooked)
+            If lLeaves.Count = 0 Then Return
+            Dim lOpen As Boolean = IsOpen(iDimension, iNode)
+            Dim lEntry As New AxisEntry With {.Dimension = iDimension, .Key = iNode.Name, .Text = iNode.Text, .Keys = lLeaves, .Level = iNode.Level, _
+                                              .NodeIobjnm = If(iNode.IsLeaf, iDimension.Name, "0HIER_NODE")}
+            If Not iNode.IsLeaf Then lEntry.DrillState = If(lOpen, "E", "C")
+            cResult.Add(lEntry)
+            If lOpen Then
+                For Each lChild As HierarchyNode In iNode.Children
+                    AddNodes(iDimension, lChild, iBooked, cResult)
+                Next
+            End If
+        End Sub
+
+        ''' <summary>
+        ''' A node shows its children when it lies above the drill level, unless it was closed,
+        ''' or when it was opened by hand.
+        ''' </summary>
+        Friend Shared Function IsOpen(ByVal iDimension As DimensionState, ByVal iNode As HierarchyNode) As Boolean
+            If iNode.IsLeaf Then Return False
+            If iDimension.Expanded.Contains(iNode.Name) Then Return True
+            If iDimension.Collapsed.Contains(iNode.Name) Then Return False
+            Return iNode.Level + 1 < iDimension.DrillLevel
+        End Function
+
+        Private Sub SortEntries(ByVal iDp As DataProviderState, ByVal iDimension As DimensionState, ByVal cEntries As List(Of AxisEntry), ByVal iFacts As List(Of FactRow))
+            Dim lComparison As Comparison(Of AxisEntry)
+            Dim lNav As NavigationState = iDp.Navigation
+            Dim lValueMember As StructureMember = Nothing
+            If iDimension.SortType = "W" Then lValueMember = lNav.Member(iDimension.SortObject)
+            If lValueMember Is Nothing AndAlso lNav.ValueSortMember <> "" AndAlso iDimension.Axis <> "" Then lValueMember = lNav.Member(lNav.ValueSortMember)
+            If lValueMember IsNot Nothing Then
+                Dim lValues As New Dictionary(Of String, Decimal)
+                For Each lEntry As AxisEntry In cEntries
+                    Dim lKey As String = lEntry.Key
+                    lValues(lKey) = Evaluate(iDp, lValueMember, iFacts.FindAll(Function(f) f.Key(iDimension.Name) = lKey))
+                Next
+                lComparison = Function(a, b) lValues(a.Key).CompareTo(lValues(b.Key))
+            ElseIf iDimension.SortType = "T" Then
+                lComparison = Function(a, b) String.Compare(a.Text, b.Text, StringComparison.Ordinal)
+            Else
+                lComparison = Function(a, b) String.CompareOrdinal(a.Key, b.Key)
+            End If
+            cEntries.Sort(lComparison)
+            Dim lDescending As Boolean = If(lValueMember IsNot Nothing AndAlso iDimension.SortType <> "W", lNav.ValueSortDirection, iDimension.SortDirection) = "D"
+            If lDescending Then cEntries.Reverse()
+        End Sub
+
+        ''' <summary>
+        ''' The value of a structure member over fact rows: the sum of its key figure, or its
+        ''' formula of other members.
+        ''' </summary>
+        Friend Function Evaluate(ByVal iDp As DataProviderState, ByVal iMember As StructureMember, ByVal iFacts As List(Of FactRow)) As Decimal
+            If iMember.Steps IsNot Nothing AndAlso iMember.Steps.Count > 0 Then
+                Return EvaluateStep(iDp, iMember.Steps, 1, iFacts, 0)
+            End If
+            Dim lSum As Decimal = 0D
+            For Each lFact As FactRow In iFacts
+                lSum += lFact.Value(iMember.KeyFigure)
+            Next
+            Return lSum
+        End Function
+
+        Private Function EvaluateStep(ByVal iDp As DataProviderState, ByVal iSteps As List(Of FormulaStep), ByVal iNumber As Integer, ByVal iFacts As List(Of FactRow), ByVal iDepth As Integer) As Decimal
+            If iDepth > 50 Then Throw New BackendException("The formula refers to itself.")
+            Dim lStep As FormulaStep = iSteps.Find(Function(s) s.Number = iNumber)
+            If lStep Is Nothing Then Throw New BackendException("The formula has no step " & iNumber.ToString(CultureInfo.InvariantCulture) & ".")
+            Dim lOperand As Func(Of String, String, Decimal) = Function(iValue, iType)
+                                                                  Select Case iType
+                                                                      Case "ELEMENT"
+                                                                          Dim lMember As StructureMember = iDp.Navigation.Member(iValue)
+                                                                          If lMember Is Nothing Then Throw New BackendException("Unknown member " & iValue)
+                                                                          Return Evaluate(iDp, lMember, iFacts)
+                                                                      Case "CONSTANT"
+                                                                          Return Decimal.Parse(iValue, NumberStyles.Float, CultureInfo.InvariantCulture)
+                                                                      Case "FORMULA"
+                                                                          Return EvaluateStep(iDp, iSteps, Integer.Parse(iValue, CultureInfo.InvariantCulture), iFacts, iDepth + 1)
+                                                                      Case Else
+                                                                          Return 0D
+                                                                  End Select
+                                                              End Function
+            Dim a As Decimal = lOperand(lStep.Operand1, lStep.Type1)
+            Select Case lStep.Operator
+                Case "=" : Return a
+                Case "ABS" : Return Math.Abs(a)
+                Case "SQRT" : Return CDec(Math.Sqrt(CDbl(a)))
+                Case "EXP" : Return CDec(Math.Exp(CDbl(a)))
+                Case "LOG" : Return If(a > 0D, CDec(Math.Log(CDbl(a))), 0D)
+                Case "LOG10" : Return If(a > 0D, CDec(Math.Log10(CDbl(a))), 0D)
+                Case "NODIM" : Return a
+                Case "CEIL" : Return Math.Ceiling(a)
+                Case "FLOOR" : Return Math.Floor(a)
+                Case "TRUNC" : Return Math.Truncate(a)
+                Case "FRAC" : Return a - Math.Truncate(a)
+                Case "SIGN" : Return Math.Sign(a)
+                Case "MAX0" : Return Math.Max(a, 0D)
+                Case "MIN0" : Return Math.Min(a, 0D)
+            End Select
+            Dim b As Decimal = lOperand(lStep.Operand2, lStep.Type2)
+            Select Case lStep.Operator
+                Case "+" : Return a + b
+                Case "-" : Return a - b
+                Case "*" : Return a * b
+                Case "/", "NDIV0" : Return If(b = 0D, 0D, a / b)
+                Case "**" : Return CDec(Math.Pow(CDbl(a), CDbl(b)))
+                Case Else : Throw New BackendException("Unknown operator " & lStep.Operator)
+            End Select
+        End Function
+
+        ''' <summary>
+        ''' The rows of the data provider as the result grid.
+        ''' </summary>
+        Friend Function ComputeResult(ByVal iWorkbook As WorkbookState, ByVal iDp As DataProviderState) As ResultSet
+            Dim lResult As New ResultSet
+            Dim lNav As NavigationState = iDp.Navigation
+            Dim lFacts As List(Of FactRow) = SelectFacts(iWorkbook, iDp)
+            Dim lRowAxis As List(Of DimensionState) = lNav.AxisDimensions("Y")
+            Dim lColumnAxis As List(Of DimensionState) = lNav.AxisDimensions("X")
+            Dim lRows As List(Of AxisTuple) = BuildTuples(iDp, lRowAxis, lFacts)
+            Dim lColumns As List(Of AxisTuple) = BuildTuples(iDp, lColumnAxis, lFacts)
+            lRows = ApplyConditions(iDp, lRows, lColumns, lFacts)
+
+            ' Header columns: one per characteristic on the rows (two for key and text), one per
+            ' structure. Header rows: one per dimension on the columns, at least one.
+            Dim lHeaderColumns As New List(Of KeyValuePair(Of Integer, String))
+            For i As Integer = 0 To lRowAxis.Count - 1
+                For Each lPart As String In Parts(lRowAxis(i))
+                    lHeaderColumns.Add(New KeyValuePair(Of Integer, String)(i, lPart))
+                Next
+            Next
+            Dim lHeaderRows As Integer = Math.Max(1, lColumnAxis.Count)
+            Dim lFirstX As Integer = lHeaderColumns.Count + 1
+            Dim lFirstY As Integer = lHeaderRows + 1
+            lResult.MaxX = lHeaderColumns.Count + lColumns.Count
+            lResult.MaxY = lHeaderRows + lRows.Count
+
+            ' Corner: empty cells, the captions of the row characteristics in the last header row.
+            For y As Integer = 1 To lHeaderRows
+                For x As Integer = 1 To lHeaderColumns.Count
+                    Dim lCell As New GridCell With {.X = x, .Y = y, .CellType = "EMT", .Data = ""}
+                    If y = lHeaderRows Then
+                        Dim lDimension As DimensionState = lRowAxis(lHeaderColumns(x - 1).Key)
+                        lCell.CellType = If(lHeaderColumns(x - 1).Value = "K", "HK", "HT")
+                        lCell.Data = DimensionText(iDp, lDimension)
+                        lCell.Iobjnm = lDimension.Name
+                        lCell.ChavlExt = ""
+                    End If
+                    lResult.Cells.Add(lCell)
+                Next
+            Next
+            ' Column headers.
+            For c As Integer = 0 To lColumns.Count - 1
+                For y As Integer = 1 To lHeaderRows
+                    If lColumnAxis.Count = 0 Then
+                        lResult.Cells.Add(New GridCell With {.X = lFirstX + c, .Y = y, .CellType = "EMT", .Data = ""})
+                    Else
+                        lResult.Cells.Add(HeaderCell(lColumns(c).Entries(y - 1), lFirstX + c, y, If(Parts(lColumnAxis(y - 1)).Count > 0, Parts(lColumnAxis(y - 1))(0), "T")))
+                    End If
+                Next
+            Next
+            ' Data rows: row headers, then the data cells.
+            For r As Integer = 0 To lRows.Count - 1
+                Dim lY As Integer = lFirstY + r
+                For x As Integer = 1 To lHeaderColumns.Count
+                    lResult.Cells.Add(HeaderCell(lRows(r).Entries(lHeaderColumns(x - 1).Key), x, lY, lHeaderColumns(x - 1).Value))
+                Next
+                For c As Integer = 0 To lColumns.Count - 1
+                    lResult.Cells.Add(DataCell(iDp, lRows(r), lColumns(c), lFacts, lFirstX + c, lY, r + 1, c + 1))
+                Next
+            Next
+            ApplyExceptions(iDp, lResult)
+            AddFormats(iDp, lResult, lRows, lColumns, lFirstX, lFirstY)
+            AddSymbols(lResult)
+            AddTextElements(iWorkbook, iDp, lResult)
+            lResult.Editable = iDp.InputMode
+            Return lResult
+        End Function
+
+        ''' <summary>
+        ''' The columns a characteristic takes by its presentation: K for the key, T for the text.
+        ''' </summary>
+        Private Shared Function Parts(ByVal iDimension As DimensionState) As List(Of String)
+            If iDimension.IsStructure Then Return New List(Of String)(New String() {"T"})
+            Select Case iDimension.Presentation
+                Case "0", "E", "F", "G" : Return New List(Of String)(New String() {"K", "T"})
+                Case "3", "B", "C", "D" : Return New List(Of String)(New String() {"T", "K"})
+                Case "2" : Return New List(Of String)(New String() {"K"})
+                Case Else : Return New List(Of String)(New String() {"T"})
+            End Select
+        End Function
+
+        Private Function DimensionText(ByVal iDp As DataProviderState, ByVal iDimension As DimensionState) As String
+            If iDimension.IsStructure Then Return iDp.Query.StructureText
+            Return Model.Characteristics(iDimension.Name).Text
+        End Function
+
+        Private Function HeaderCell(ByVal iEntry As AxisEntry, ByVal iX As Integer, ByVal iY As Integer, ByVal iPart As String) As GridCell
+            Dim lCell As New GridCell With {.X = iX, .Y = iY, .Iobjnm = iEntry.Dimension.Name, .Tlevel = Math.Max(0, iEntry.Level)}
+            If iEntry.IsEmpty Then
+                lCell.CellType = "EMT"
+                lCell.Data = ""
+                lCell.Iobjnm = Nothing
+            ElseIf iEntry.Member IsNot Nothing Then
+                lCell.CellType = "S"
+                lCell.Data = iEntry.Text
+                lCell.ChavlExt = iEntry.Key
+            ElseIf iEntry.IsResult Then
+                lCell.CellType = "CT"
+                lCell.Data = iEntry.Text
+                lCell.ChavlExt = ""
+            Else
+                lCell.CellType = If(iPart = "K", "CK", "CT")
+                lCell.Data = If(iPart = "K", iEntry.Key, iEntry.Text)
+                lCell.ChavlExt = iEntry.Key
+                lCell.NodeIobjnm = iEntry.NodeIobjnm
+                lCell.Drillstate = iEntry.DrillState
+            End If
+            Return lCell
+        End Function
+
+        Private Function DataCell(ByVal iDp As DataProviderState, ByVal iRow As AxisTuple, ByVal iColumn As AxisTuple, ByVal iFacts As List(Of FactRow), ByVal iX As Integer, ByVal iY As Integer, ByVal iResultRow As Integer, ByVal iResultColumn As Integer) As GridCell
+            Dim lFacts As List(Of FactRow) = iFacts
+            For Each lTuple As AxisTuple In New AxisTuple() {iRow, iColumn}
+                For Each lEntry As AxisEntry In lTuple.Entries
+                    If lEntry.Keys IsNot Nothing AndAlso Not lEntry.Dimension.IsStructure Then
+                        Dim lKeys As HashSet(Of String) = lEntry.Keys
+                        Dim lName As String = lEntry.Dimension.Name
+                        lFacts = lFacts.FindAll(Function(f) lKeys.Contains(f.Key(lName)))
+                    End If
+                Next
+            Next
+            Dim lMember As StructureMember = If(iRow.Member(), iColumn.Member())
+            Dim lCell As New GridCell With {.X = iX, .Y = iY, .CellType = "D", .Row = iResultRow, .Column = iResultColumn, .Content = "", .Eltuid2 = cNoMember}
+            If lMember IsNot Nothing Then
+                lCell.Eltuid1 = lMember.Name
+                lCell.Kid = iDp.Navigation.Members.IndexOf(lMember) + 1
+                Dim lSettings As CellSettings = iDp.Navigation.Settings(lMember.Name)
+                lCell.Decimals = If(lSettings.Decimals >= 0, lSettings.Decimals, MemberDecimals(lMember))
+                Try
+                    lCell.Value = Math.Round(Evaluate(iDp, lMember, lFacts), Math.Max(lCell.Decimals, 0))
+                Catch ex As BackendException
+                    lCell.CellType = "E"
+                    lCell.Data = ex.Message
+                End Try
+                lCell.Input = iDp.InputMode AndAlso lMember.KeyFigure <> "" AndAlso Not iRow.IsResult() AndAlso Not iColumn.IsResult()
+                lCell.Valtype = "N"
+            End If
+            Return lCell
+        End Function
+
+        Private Function MemberDecimals(ByVal iMember As StructureMember) As Integer
+            Dim lKeyFigure As KeyFigure = Nothing
+            If iMember.KeyFigure <> "" AndAlso Model.KeyFigures.TryGetValue(iMember.KeyFigure, lKeyFigure) Then Return lKeyFigure.Decimals
+            Return 2
+        End Function
+
+        ''' <summary>
+        ''' A number format for the data cells of each structure member.
+        ''' </summary>
+        Private Sub AddFormats(ByVal iDp As DataProviderState, ByVal cResult As ResultSet, ByVal iRows As List(Of AxisTuple), ByVal iColumns As List(Of AxisTuple), ByVal iFirstX As Integer, ByVal iFirstY As Integer)
+            For Each lCell As GridCell In cResult.Cells
+                If lCell.CellType = "D" Then
+                    Dim lFormat As String = If(lCell.Decimals > 0, "#,##0." & New String("0"c, lCell.Decimals), "#,##0")
+                    cResult.Ranges.Add(New ResultRange With {.X1 = lCell.X, .Y1 = lCell.Y, .X2 = lCell.X, .Y2 = lCell.Y, .Content = "DATA", .VbFormat = lFormat})
+                End If
+            Next
+        End Sub
+
+        ''' <summary>
+        ''' The symbols of the open and closed hierarchy nodes.
+        ''' </summary>
+        Private Sub AddSymbols(ByVal cResult As ResultSet)
+            For Each lCell As GridCell In cResult.Cells
+                If lCell.Drillstate = "E" OrElse lCell.Drillstate = "C" Then
+                    cResult.Symbols.Add(New ResultSymbol With {.X = lCell.X, .Y = lCell.Y, .Type = lCell.Drillstate, .Axis = "Y", .NodePosit = "", _
+                                                               .Tlevel = lCell.Tlevel.ToString(CultureInfo.InvariantCulture), .TxtId = lCell.Iobjnm, _
+                                                               .TxtIndex = lCell.ChavlExt, .IconShift = "", .Url = ""})
+                End If
+            Next
+        End Sub
+
+        ''' <summary>
+        ''' Constants of the query and the filters of its free characteristics.
+        ''' </summary>
+        Private Sub AddTextElements(ByVal iWorkbook As WorkbookState, ByVal iDp As DataProviderState, ByVal cResult As ResultSet)
+            Dim lProvider As InfoProvider = Model.InfoProviders(iDp.Query.InfoProvider)
+            cResult.TextElements.Add(New ResultTextElement With {.Type = "C", .Name = "REPTXTLG", .Caption = "Query", .Value = iDp.Query.Text})
+            cResult.TextElements.Add(New ResultTextElement With {.Type = "C", .Name = "AUTHOR", .Caption = "Author", .Value = iDp.Query.Author})
+            cResult.TextElements.Add(New ResultTextElement With {.Type = "C", .Name = "INFOCUBE", .Caption = "InfoProvider", .Value = lProvider.Text})
+            cResult.TextElements.Add(New ResultTextElement With {.Type = "C", .Name = "ROLLUPTIME", .Caption = "Last Refreshed", _
+                                                                 .Value = iDp.LastRefreshed.ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture)})
+            For Each lDimension As DimensionState In iDp.Navigation.Dimensions.Values
+                If Not lDimension.IsStructure AndAlso lDimension.Filters.Count > 0 Then
+                    Dim lCha As Characteristic = Model.Characteristics(lDimension.Name)
+                    Dim lTexts As New List(Of String)
+                    For Each lSelection As Selection In lDimension.Filters
+                        lTexts.Add(If(lSelection.Sign = "E", "]", "") & NodeOrValueText(lCha, lSelection.Low) & _
+                                   If(lSelection.High <> "", " - " & NodeOrValueText(lCha, lSelection.High), "") & If(lSelection.Sign = "E", "[", ""))
+                    Next
+                    cResult.TextElements.Add(New ResultTextElement With {.Type = "F", .Name = "FILTER_" & lDimension.Name, .Caption = lCha.Text, .Value = String.Join(", ", lTexts)})
+                End If
+            Next
+            For Each lVariable As QueryVariable In iDp.Query.Variables
+                Dim lValues As List(Of Selection) = Nothing
+                If iWorkbook.VariableValues.TryGetValue(lVariable.Name, lValues) Then
+                    Dim lTexts As New List(Of String)
+                    For Each lSelection As Selection In lValues
+                        lTexts.Add(lSelection.Low)
+                    Next
+                    cResult.TextElements.Add(New ResultTextElement With {.Type = "V", .Name = lVariable.Name, .Caption = lVariable.Text, .Value = String.Join(", ", lTexts)})
+                End If
+            Next
+        End Sub
+
+        ''' <summary>
+        ''' Active conditions keep only the rows whose values meet them (the results stay).
+        ''' </summary>
+        Private Function ApplyConditions(ByVal iDp As DataProviderState, ByVal iRows As List(Of AxisTuple), ByVal iColumns As List(Of AxisTuple), ByVal iFacts As List(Of FactRow)) As List(Of AxisTuple)
+            Dim lConditions As List(Of Definition) = iDp.Navigation.Definitions.FindAll(Function(d) d.Kind = "1" AndAlso d.Active)
+            If lConditions.Count = 0 Then Return iRows
+            Dim lResult As New List(Of AxisTuple)
+            For Each lRow As AxisTuple In iRows
+                Dim lKeep As Boolean = True
+                If Not lRow.IsResult() Then
+                    For Each lCondition As Definition In lConditions
+                        For Each lTerm As DefinitionTerm In lCondition.Terms
+                            Dim lMember As StructureMember = iDp.Navigation.Member(lTerm.Member)
+                            If lMember Is Nothing Then Continue For
+                            Dim lFacts As List(Of FactRow) = iFacts
+                            For Each lEntry As AxisEntry In lRow.Entries
+                                If lEntry.Keys IsNot Nothing AndAlso Not lEntry.Dimension.IsStructure Then
+                                    Dim lKeys As HashSet(Of String) = lEntry.Keys
+                                    Dim lName As String = lEntry.Dimension.Name
+                                    lFacts = lFacts.FindAll(Function(f) lKeys.Contains(f.Key(lName)))
+                                End If
+                            Next
+                            If Not Meets(Evaluate(iDp, lMember, lFacts), lTerm.Opt, lTerm.Low, lTerm.High) Then lKeep = False
+                        Next
+                    Next
+                End If
+                If lKeep Then lResult.Add(lRow)
+            Next
+            Return lResult
+        End Function
+
+        ''' <summary>
+        ''' Active exceptions give the data cells of their member the alert level of the first
+        ''' term the value meets, in the cell's Content.
+        ''' </summary>
+        Private Sub ApplyExceptions(ByVal iDp As DataProviderState, ByVal cResult As ResultSet)
+            For Each lException As Definition In iDp.Navigation.Definitions.FindAll(Function(d) d.Kind = "2" AndAlso d.Active)
+                For Each lCell As GridCell In cResult.Cells
+                    If lCell.CellType <> "D" Then Continue For
+                    For Each lTerm As DefinitionTerm In lException.Terms
+                        If (lTerm.Member = "" OrElse lTerm.Member = lCell.Eltuid1) AndAlso Meets(lCell.Value, lTerm.Opt, lTerm.Low, lTerm.High) Then
+                            lCell.Content = lTerm.AlertLevel
+                            Exit For
+                        End If
+                    Next
+                Next
+            Next
+        End Sub
+
+        Friend Shared Function Meets(ByVal iValue As Decimal, ByVal iOpt As String, ByVal iLow As String, ByVal iHigh As String) As Boolean
+            Dim lLow, lHigh As Decimal
+            Decimal.TryParse(iLow, NumberStyles.Float, CultureInfo.InvariantCulture, lLow)
+            Decimal.TryParse(iHigh, NumberStyles.Float, CultureInfo.InvariantCulture, lHigh)
+            Select Case iOpt
+                Case "EQ" : Return iValue = lLow
+                Case "NE" : Return iValue <> lLow
+                Case "LT" : Return iValue < lLow
+                Case "LE" : Return iValue <= lLow
+                Case "GT" : Return iValue > lLow
+                Case "GE" : Return iValue >= lLow
+                Case "BT" : Return iValue >= lLow AndAlso iValue <= lHigh
+                Case "NB" : Return iValue < lLow OrElse iValue > lHigh
+                Case Else : Return True
+            End Select
+        End Function
+
+    End Class
+
+End Namespace
