@@ -60,7 +60,10 @@ Namespace com.sap.bi.et.Communication
             pServer = iServer
         End Sub
 
-        Friend ReadOnly Property Server() As BackendStandIn.BackendServer
+        ''' <summary>
+        ''' The stand-in server at the other end, for a look at what it received.
+        ''' </summary>
+        Public ReadOnly Property Server() As BackendStandIn.BackendServer
             Get
                 Return pServer
             End Get
