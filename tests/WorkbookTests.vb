@@ -112,6 +112,7 @@ Public Class WorkbookTests
         lApp.Description = "Sales"
         lApp.UseCompression = iCompressed
 
+        Dim lLines2 As List(Of String) = GridLines(lApp.DataProviders("DP_2"))
         Dim lText As String = lApp.Keep()
         CommunicationFactory.LogOff()
         Dim lKept As New HostWorkbook(lText)
@@ -131,6 +132,14 @@ Public Class WorkbookTests
         Assert.Empty(GridLines(lKept.DataProviders("DP_2")))
         Assert.IsType(Of GridItem)(lKept.Items("GRID_1"))
         Assert.Same(lKeptDp, lKept.Items("GRID_1").DataProvider)
+
+        ' On a new session the kept variable values come back with the workbook's refresh.
+        CommunicationFactory.LogOn("ANALYST", "secret")
+        lKept.Synchronize = True
+        Dim lVariable As variables.BExVariable = lKept.VariableContainer.Cast(Of variables.BExVariable)().Single()
+        Assert.Equal("VAR_YEAR", lVariable.Name)
+        Assert.Equal("2024", lVariable.VariableValues.Cast(Of variables.BExValue)().Single().GetValue().LowInt)
+        Assert.Equal(lLines2, GridLines(lKept.DataProviders("DP_2")))
     End Sub
 
     <Fact>

@@ -299,6 +299,7 @@ Namespace BackendStandIn
                 If lContainer IsNot Nothing AndAlso iWorkbook.VariableValues.Count = 0 Then
                     ReadVariableValues(iWorkbook, lContainer)
                 End If
+                ReadRequestVariables(iWorkbook, lPage)
             End If
             UpdateSubmitted(iWorkbook)
             For Each lDp As DataProviderState In iWorkbook.DataProviders

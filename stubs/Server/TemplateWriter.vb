@@ -119,7 +119,7 @@ Namespace BackendStandIn
                                  E("RECEIVER", lNumber.ToString(CultureInfo.InvariantCulture)), E("TYPE", "Q"), _
                                  E("TECHNM", ServerModel.Attr(lReceiver, "query")), E("TEXT", ServerModel.Attr(lReceiver, "text"))))
             Next
-            Return E("REQUEST", lDims, lMems, lCons, lFacs, lAtrs, lCels, E("DRILL"), WriteProperties(iDp), E("VAR"), _
+            Return E("REQUEST", lDims, lMems, lCons, lFacs, lAtrs, lCels, E("DRILL"), WriteProperties(iDp), WriteRequestVariables(iWorkbook, iDp), _
                      E("HANDLE", iDp.Handle.ToString("0000", CultureInfo.InvariantCulture)), WriteState(iDp), lReceivers, lKids)
         End Function
 
