@@ -1,6 +1,7 @@
 ' Stand-in for the RFC connector's generated proxy types of the function group RSR_XLS_RFC
 ' (an outside assembly that cannot be had here): the row structures and their tables, with
-' the fields the library reads and writes; a mass row is the row of one data provider, numbered. The proxy calls themselves are in RsrXlsRfcProxy.vb.
+' the fields the library reads and writes; a mass row is the row of one data provider, numbered.
+' The proxy calls themselves are in RsrXlsRfcProxy.vb.
 Namespace com.sap.bi.et.Communication.RSR_XLS_RFC
 
     Public Class BICS_PROV_MESSAGE
