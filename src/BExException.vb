@@ -184,7 +184,7 @@ Public Class BExException
             End Select
         End Get
         Set(ByVal Value As Boolean)
-            pException.ACTIVE = CStr(Value)
+            pException.ACTIVE = If(Value, "X", "")
             SetChanged()
         End Set
     End Property
@@ -241,7 +241,7 @@ Public Class BExException
             End Select
         End Get
         Set(ByVal Value As Boolean)
-            pException.EXC_AFT_LISTCALC = CStr(Value)
+            pException.EXC_AFT_LISTCALC = If(Value, "X", "")
             SetChanged()
         End Set
     End Property
@@ -473,7 +473,7 @@ Public Class BExException
                 iParam.Add(BExConstants.PN_EXCEPTION_ID, iTmpResConnectionType, Me.ElementUId)
                 iParam.Add(BExConstants.PN_DATA_PROVIDER, iTmpResConnectionType, Me.Request.DataProvider.Name)
                 iParam.Add(BExConstants.PN_DESCRIPTION, iTmpResConnectionType, pException.DESCRIPTION)
-                Select Case pException.ACTIVE
+                Select Case Me.Active
                     Case True
                         iTmpStr = "X"
                     Case False
@@ -483,7 +483,7 @@ Public Class BExException
                 End Select
                 iParam.Add(BExConstants.PN_ACTIVE, iTmpResConnectionType, iTmpStr)
 
-                Select Case pException.EXC_AFT_LISTCALC
+                Select Case Me.ExceptionAfterListCalc
                     Case True
                         iTmpStr = "X"
                     Case False

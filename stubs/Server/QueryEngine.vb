@@ -324,6 +324,13 @@ Namespace BackendStandIn
                                                                           Return 0D
                                                                   End Select
                                                               End Function
+            If lStep.Operator = "NOERR" Then
+                Try
+                    Return lOperand(lStep.Operand1, lStep.Type1)
+                Catch ex As BackendException
+                    Return 0D
+                End Try
+            End If
             Dim a As Decimal = lOperand(lStep.Operand1, lStep.Type1)
             Select Case lStep.Operator
                 Case "=" : Return a
@@ -340,13 +347,25 @@ Namespace BackendStandIn
                 Case "SIGN" : Return Math.Sign(a)
                 Case "MAX0" : Return Math.Max(a, 0D)
                 Case "MIN0" : Return Math.Min(a, 0D)
+                Case "SIN" : Return CDec(Math.Sin(CDbl(a)))
+                Case "COS" : Return CDec(Math.Cos(CDbl(a)))
+                Case "TAN" : Return CDec(Math.Tan(CDbl(a)))
+                Case "SINH" : Return CDec(Math.Sinh(CDbl(a)))
+                Case "COSH" : Return CDec(Math.Cosh(CDbl(a)))
+                Case "TANH" : Return CDec(Math.Tanh(CDbl(a)))
+                Case "ASIN" : Return CDec(Math.Asin(Math.Max(-1.0, Math.Min(1.0, CDbl(a)))))
+                Case "ACOS" : Return CDec(Math.Acos(Math.Max(-1.0, Math.Min(1.0, CDbl(a)))))
+                Case "ATAN" : Return CDec(Math.Atan(CDbl(a)))
+                ' A division by zero already gives 0 here, so NDIV0 passes its operand on; DATE
+                ' and TIME only change how the value is shown.
+                Case "NDIV0", "DATE", "TIME" : Return a
             End Select
             Dim b As Decimal = lOperand(lStep.Operand2, lStep.Type2)
             Select Case lStep.Operator
                 Case "+" : Return a + b
                 Case "-" : Return a - b
                 Case "*" : Return a * b
-                Case "/", "NDIV0" : Return If(b = 0D, 0D, a / b)
+                Case "/" : Return If(b = 0D, 0D, a / b)
                 Case "**" : Return CDec(Math.Pow(CDbl(a), CDbl(b)))
                 Case Else : Throw New BackendException("Unknown operator " & lStep.Operator)
             End Select
@@ -413,7 +432,7 @@ Namespace BackendStandIn
                     lResult.Cells.Add(DataCell(iDp, lRows(r), lColumns(c), lFacts, lFirstX + c, lY, r + 1, c + 1))
                 Next
             Next
-            ApplyExceptions(iDp, lResult)
+            ApplyExceptions(iDp, lResult, lRows, lColumns)
             AddFormats(iDp, lResult, lRows, lColumns, lFirstX, lFirstY)
             AddSymbols(lResult)
             AddTextElements(iWorkbook, iDp, lResult)
@@ -482,7 +501,7 @@ Namespace BackendStandIn
                 Dim lSettings As CellSettings = iDp.Navigation.Settings(lMember.Name)
                 lCell.Decimals = If(lSettings.Decimals >= 0, lSettings.Decimals, MemberDecimals(lMember))
                 Try
-                    lCell.Value = Math.Round(Evaluate(iDp, lMember, lFacts), Math.Max(lCell.Decimals, 0))
+                    lCell.Value = Math.Round(Evaluate(iDp, lMember, lFacts) / CDec(10 ^ Math.Max(lSettings.Scaling, 0)), Math.Max(lCell.Decimals, 0))
                 Catch ex As BackendException
                     lCell.CellType = "E"
                     lCell.Data = ex.Message
@@ -500,13 +519,18 @@ Namespace BackendStandIn
         End Function
 
         ''' <summary>
-        ''' A number format for the data cells of each structure member.
+        ''' A number format for the data cells of each structure member, and a format
+        ''' ALERTLEVEL_01 to ALERTLEVEL_09 for each data cell an exception marks: the library
+        ''' hands formats on to the host (Result.Formats) but reads no alert level from the grid.
         ''' </summary>
         Private Sub AddFormats(ByVal iDp As DataProviderState, ByVal cResult As ResultSet, ByVal iRows As List(Of AxisTuple), ByVal iColumns As List(Of AxisTuple), ByVal iFirstX As Integer, ByVal iFirstY As Integer)
             For Each lCell As GridCell In cResult.Cells
                 If lCell.CellType = "D" Then
                     Dim lFormat As String = If(lCell.Decimals > 0, "#,##0." & New String("0"c, lCell.Decimals), "#,##0")
                     cResult.Ranges.Add(New ResultRange With {.X1 = lCell.X, .Y1 = lCell.Y, .X2 = lCell.X, .Y2 = lCell.Y, .Content = "DATA", .VbFormat = lFormat})
+                    If lCell.AlertLevel <> "" Then
+                        cResult.Ranges.Add(New ResultRange With {.X1 = lCell.X, .Y1 = lCell.Y, .X2 = lCell.X, .Y2 = lCell.Y, .Content = "ALERTLEVEL_" & lCell.AlertLevel, .VbFormat = lFormat})
+                    End If
                 End If
             Next
         End Sub
@@ -561,7 +585,7 @@ Namespace BackendStandIn
         ''' Active conditions keep only the rows whose values meet them (the results stay).
         ''' </summary>
         Private Function ApplyConditions(ByVal iDp As DataProviderState, ByVal iRows As List(Of AxisTuple), ByVal iColumns As List(Of AxisTuple), ByVal iFacts As List(Of FactRow)) As List(Of AxisTuple)
-            Dim lConditions As List(Of Definition) = iDp.Navigation.Definitions.FindAll(Function(d) d.Kind = "1" AndAlso d.Active)
+            Dim lConditions As List(Of Definition) = iDp.Navigation.Definitions.FindAll(Function(d) d.Kind = "1" AndAlso d.Active AndAlso ConditionCovers(iDp, d, Nothing))
             If lConditions.Count = 0 Then Return iRows
             Dim lResult As New List(Of AxisTuple)
             For Each lRow As AxisTuple In iRows
@@ -589,16 +613,16 @@ Namespace BackendStandIn
         End Function
 
         ''' <summary>
-        ''' Active exceptions give the data cells of their member the alert level of the first
-        ''' term the value meets, in the cell's Content.
+        ''' Active exceptions give the data cells of their member that they look at (see
+        ''' ExceptionCovers) the alert level of the first term the value meets.
         ''' </summary>
-        Private Sub ApplyExceptions(ByVal iDp As DataProviderState, ByVal cResult As ResultSet)
+        Private Sub ApplyExceptions(ByVal iDp As DataProviderState, ByVal cResult As ResultSet, ByVal iRows As List(Of AxisTuple), ByVal iColumns As List(Of AxisTuple))
             For Each lException As Definition In iDp.Navigation.Definitions.FindAll(Function(d) d.Kind = "2" AndAlso d.Active)
                 For Each lCell As GridCell In cResult.Cells
-                    If lCell.CellType <> "D" Then Continue For
+                    If lCell.CellType <> "D" OrElse Not ExceptionCovers(lException, iRows(lCell.Row - 1), iColumns(lCell.Column - 1)) Then Continue For
                     For Each lTerm As DefinitionTerm In lException.Terms
                         If (lTerm.Member = "" OrElse lTerm.Member = lCell.Eltuid1) AndAlso Meets(lCell.Value, lTerm.Opt, lTerm.Low, lTerm.High) Then
-                            lCell.Content = lTerm.AlertLevel
+                            lCell.AlertLevel = lTerm.AlertLevel
                             Exit For
                         End If
                     Next

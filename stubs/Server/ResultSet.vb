@@ -40,6 +40,10 @@ Namespace BackendStandIn
         Public Row As Integer
         Public Column As Integer
         Public Decimals As Integer
+        ''' <summary>
+        ''' The alert level (01-09) an active exception gives a data cell, "" for none.
+        ''' </summary>
+        Public AlertLevel As String = ""
     End Class
 
     Public Class ResultRange

@@ -239,12 +239,17 @@ Namespace BackendStandIn
         ''' </summary>
         Public Characteristics As New List(Of String)
         Public Restrictions As New List(Of KeyValuePair(Of String, String))
+        ''' <summary>
+        ''' The value of a restriction (a key for EQ, a level for HL) by characteristic.
+        ''' </summary>
+        Public RestrictionValues As New Dictionary(Of String, String)
         Public Terms As New List(Of DefinitionTerm)
 
         Public Function Clone() As Definition
             Dim lClone As Definition = CType(MemberwiseClone(), Definition)
             lClone.Characteristics = New List(Of String)(Characteristics)
             lClone.Restrictions = New List(Of KeyValuePair(Of String, String))(Restrictions)
+            lClone.RestrictionValues = New Dictionary(Of String, String)(RestrictionValues)
             lClone.Terms = New List(Of DefinitionTerm)
             For Each lTerm As DefinitionTerm In Terms
                 lClone.Terms.Add(CType(lTerm.Clone(), DefinitionTerm))

@@ -104,7 +104,8 @@ Namespace BackendStandIn
                             E("NUM_SCALE", If(lSettings.Scaling < 0, "", lSettings.Scaling.ToString(CultureInfo.InvariantCulture))), _
                             E("NUM_PREC", If(lSettings.Decimals < 0, "", lSettings.Decimals.ToString(CultureInfo.InvariantCulture))), _
                             E("EMPHASIS", Flag(lSettings.Emphasis)), E("PLEVEL", lSettings.ResultCalculation), E("CUMUL", Flag(lSettings.Cumulated)), _
-                            E("LAGGR", lSettings.ValueCalculation), E("NSUBR", lSettings.ListCalculationScope), E("KID", lKid.ToString(CultureInfo.InvariantCulture))))
+                            E("LAGGR", lSettings.ValueCalculation), E("NSUBR", lSettings.ListCalculationScope), E("KID", lKid.ToString(CultureInfo.InvariantCulture)), _
+                            E("FLAT_S_TYP", If(lNav.ValueSortMember = lMember.Name, "W", "")), E("FLAT_S_DIR", If(lNav.ValueSortMember = lMember.Name, lNav.ValueSortDirection, ""))))
                 lKids.Add(E("RSR_XLS_S_KID", E("ELTUID1", lMember.Name), E("ELTUID2", cNoMember), E("KID", lKid.ToString(CultureInfo.InvariantCulture)), _
                             E("INPUTABLE", Flag(iDp.Query.InputReady AndAlso lMember.KeyFigure <> ""))))
             Next
@@ -176,7 +177,7 @@ Namespace BackendStandIn
                      E("S_TYP", lSortType), E("S_OBJ", iDimension.SortObject), E("S_DIR", iDimension.SortDirection), _
                      E("HS_TYP", lSortType), E("HS_OBJ", iDimension.SortObject), E("HS_DIR", iDimension.SortDirection), _
                      E("CONTAINS_KYF", Flag(iDimension.IsStructure)), _
-                     E("ACTIVE_SELECTION", ActiveSelection(iDimension)), E("ACTIVE_CONDITION", ""), E("HRY_NODE_POSIT", ""), _
+                     E("ACTIVE_SELECTION", ActiveSelection(iDimension)), E("ACTIVE_CONDITION", ActiveCondition(iDp, iDimension)), E("HRY_NODE_POSIT", ""), _
                      E("ELTUID", iDimension.Name), E("FLAG2", ""), lLevels, _
                      E("MAXTLEVEL", lMaxLevel.ToString(CultureInfo.InvariantCulture)), E("MINTLEVEL", If(lMaxLevel > 0, "1", "0")), _
                      lHierarchies, lNodeTypes, E("HIESID", "0"), E("SVER", ""), E("TXTSHFL", "X"), E("TXTMDFL", "X"), E("TXTLGFL", "X"), _
@@ -223,8 +224,9 @@ Namespace BackendStandIn
 
         ''' <summary>
         ''' A condition (CON type 1) or exception (CON type 2) with its FAC rows: one 1VALUE row
-        ''' per term, a 1STRUC row naming the structure member of each term and, for an
-        ''' exception, one row per characteristic restriction.
+        ''' per term, a 1STRUC row naming the structure member of each term of a condition (one
+        ''' for the whole exception, which reads more than two as none) and, for an exception,
+        ''' one row per characteristic restriction.
         ''' </summary>
         Private Sub WriteDefinition(ByVal iDp As DataProviderState, ByVal iDefinition As Definition, ByVal iCons As XElement, ByVal iFacs As XElement)
             Dim lCharacteristics As List(Of String) = iDefinition.Characteristics
@@ -243,7 +245,7 @@ Namespace BackendStandIn
                             E("SIGN", "I"), E("OPT", lDefinitionTerm.Opt), E("LOW", lDefinitionTerm.Low), E("HIGH", lDefinitionTerm.High), _
                             E("LOWEXT", lDefinitionTerm.Low), E("HIGHEXT", lDefinitionTerm.High), E("LOWTXTLG", ""), E("HIGHTXTLG", ""), _
                             E("ALERTLEVEL", If(iDefinition.Kind = "2", lDefinitionTerm.AlertLevel, ""))))
-                If lDefinitionTerm.Member <> "" Then
+                If lDefinitionTerm.Member <> "" AndAlso (iDefinition.Kind = "1" OrElse lTerm = 1) Then
                     iFacs.Add(E("RRX_FAC", E("ELTUID", iDefinition.Id), E("IOBJNM", "1STRUC"), E("TERM", lTermKey), E("FACTOR", "1"), _
                                 E("ATTRINM", iDp.Query.StructureName), E("LOW", lDefinitionTerm.Member), E("ALERTLEVEL", "00")))
                 End If
@@ -251,7 +253,8 @@ Namespace BackendStandIn
             For Each lRestriction As KeyValuePair(Of String, String) In iDefinition.Restrictions
                 lTerm += 1
                 iFacs.Add(E("RRX_FAC", E("ELTUID", iDefinition.Id), E("IOBJNM", lRestriction.Key), E("TERM", lTerm.ToString("000", CultureInfo.InvariantCulture)), _
-                            E("FACTOR", "1"), E("OPT", lRestriction.Value), E("LOWEXT", ""), E("ALERTLEVEL", "00")))
+                            E("FACTOR", "1"), E("OPT", lRestriction.Value), E("LOWEXT", If(iDefinition.RestrictionValues.ContainsKey(lRestriction.Key), iDefinition.RestrictionValues(lRestriction.Key), "")), _
+                            E("ALERTLEVEL", "00")))
             Next
         End Sub
 
