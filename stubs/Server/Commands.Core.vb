@@ -17,6 +17,7 @@ Namespace BackendStandIn
         Public Query As QueryDefinition
         Public Navigation As NavigationState
         Public Owner As String
+        Public Bookmark As Boolean
     End Class
 
     Partial Public Class BackendServer
@@ -300,6 +301,7 @@ Namespace BackendStandIn
                     ReadVariableValues(iWorkbook, lContainer)
                 End If
             End If
+            If iRequest("RRI") = "X" Then OpenJumpTargets(iWorkbook)
             UpdateSubmitted(iWorkbook)
             For Each lDp As DataProviderState In iWorkbook.DataProviders
                 lDp.LastRefreshed = DateTime.Now
