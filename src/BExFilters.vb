@@ -246,10 +246,9 @@ Public Class BExFilters
 		For Each lTest In iList
 			If TypeOf lTest Is BExFilters.BExSelectOptionLine Then
 				If CType(lTest, BExFilters.BExSelectOptionLine).LowExt <> "" AndAlso CType(lTest, BExFilters.BExSelectOptionLine).HighExt = "" Then
-					' Only single-value lines (low set, high empty) are compared. The input is
-					' cast to BexFilterDescription, so once such a line is present each input
-					' value must be of that type.
-					If CType(lTest, BExFilters.BExSelectOptionLine).LowExt = CType(iValue, BExFilters.BexFilterDescription).Value Then
+					' Only single-value lines (low set, high empty) are compared, and only with
+					' a BexFilterDescription; other input values are appended.
+					If TypeOf iValue Is BExFilters.BexFilterDescription AndAlso CType(lTest, BExFilters.BExSelectOptionLine).LowExt = CType(iValue, BExFilters.BexFilterDescription).Value Then
 						' A match is reported only while the list holds more than one entry. With
 						' a single entry the value is appended instead of removed, so the filter
 						' cannot become empty.

@@ -229,6 +229,8 @@ Namespace BackendStandIn
             For Each lFact As FactRow In iFacts
                 lBooked.Add(lFact.Key(iDimension.Name))
             Next
+            ' Result access by master data shows the values without data too.
+            If iDimension.ResultAccess = "2" Then lBooked.UnionWith(lCha.Keys)
             Dim lHierarchy As Hierarchy = lCha.FindHierarchy(iDimension.HierarchyName)
             If iDimension.HierarchyActive AndAlso lHierarchy IsNot Nothing Then
                 AddNodes(iDimension, lHierarchy.Root, lBooked, lResult)
@@ -303,7 +305,7 @@ Namespace BackendStandIn
             For Each lFact As FactRow In iFacts
                 lSum += lFact.Value(iMember.KeyFigure)
             Next
-            Return lSum
+            Return lSum * ConversionRate(iDp, iMember.KeyFigure)
         End Function
 
         Private Function EvaluateStep(ByVal iDp As DataProviderState, ByVal iSteps As List(Of FormulaStep), ByVal iNumber As Integer, ByVal iFacts As List(Of FactRow), ByVal iDepth As Integer) As Decimal
@@ -369,7 +371,7 @@ Namespace BackendStandIn
             ' structure. Header rows: one per dimension on the columns, at least one.
             Dim lHeaderColumns As New List(Of KeyValuePair(Of Integer, String))
             For i As Integer = 0 To lRowAxis.Count - 1
-                For Each lPart As String In Parts(lRowAxis(i))
+                For Each lPart As String In WithAttributeParts(lRowAxis(i), Parts(lRowAxis(i)))
                     lHeaderColumns.Add(New KeyValuePair(Of Integer, String)(i, lPart))
                 Next
             Next
@@ -389,6 +391,7 @@ Namespace BackendStandIn
                         lCell.Data = DimensionText(iDp, lDimension)
                         lCell.Iobjnm = lDimension.Name
                         lCell.ChavlExt = ""
+                        If lHeaderColumns(x - 1).Value.StartsWith("A") Then AttributeCaption(lDimension, lHeaderColumns(x - 1).Value.Substring(1), lCell)
                     End If
                     lResult.Cells.Add(lCell)
                 Next
@@ -413,6 +416,7 @@ Namespace BackendStandIn
                     lResult.Cells.Add(DataCell(iDp, lRows(r), lColumns(c), lFacts, lFirstX + c, lY, r + 1, c + 1))
                 Next
             Next
+            ApplyCumulation(lResult, lRows, lColumns)
             ApplyExceptions(iDp, lResult)
             AddFormats(iDp, lResult, lRows, lColumns, lFirstX, lFirstY)
             AddSymbols(lResult)
@@ -440,6 +444,7 @@ Namespace BackendStandIn
         End Function
 
         Private Function HeaderCell(ByVal iEntry As AxisEntry, ByVal iX As Integer, ByVal iY As Integer, ByVal iPart As String) As GridCell
+            If iPart.StartsWith("A") Then Return AttributeCell(iEntry, iX, iY, iPart.Substring(1))
             Dim lCell As New GridCell With {.X = iX, .Y = iY, .Iobjnm = iEntry.Dimension.Name, .Tlevel = Math.Max(0, iEntry.Level)}
             If iEntry.IsEmpty Then
                 lCell.CellType = "EMT"

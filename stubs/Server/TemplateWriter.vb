@@ -282,7 +282,7 @@ Namespace BackendStandIn
             lValues("0000000042") = "0"
             lValues("0000000043") = "0"
             lValues("0000000256") = "0"
-            lValues("0000005000") = If(iDp.Query.InputReady, "", "X")
+            lValues("0000005000") = If(iDp.InputMode, "", "X")
             For Each lEntry As KeyValuePair(Of String, String) In iDp.Navigation.Properties
                 lValues(lEntry.Key) = lEntry.Value
             Next
@@ -296,12 +296,13 @@ Namespace BackendStandIn
         Private Function WriteState(ByVal iDp As DataProviderState) As XElement
             Dim lNav As NavigationState = iDp.Navigation
             Dim lCount As Func(Of String, Boolean, Integer) = Function(iAxis, iStructure) lNav.AxisDimensions(iAxis).FindAll(Function(d) d.IsStructure = iStructure).Count
-            Return E("STATE", E("TEMP_QUERY", "0"), E("INPUTMODE", If(iDp.InputMode, "1", "0")), E("FLAT_LIST", ""), E("CURKZ", ""), _
+            Return E("STATE", E("TEMP_QUERY", "0"), E("INPUTMODE", If(iDp.InputMode, "1", "0")), E("FLAT_LIST", PropertyFlag(iDp, "0000000010")), E("CURKZ", ""), _
                      E("SRDATE", iDp.LastRefreshed.ToString("yyyyMMdd", CultureInfo.InvariantCulture)), E("PERIV", ""), E("SUPPRESS_MESSAGE_LIST", ""), _
-                     E("SUMPOSIT_ROWS", "1"), E("SUMPOSIT_COLUMNS", "1"), E("UHRY_ACTIVE_ROWS", ""), E("UHRY_ACTIVE_COLUMNS", ""), _
+                     E("SUMPOSIT_ROWS", "1"), E("SUMPOSIT_COLUMNS", "1"), E("UHRY_ACTIVE_ROWS", PropertyFlag(iDp, "0000000040")), E("UHRY_ACTIVE_COLUMNS", PropertyFlag(iDp, "0000000041")), _
                      E("N_CHARS_ON_ROWS", lCount("Y", False)), E("N_CHARS_ON_COLS", lCount("X", False)), _
                      E("N_STRUC_ON_ROWS", lCount("Y", True)), E("N_STRUC_ON_COLS", lCount("X", True)), _
-                     E("SHOW_DOCUMENTS_META", ""), E("SHOW_DOCUMENTS_MAST", ""), E("SHOW_DOCUMENTS_DATA", ""), _
+                     E("SHOW_DOCUMENTS_META", PropertyFlag(iDp, "0000000021")), E("SHOW_DOCUMENTS_MAST", PropertyFlag(iDp, "0000000022")), _
+                     E("SHOW_DOCUMENTS_DATA", PropertyFlag(iDp, "0000000023")), _
                      E("STRUC1_IOBJNM", iDp.Query.StructureName), E("STRUC2_IOBJNM", ""), _
                      E("NEW_ROWS", Flag(iDp.InputMode)), E("INVALID", ""), E("ISNOTDIRTY", ""), E("HAS_DYN_RRI", Flag(iDp.Query.Receivers.Count > 0)))
         End Function
