@@ -77,6 +77,15 @@ Namespace BackendStandIn
                     lDp.RememberStep()
                     lNav.ValueSortMember = lRequest("STRUCTURE_MEMBER", 1)
                     lNav.ValueSortDirection = If(lRequest("SORT_DIRECTION") = "D", "D", "A")
+                    ' The characteristics across from the structure show the sort by this member.
+                    Dim lStructure As DimensionState = Nothing
+                    lNav.Dimensions.TryGetValue(lDp.Query.StructureName, lStructure)
+                    For Each lDimension As DimensionState In lNav.AxisDimensions(If(lStructure IsNot Nothing AndAlso lStructure.Axis = "Y", "X", "Y"))
+                        If lDimension.IsStructure Then Continue For
+                        lDimension.SortType = "W"
+                        lDimension.SortObject = lNav.ValueSortMember
+                        lDimension.SortDirection = lNav.ValueSortDirection
+                    Next
                 Case "SET_CONDITION", "SET_EXCEPTION"
                     lDp.RememberStep()
                     SetDefinition(lNav, lRequest, If(iCall.Command = "SET_CONDITION", "1", "2"))
