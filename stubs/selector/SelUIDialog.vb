@@ -1,11 +1,19 @@
 ' Stand-in for the outside value-help selector dialog: a plain Windows Forms dialog that lists
-' the values of a characteristic and returns the picked ones in Selections.
+' the values of a characteristic (from the stand-in server's master data, or from the value source
+' the library sets on the context), lets the user pick one or several of them, and returns the
+' picked ones in Selections. Single values only; no hierarchies, ranges or searches.
+Imports System.Collections.Generic
+Imports System.Drawing
+Imports System.Windows.Forms
 Imports com.sap.bi.et.selector.api
 
 Namespace com.sap.bi.et.selector.BExSelectorDialog
 
     Public Class SelUIDialog
 
+        ''' <summary>
+        ''' Kept only: the dialog offers no input of values beyond those it lists.
+        ''' </summary>
         Public Shared Property IsNonExisitngMasterDataValuesSupported As Boolean
 
         Public Property SelectorContext As ISelContext
@@ -13,11 +21,168 @@ Namespace com.sap.bi.et.selector.BExSelectorDialog
         Public Property Selections As ISelFullSelectedValues
 
         ''' <summary>
-        ''' Shows the dialog; True when the user confirmed it.
+        ''' Shows the values of the context's characteristic: those of the context's ValueSource
+        ''' when there is one, else the master data of the server, followed by the values
+        ''' SelGetMetaData.lDtTable holds for it in a column of its name. The single values of
+        ''' Selections (else of the context's selections) come picked. With OK the picked values,
+        ''' in list order, replace Selections, the context's too, and True is returned; Cancel
+        ''' returns False and leaves them. One value or several can be picked, as the
+        ''' ValueMultiplicity of the characteristic says.
         ''' </summary>
         Public Function ShowSelector() As Boolean
-            Throw New NotImplementedException("The value-help dialog is not written yet.")
+            Dim lObject As ISelInfoObject = SelectorContext.SelectionObject
+            Dim lPreselected As ISelFullSelectedValues = If(Selections, SelectorContext.Selections)
+            Using lForm As New SelectorForm(lObject.Name, LoadValues(lObject), lObject.ValueMultiplicity = SELTMultiplicity.Multiple)
+                If lPreselected IsNot Nothing Then
+                    For Each lValue As ISelFullSelectedValue In lPreselected
+                        If lValue.ValueSign <> "E" AndAlso (lValue.ValueOperator = "EQ" OrElse lValue.ValueOperator = "") Then lForm.Preselect(lValue.ValueLowInt)
+                    Next
+                End If
+                If lForm.ShowDialog() <> DialogResult.OK Then
+                    Return False
+                End If
+                Dim lResult As New SelFullSelectedValues
+                For Each lValue As SelectorValue In lForm.Picked
+                    Dim lSelected As ISelFullSelectedValue = lResult.CreateSelectedValue()
+                    lSelected.InfoObjectName = lObject.Name
+                    lSelected.ValueLowInt = lValue.Key
+                    lSelected.ValueLowIntNC = lValue.Key
+                    lSelected.ValueLowExt = lValue.External
+                    lSelected.ValueLowExtNC = lValue.External
+                    lSelected.ValueLowText = lValue.Text
+                    lSelected.ValueHighInt = ""
+                    lSelected.ValueHighIntNC = ""
+                    lSelected.ValueHighExt = ""
+                    lSelected.ValueHighText = ""
+                    lSelected.ValueOperator = "EQ"
+                    lSelected.ValueSign = "I"
+                    lResult.Add(lSelected)
+                Next
+                Selections = lResult
+                SelectorContext.Selections = lResult
+                Return True
+            End Using
         End Function
+
+        Private Function LoadValues(ByVal iObject As ISelInfoObject) As List(Of SelectorValue)
+            Dim lValues As New List(Of SelectorValue)
+            Dim lSource As ISelGetMetaData = SelectorContext.ValueSource
+            If lSource IsNot Nothing Then
+                If lSource.SupportsValues = SELTSupport.SELTSupportYes Then
+                    lSource.LoadValues(iObject, Nothing, Nothing)
+                    Dim lList As ISelSelectionValues = lSource.ValuesCOM
+                    For i As Integer = 0 To lList.Count - 1
+                        Dim lValue As ISelSelectionValue = lList.Item(i)
+                        lValues.Add(New SelectorValue With {.Key = lValue.InternalValue, .External = lValue.ExternalValueNC, .Text = lValue.DisplayText, _
+                                                            .Display = lValue.DisplayText})
+                    Next
+                End If
+                Return lValues
+            End If
+            Dim lKeys As New List(Of String)
+            For Each lPair As KeyValuePair(Of String, String) In com.sap.bi.et.Communication.CommunicationFactory.Server().CharacteristicValues(iObject.Name)
+                lValues.Add(NewValue(lPair.Key, lPair.Value))
+                lKeys.Add(lPair.Key)
+            Next
+            Dim lTable As System.Data.DataTable = SelGetMetaData.lDtTable
+            If lTable IsNot Nothing AndAlso lTable.Columns.Contains(iObject.Name) Then
+                For Each lRow As System.Data.DataRow In lTable.Rows
+                    Dim lKey As String = Convert.ToString(lRow(iObject.Name))
+                    If lKey <> "" AndAlso Not lKeys.Contains(lKey) Then
+                        lValues.Add(NewValue(lKey, lKey))
+                        lKeys.Add(lKey)
+                    End If
+                Next
+            End If
+            Return lValues
+        End Function
+
+        Private Function NewValue(ByVal iKey As String, ByVal iText As String) As SelectorValue
+            Dim lDisplay As String
+            Select Case SelectorContext.DisplayFormat
+                Case SELTPresentation.Text
+                    lDisplay = iText
+                Case SELTPresentation.KeyAndText
+                    lDisplay = iKey & " - " & iText
+                Case SELTPresentation.TextAndKey
+                    lDisplay = iText & " - " & iKey
+                Case Else
+                    lDisplay = iKey
+            End Select
+            Return New SelectorValue With {.Key = iKey, .External = iKey, .Text = iText, .Display = lDisplay}
+        End Function
+    End Class
+
+    ''' <summary>
+    ''' A value the dialog lists: internal and external key, text, and the line shown.
+    ''' </summary>
+    Friend Class SelectorValue
+        Public Key As String
+        Public External As String
+        Public Text As String
+        Public Display As String
+    End Class
+
+    ''' <summary>
+    ''' The window: the list of values (lvValues, each item named by its key), OK (btnOK) and
+    ''' Cancel (btnCancel).
+    ''' </summary>
+    Friend Class SelectorForm
+        Inherits Form
+
+        Private WithEvents pList As New ListView With {.Name = "lvValues", .Dock = DockStyle.Fill, .View = View.Details, .FullRowSelect = True, _
+                                                       .HideSelection = False, .HeaderStyle = ColumnHeaderStyle.Nonclickable}
+        Private pMultiple As Boolean
+
+        Public Sub New(ByVal iName As String, ByVal iValues As List(Of SelectorValue), ByVal iMultiple As Boolean)
+            pMultiple = iMultiple
+            Name = "SelUIDialog"
+            Text = "Select Values: " & iName
+            ClientSize = New Size(360, 400)
+            StartPosition = FormStartPosition.CenterScreen
+            MinimizeBox = False
+            MaximizeBox = False
+            ShowInTaskbar = False
+            pList.MultiSelect = iMultiple
+            pList.Columns.Add(iName, 330)
+            For Each lValue As SelectorValue In iValues
+                pList.Items.Add(New ListViewItem(lValue.Display) With {.Name = lValue.Key, .Tag = lValue})
+            Next
+            Dim lOk As New Button With {.Name = "btnOK", .Text = "OK", .DialogResult = DialogResult.OK, .Anchor = AnchorStyles.Top Or AnchorStyles.Right}
+            Dim lCancel As New Button With {.Name = "btnCancel", .Text = "Cancel", .DialogResult = DialogResult.Cancel, .Anchor = AnchorStyles.Top Or AnchorStyles.Right}
+            Dim lButtons As New Panel With {.Dock = DockStyle.Bottom, .Height = 40}
+            lOk.Location = New Point(ClientSize.Width - 170, 8)
+            lCancel.Location = New Point(ClientSize.Width - 85, 8)
+            lButtons.Controls.AddRange(New Control() {lOk, lCancel})
+            Controls.Add(pList)
+            Controls.Add(lButtons)
+            AcceptButton = lOk
+            CancelButton = lCancel
+        End Sub
+
+        Public Sub Preselect(ByVal iKey As String)
+            Dim lIndex As Integer = pList.Items.IndexOfKey(If(iKey, ""))
+            If lIndex < 0 Then Return
+            If Not pMultiple Then pList.SelectedItems.Clear()
+            pList.Items(lIndex).Selected = True
+        End Sub
+
+        Public ReadOnly Property Picked() As List(Of SelectorValue)
+            Get
+                Dim lPicked As New List(Of SelectorValue)
+                For Each lItem As ListViewItem In pList.Items
+                    If lItem.Selected Then lPicked.Add(CType(lItem.Tag, SelectorValue))
+                Next
+                Return lPicked
+            End Get
+        End Property
+
+        ''' <summary>
+        ''' A double-click on a value confirms a single pick.
+        ''' </summary>
+        Private Sub pList_ItemActivate(ByVal sender As Object, ByVal e As EventArgs) Handles pList.ItemActivate
+            If Not pMultiple Then DialogResult = DialogResult.OK
+        End Sub
     End Class
 
 End Namespace

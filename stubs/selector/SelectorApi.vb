@@ -31,14 +31,18 @@ Namespace com.sap.bi.et.selector.api
         StructureMembers
     End Enum
 
+    ''' <summary>
+    ''' In the order of the library's BExDimension.BExMemberAccessMode, with which the library
+    ''' compares it.
+    ''' </summary>
     Public Enum SELTReadMode
-        Default_Read_Mode
+        Attribute
         Query
         Dimension_or_Cube
-        Master_Data
-        Attribute
         Relation
         TRex_Search
+        Master_Data
+        Default_Read_Mode
     End Enum
 
     Public Enum SELTMultiplicity
@@ -310,7 +314,7 @@ Namespace com.sap.bi.et.selector.api
         Public Property AllowExcludeOption As Boolean = True Implements ISelInfoObject.AllowExcludeOption
         Public Property AllowRestrictions As Boolean Implements ISelInfoObject.AllowRestrictions
         Public Property SessionHandle As String Implements ISelInfoObject.SessionHandle
-        Public Property ReadMode As SELTReadMode Implements ISelInfoObject.ReadMode
+        Public Property ReadMode As SELTReadMode = SELTReadMode.Default_Read_Mode Implements ISelInfoObject.ReadMode
         Public Property IsTimeDependent As Boolean Implements ISelInfoObject.IsTimeDependent
         Public Property IsStructureTimeDependent As Boolean Implements ISelInfoObject.IsStructureTimeDependent
         Public Property AllowValueHelp As Boolean = True Implements ISelAttribute.AllowValueHelp

@@ -1,0 +1,203 @@
+' The stand-in back-end server's objects for the open and save dialogs of the front end: the
+' workbooks, queries, query views, planning functions and planning sequences it holds, the
+' workbooks saved through the save dialog, and the master data the value help lists. Its commands:
+' INVOKE_SELECTOR, with which the front end reports a value help it ran, and, for the picks that
+' follow it, SET_FILTER and REMOVE_FILTER in the form INVOKE_SELECTOR's follow-up sends them, and
+' the value-help parameters of a variable (PROCESS_VARIABLES / VAR_GET_F4_PARAMETERS). Where the
+' navigation and variable commands of Commands.Navigation.vb and Commands.Variables.vb answer these
+' commands, they run first.
+Imports System.Collections.Generic
+Imports System.Globalization
+Imports System.Xml.Linq
+Imports com.sap.bi.et.Communication.RSR_XLS_RFC
+
+Namespace BackendStandIn
+
+    ''' <summary>
+    ''' An object of the server as the open and save dialogs list it. Kind is WORKBOOK, QUERY,
+    ''' VIEW, PLANNINGFUNCTION or PLANNINGSEQUENCE.
+    ''' </summary>
+    Public Class ServerObject
+        Public Kind As String
+        Public Name As String
+        Public Text As String
+        Public InfoProvider As String = ""
+        Public InfoProviderText As String = ""
+        Public Folder As String = ""
+    End Class
+
+    ''' <summary>
+    ''' A workbook saved on the server (under WORKBOOK): its key, description and folder. The
+    ''' content stays with the front end.
+    ''' </summary>
+    Public Class SavedWorkbook
+        Public Key As String
+        Public Text As String
+        Public Folder As String
+        Public Owner As String
+    End Class
+
+    Partial Public Class BackendServer
+
+        ''' <summary>
+        ''' The objects of a kind: those of the data file and those saved on the server, a saved
+        ''' workbook in place of the data file's one of the same key.
+        ''' </summary>
+        Public Function ServerObjects(ByVal iKind As String) As List(Of ServerObject)
+            CheckOpen()
+            Dim lResult As New List(Of ServerObject)
+            Select Case iKind
+                Case "QUERY"
+                    For Each lQuery As QueryDefinition In Model.Queries.Values
+                        lResult.Add(ObjectOnProvider(iKind, lQuery.Name, lQuery.Text, lQuery))
+                    Next
+                Case "VIEW"
+                    For Each lEntry As KeyValuePair(Of String, Object) In Store.Objects("VIEW")
+                        Dim lView As SavedView = CType(lEntry.Value, SavedView)
+                        lResult.Add(ObjectOnProvider(iKind, lView.Name, lView.Text, lView.Query))
+                    Next
+                Case "WORKBOOK"
+                    Dim lSaved As Dictionary(Of String, Object) = Store.Objects("WORKBOOK")
+                    For Each lElement As XElement In Model.Objects
+                        If lElement.Name.LocalName = "workbook" AndAlso Not lSaved.ContainsKey(ServerModel.Attr(lElement, "name")) Then
+                            lResult.Add(New ServerObject With {.Kind = iKind, .Name = ServerModel.Attr(lElement, "name"), .Text = ServerModel.Attr(lElement, "text"), _
+                                                               .Folder = ServerModel.Attr(lElement, "folder")})
+                        End If
+                    Next
+                    For Each lEntry As KeyValuePair(Of String, Object) In lSaved
+                        Dim lWorkbook As SavedWorkbook = CType(lEntry.Value, SavedWorkbook)
+                        lResult.Add(New ServerObject With {.Kind = iKind, .Name = lWorkbook.Key, .Text = lWorkbook.Text, .Folder = lWorkbook.Folder})
+                    Next
+                Case "PLANNINGFUNCTION", "PLANNINGSEQUENCE"
+                    For Each lElement As XElement In Model.Objects
+                        If lElement.Name.LocalName = iKind.ToLowerInvariant() Then
+                            lResult.Add(New ServerObject With {.Kind = iKind, .Name = ServerModel.Attr(lElement, "name"), .Text = ServerModel.Attr(lElement, "text")})
+                        End If
+                    Next
+            End Select
+            Return lResult
+        End Function
+
+        Private Function ObjectOnProvider(ByVal iKind As String, ByVal iName As String, ByVal iText As String, ByVal iQuery As QueryDefinition) As ServerObject
+            Dim lObject As New ServerObject With {.Kind = iKind, .Name = iName, .Text = iText, .InfoProvider = iQuery.InfoProvider}
+            Dim lProvider As InfoProvider = Nothing
+            If Model.InfoProviders.TryGetValue(iQuery.InfoProvider, lProvider) Then lObject.InfoProviderText = lProvider.Text
+            Return lObject
+        End Function
+
+        ''' <summary>
+        ''' The folders workbooks are kept in, in the order they first appear.
+        ''' </summary>
+        Public Function WorkbookFolders() As List(Of String)
+            Dim lFolders As New List(Of String)
+            For Each lWorkbook As ServerObject In ServerObjects("WORKBOOK")
+                If lWorkbook.Folder <> "" AndAlso Not lFolders.Contains(lWorkbook.Folder) Then lFolders.Add(lWorkbook.Folder)
+            Next
+            Return lFolders
+        End Function
+
+        ''' <summary>
+        ''' Keeps a workbook under its key (a new one, or in place of the one of that key) and
+        ''' returns the server's message about it.
+        ''' </summary>
+        Public Function SaveWorkbook(ByVal iKey As String, ByVal iText As String, ByVal iFolder As String) As String
+            CheckOpen()
+            Store.Objects("WORKBOOK")(iKey) = New SavedWorkbook With {.Key = iKey, .Text = iText, .Folder = iFolder, .Owner = pUser}
+            Dim lMessages As New BICS_PROV_T_MESSAGE
+            AddMessage(lMessages, "011", iText, iFolder)
+            Dim lText As String = ""
+            For Each lMessage As BICS_PROV_MESSAGE In lMessages
+                lText = lMessage.Text
+            Next
+            Return lText
+        End Function
+
+        ''' <summary>
+        ''' The master data of a characteristic, key and text, in the order of the data file;
+        ''' empty for a name the server does not know.
+        ''' </summary>
+        Public Function CharacteristicValues(ByVal iName As String) As List(Of KeyValuePair(Of String, String))
+            CheckOpen()
+            Dim lResult As New List(Of KeyValuePair(Of String, String))
+            Dim lCha As Characteristic = Nothing
+            If iName IsNot Nothing AndAlso Model.Characteristics.TryGetValue(iName, lCha) Then
+                For Each lKey As String In lCha.Keys
+                    lResult.Add(New KeyValuePair(Of String, String)(lKey, lCha.TextOf(lKey)))
+                Next
+            End If
+            Return lResult
+        End Function
+
+        Private Sub HandleObjects(ByVal iCall As ServerCall)
+            Dim lRequest As ServerRequest = iCall.Request
+            If lRequest("APPLICATION") <> "" Then Return
+            Select Case iCall.Command
+                Case "INVOKE_SELECTOR"
+                    ' The value help ran in the front end; its picks follow as SET_FILTER, or as
+                    ' REMOVE_FILTER when none were left.
+                    KnownDataProvider(Workbook(lRequest("WORKBOOK_NAME")), iCall)
+                    iCall.Handled = True
+                Case "SET_FILTER", "REMOVE_FILTER"
+                    Dim lDp As DataProviderState = KnownDataProvider(Workbook(lRequest("WORKBOOK_NAME")), iCall)
+                    iCall.Handled = True
+                    If lDp IsNot Nothing AndAlso lDp.Navigation.Dimensions.ContainsKey(lRequest("IOBJNM")) Then
+                        lDp.RememberStep()
+                        ApplyPickedFilter(lDp, lDp.Navigation.Dimensions(lRequest("IOBJNM")), lRequest, iCall.Command = "REMOVE_FILTER")
+                    End If
+                Case "PROCESS_VARIABLES"
+                    If lRequest("SUBCMD") = "VAR_GET_F4_PARAMETERS" Then
+                        iCall.Output = F4Parameters(Workbook(lRequest("WORKBOOK_NAME")), lRequest("VAR_ID"))
+                        iCall.Handled = True
+                    End If
+            End Select
+        End Sub
+
+        ''' <summary>
+        ''' The picks of a value help: for a characteristic the rows FILTER_VALUE_LOW, _HIGH,
+        ''' FILTER_OPERATOR and FILTER_SIGN from index 1 become its filter; for a structure the
+        ''' members FILTER_VALUE from index 1 stay shown and the others are hidden. REMOVE_FILTER
+        ''' drops the filter, or shows all members again.
+        ''' </summary>
+        Private Sub ApplyPickedFilter(ByVal iDp As DataProviderState, ByVal iDimension As DimensionState, ByVal iRequest As ServerRequest, ByVal iRemove As Boolean)
+            If iDimension.IsStructure Then
+                Dim lShown As New List(Of String)
+                For Each lRow As KeyValuePair(Of Integer, String) In iRequest.Rows("FILTER_VALUE")
+                    If lRow.Key > 0 Then lShown.Add(lRow.Value)
+                Next
+                For Each lMember As StructureMember In iDp.Navigation.Members
+                    lMember.Hidden = Not iRemove AndAlso Not lShown.Contains(lMember.Name)
+                Next
+                Return
+            End If
+            iDimension.Filters.Clear()
+            If iRemove Then Return
+            For Each lRow As KeyValuePair(Of Integer, String) In iRequest.Rows("FILTER_VALUE_LOW")
+                If lRow.Key = 0 Then Continue For
+                iDimension.Filters.Add(New Selection With {.Low = lRow.Value, .High = iRequest("FILTER_VALUE_HIGH", lRow.Key), _
+                                                           .Opt = If(iRequest("FILTER_OPERATOR", lRow.Key) = "", "EQ", iRequest("FILTER_OPERATOR", lRow.Key)), _
+                                                           .Sign = If(iRequest("FILTER_SIGN", lRow.Key) = "E", "E", "I")})
+            Next
+        End Sub
+
+        ''' <summary>
+        ''' F4_PARAMETERS for the variable of VAR_ID (its name padded to 30, then its handle): the
+        ''' characteristic of the variable, read from master data, on the InfoProvider of its
+        ''' query, without restrictions or hierarchies. Empty for a variable the workbook's
+        ''' queries do not have.
+        ''' </summary>
+        Private Function F4Parameters(ByVal iWorkbook As WorkbookState, ByVal iVarId As String) As String
+            Dim lName As String = If(iVarId.Length > 30, iVarId.Substring(0, 30), iVarId).Trim()
+            Dim lHandle As String = If(iVarId.Length > 30, iVarId.Substring(30).Trim(), "")
+            For Each lVariable As KeyValuePair(Of QueryVariable, QueryDefinition) In WorkbookVariables(iWorkbook)
+                If lVariable.Key.Name <> lName Then Continue For
+                Return E("F4_PARAMETERS", E("VAR_ID", E("VNAM", lName), E("HANDLE", lHandle)), E("IOBJNM", lVariable.Key.Characteristic), _
+                         E("F4_TYPE", ""), E("F4_MODE", "M"), E("PRSNT1", ""), E("INFOPROV", lVariable.Value.InfoProvider), _
+                         E("KEY_DATE", DateTime.Today.ToString("yyyyMMdd", CultureInfo.InvariantCulture)), _
+                         E("VAR_TX_HIERARCHY"), E("VAR_TX_SELDR")).ToString(SaveOptions.DisableFormatting)
+            Next
+            Return ""
+        End Function
+
+    End Class
+
+End Namespace
