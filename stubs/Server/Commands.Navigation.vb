@@ -339,6 +339,15 @@ Namespace BackendStandIn
                 Dim lDimension As DimensionState = NavigationDimension(iDp, lRow.Value, iCall)
                 If lDimension Is Nothing Then Return False
                 If Not lByDimension.ContainsKey(lDimension) Then lByDimension(lDimension) = New List(Of Selection)
+                ' The value help of a structure names it once and sends the picked members in
+                ' the rows after it.
+                If lDimension.IsStructure AndAlso lRequest("FILTER_VALUE", i) = "" Then
+                    For Each lValue As KeyValuePair(Of Integer, String) In lRequest.Rows("FILTER_VALUE")
+                        If lValue.Value <> "" AndAlso Not lRequest.Rows("FILTER_IOBJNM").ContainsKey(lValue.Key) Then
+                            lByDimension(lDimension).Add(New Selection With {.Low = lValue.Value})
+                        End If
+                    Next
+                End If
                 Dim lSelection As New Selection With {.Sign = If(lRequest("FILTER_SIGN", i) = "E", "E", "I"), _
                                                       .Opt = If(lRequest("FILTER_OPERATOR", i) = "", "EQ", lRequest("FILTER_OPERATOR", i))}
                 For Each lName As String In New String() {"FILTER_VALUE", "FILTER_VALUE_EXT", "FILTER_VALUE_LOW", "FILTER_VALUE_LOW_EXT"}

@@ -1,11 +1,8 @@
 ' The stand-in back-end server's objects for the open and save dialogs of the front end: the
 ' workbooks, queries, query views, planning functions and planning sequences it holds, the
 ' workbooks saved through the save dialog, and the master data the value help lists. Its commands:
-' INVOKE_SELECTOR, with which the front end reports a value help it ran, and, for the picks that
-' follow it, SET_FILTER and REMOVE_FILTER in the form INVOKE_SELECTOR's follow-up sends them, and
-' the value-help parameters of a variable (PROCESS_VARIABLES / VAR_GET_F4_PARAMETERS). Where the
-' navigation and variable commands of Commands.Navigation.vb and Commands.Variables.vb answer these
-' commands, they run first.
+' INVOKE_SELECTOR, with which the front end reports a value help it ran (the picks follow as
+' SET_FILTER or REMOVE_FILTER, Commands.Navigation.vb).
 Imports System.Collections.Generic
 Imports System.Globalization
 Imports System.Xml.Linq
@@ -137,46 +134,12 @@ Namespace BackendStandIn
                     ' REMOVE_FILTER when none were left.
                     KnownDataProvider(Workbook(lRequest("WORKBOOK_NAME")), iCall)
                     iCall.Handled = True
-                Case "SET_FILTER", "REMOVE_FILTER"
-                    Dim lDp As DataProviderState = KnownDataProvider(Workbook(lRequest("WORKBOOK_NAME")), iCall)
-                    iCall.Handled = True
-                    If lDp IsNot Nothing AndAlso lDp.Navigation.Dimensions.ContainsKey(lRequest("IOBJNM")) Then
-                        lDp.RememberStep()
-                        ApplyPickedFilter(lDp, lDp.Navigation.Dimensions(lRequest("IOBJNM")), lRequest, iCall.Command = "REMOVE_FILTER")
-                    End If
                 Case "PROCESS_VARIABLES"
                     If lRequest("SUBCMD") = "VAR_GET_F4_PARAMETERS" Then
                         iCall.Output = F4Parameters(Workbook(lRequest("WORKBOOK_NAME")), lRequest("VAR_ID"))
                         iCall.Handled = True
                     End If
             End Select
-        End Sub
-
-        ''' <summary>
-        ''' The picks of a value help: for a characteristic the rows FILTER_VALUE_LOW, _HIGH,
-        ''' FILTER_OPERATOR and FILTER_SIGN from index 1 become its filter; for a structure the
-        ''' members FILTER_VALUE from index 1 stay shown and the others are hidden. REMOVE_FILTER
-        ''' drops the filter, or shows all members again.
-        ''' </summary>
-        Private Sub ApplyPickedFilter(ByVal iDp As DataProviderState, ByVal iDimension As DimensionState, ByVal iRequest As ServerRequest, ByVal iRemove As Boolean)
-            If iDimension.IsStructure Then
-                Dim lShown As New List(Of String)
-                For Each lRow As KeyValuePair(Of Integer, String) In iRequest.Rows("FILTER_VALUE")
-                    If lRow.Key > 0 Then lShown.Add(lRow.Value)
-                Next
-                For Each lMember As StructureMember In iDp.Navigation.Members
-                    lMember.Hidden = Not iRemove AndAlso Not lShown.Contains(lMember.Name)
-                Next
-                Return
-            End If
-            iDimension.Filters.Clear()
-            If iRemove Then Return
-            For Each lRow As KeyValuePair(Of Integer, String) In iRequest.Rows("FILTER_VALUE_LOW")
-                If lRow.Key = 0 Then Continue For
-                iDimension.Filters.Add(New Selection With {.Low = lRow.Value, .High = iRequest("FILTER_VALUE_HIGH", lRow.Key), _
-                                                           .Opt = If(iRequest("FILTER_OPERATOR", lRow.Key) = "", "EQ", iRequest("FILTER_OPERATOR", lRow.Key)), _
-                                                           .Sign = If(iRequest("FILTER_SIGN", lRow.Key) = "E", "E", "I")})
-            Next
         End Sub
 
         ''' <summary>
