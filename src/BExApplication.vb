@@ -2271,7 +2271,7 @@ Public Class BExApplication
     End Sub
 
     Public Function ShowVariableScreen(Optional ByVal iExplicitlyRequested As Boolean = False, Optional ByVal iDataProviders As ArrayList = Nothing) As Boolean
-        Return Me.ShowVariableScreen(False, False, iDataProviders)
+        Return Me.ShowVariableScreen(iExplicitlyRequested, False, iDataProviders)
     End Function
 
     ''' <summary>

@@ -236,10 +236,11 @@ Namespace BackendStandIn
 
         ''' <summary>
         ''' The variables count as submitted when every mandatory variable of the workbook's
-        ''' queries has a value.
+        ''' queries has a value (variables without one take the user's personalized values).
         ''' </summary>
         Friend Sub UpdateSubmitted(ByVal iWorkbook As WorkbookState)
             Dim lSubmitted As Boolean = True
+            ApplyPersonalizedValues(iWorkbook)
             For Each lVariable As KeyValuePair(Of QueryVariable, QueryDefinition) In WorkbookVariables(iWorkbook)
                 Dim lValues As List(Of Selection) = Nothing
                 If lVariable.Key.Mandatory AndAlso Not (iWorkbook.VariableValues.TryGetValue(lVariable.Key.Name, lValues) AndAlso lValues.Count > 0) Then
@@ -264,7 +265,8 @@ Namespace BackendStandIn
         ''' <summary>
         ''' INIT: (re)builds the workbook from the page the front end sends: data providers it
         ''' does not have yet are set from their query, or view, and the navigation their
-        ''' definition carries; variable values come from the page when the workbook has none.
+        ''' definition carries; variable values come from the page when the workbook has none,
+        ''' from the start variant, and from the values the front end set (ApplyInitVariables).
         ''' </summary>
         Private Sub Init(ByVal iWorkbook As WorkbookState, ByVal iRequest As ServerRequest, ByVal tMessages As BICS_PROV_T_MESSAGE)
             Dim lPage As XElement = Nothing
@@ -302,6 +304,7 @@ Namespace BackendStandIn
                 End If
             End If
             If iRequest("RRI") = "X" Then OpenJumpTargets(iWorkbook)
+            ApplyInitVariables(iWorkbook, lPage, iRequest, tMessages)
             UpdateSubmitted(iWorkbook)
             For Each lDp As DataProviderState In iWorkbook.DataProviders
                 lDp.LastRefreshed = DateTime.Now

@@ -324,7 +324,7 @@ Namespace BackendStandIn
                 lDefinitions.Add(E("RSR_S_VARIABLE_DEFINITION", lVarId, E("HANDLE", "0001"), E("VARTYP", "1"), E("VPARSEL", "P"), _
                                    E("ENTRYTP", If(lVar.Mandatory, "1", "0")), E("VNAM", lVar.Name), E("VTXT", lVar.Text), E("HELP_AVAIL", "X"), _
                                    E("IOBJNM", lCha.Name), E("IOBJTXT", lCha.Text), E("QTITLE", lVariable.Value.Text), _
-                                   E("OUTPUTLEN", "30"), E("DATATP", "CHAR"), E("PERSONALIZED", ""), E("DYNCHANGE", ""), E("PRSNT1", "E")))
+                                   E("OUTPUTLEN", "30"), E("DATATP", "CHAR"), E("PERSONALIZED", VariablePersonalization(lVar.Name)), E("DYNCHANGE", ""), E("PRSNT1", "E")))
                 Dim lRanges As New XElement("VALUES")
                 Dim lSelections As List(Of Selection) = Nothing
                 If iWorkbook.VariableValues.TryGetValue(lVar.Name, lSelections) Then
