@@ -1,6 +1,6 @@
 ' The stand-in back-end server's commands for sessions and data providers: INIT, GET_TEMPLATE,
-' SET/RESET/REMOVE_DATA_PROVIDER, the data provider flags, PAGE_FREE, and the services for
-' statistics events, currency translations and message long texts.
+' SET/RESET/REMOVE_DATA_PROVIDER, the data provider flags, PAGE_FREE, SET_ITEM, and the services
+' for statistics events, currency translations and message long texts.
 Imports System.Collections.Generic
 Imports System.Globalization
 Imports System.Xml.Linq
@@ -69,6 +69,9 @@ Namespace BackendStandIn
                         Return
                     Case "PAGE_FREE"
                         FreeWorkbook(lWorkbook.Name)
+                        Return
+                    Case "SET_ITEM"
+                        ' Items live in the front end; their data provider passes the command on.
                         Return
                 End Select
             End If

@@ -46,7 +46,6 @@ Namespace BackendStandIn
             iCall.Handled = True
             Select Case lRequest("SUBCMD")
                 Case "VARIABLE_SCREEN"
-                    ApplyPersonalizedValues(lWorkbook)
                     iCall.Output = Container(lWorkbook, lWorkbook.VariableValues, lWorkbook.VariablesSubmitted, Nothing)
                 Case "VARIABLE_SCREEN_OPEN", "VARIABLE_SCREEN_CLOSE"
                     iCall.Output = ""
@@ -250,6 +249,7 @@ Namespace BackendStandIn
                 Dim lName As String = Child(lRow, "VNAM")
                 If Not lSent.ContainsKey(lName) Then lSent(lName) = New List(Of Selection)
                 Dim lLow As String = If(Child(lRow, "LOW") <> "", Child(lRow, "LOW"), Child(lRow, "LOW_EXT"))
+                ' SetVariables puts the same rows into the request of every data provider.
                 If lLow.Trim() = "" OrElse lSent(lName).Exists(Function(s) s.Low = lLow) Then Continue For
                 lSent(lName).Add(New Selection With {.Sign = If(Child(lRow, "SIGN") = "", "I", Child(lRow, "SIGN")), _
                                                      .Opt = If(Child(lRow, "OPT") = "", "EQ", Child(lRow, "OPT")), .Low = lLow, _
