@@ -15,7 +15,7 @@ Public Class VariableTests
     ''' The lines the console variable screen reads; after them it reads the end of input.
     ''' </summary>
     Private Shared Sub Answer(ByVal ParamArray iLines As String())
-        Console.SetIn(New StringReader(String.Join(vbLf, iLines) & vbLf))
+        Console.SetIn(New StringReader(String.Concat(iLines.Select(Function(l) l & vbLf))))
     End Sub
 
     Private Shared Function Revenue(ByVal iApp As BExApplication) As Object
@@ -27,25 +27,34 @@ Public Class VariableTests
     End Function
 
     ''' <summary>
-    ''' The table SetVariables reads, with one value of one variable.
+    ''' The table SetVariables reads, with one value of VAR_YEAR.
     ''' </summary>
-    Private Shared Function VariableTable(ByVal iName As String, ByVal iValue As String) As DataTable
+    Private Shared Function YearTable(ByVal iYear As String) As DataTable
         Dim lTable As New DataTable
         For Each lColumn As String In "SIGN OPT VNAM LOW HIGH VARTYP VPARSEL LOW_EXT HIGH_EXT LOWTXT LOWTXT_LEN HIGHTXT HIGHTXT_LEN HRYTXT HRYTXT_LEN VTXT VTXT_LEN HELP_AVAIL MSG_NR IOBJNM LOW_CMP".Split(" "c)
             lTable.Columns.Add(lColumn)
         Next
-        lTable.Rows.Add("I", "EQ", iName, iValue)
+        lTable.Rows.Add("I", "EQ", "VAR_YEAR", iYear)
         Return lTable
+    End Function
+
+    ''' <summary>
+    ''' Logs on, sets DP_1 on the query with the console screen as display, sets VAR_YEAR to the
+    ''' year (when given) without the screen, and synchronizes; a screen reads the lines given.
+    ''' </summary>
+    Private Shared Function Open(ByVal iQuery As String, ByVal iYear As String, ByVal ParamArray iLines As String()) As BExApplication
+        Dim lApp As BExApplication = Start()
+        lApp.DisplayObject = New ConsoleDisplay
+        SetDataProvider(lApp, "DP_1", iQuery)
+        If iYear IsNot Nothing Then lApp.SetVariables(YearTable(iYear))
+        Answer(iLines)
+        lApp.Synchronize = True
+        Return lApp
     End Function
 
     <Fact>
     Public Sub ScreenValuesAreSubmittedAndRestrictTheResult()
-        Dim lApp As BExApplication = Start()
-        lApp.DisplayObject = New ConsoleDisplay
-        SetDataProvider(lApp, "DP_1", "SALES_BY_YEAR")
-
-        Answer("2024")
-        lApp.Synchronize = True
+        Dim lApp As BExApplication = Open("SALES_BY_YEAR", Nothing, "2024")
         Assert.Equal(FactSum("0REVENUE", "0CALYEAR=2024"), Revenue(lApp))
         Assert.True(lApp.VariableContainer.Submitted)
 
@@ -65,12 +74,7 @@ Public Class VariableTests
 
     <Fact>
     Public Sub MissingOrWrongMandatoryValueComesBackAsError()
-        Dim lApp As BExApplication = Start()
-        lApp.DisplayObject = New ConsoleDisplay
-        SetDataProvider(lApp, "DP_1", "SALES_BY_YEAR")
-
-        Answer("")
-        lApp.Synchronize = True
+        Dim lApp As BExApplication = Open("SALES_BY_YEAR", Nothing, "")
         Answer("1999")
         Assert.False(lApp.Refresh(True))
 
@@ -81,9 +85,7 @@ Public Class VariableTests
 
     <Fact>
     Public Sub ExplicitScreenRequestWithoutVariablesSaysSo()
-        Dim lApp As BExApplication = Start()
-        SetDataProvider(lApp, "DP_1", "SALES_OVERVIEW")
-        lApp.Synchronize = True
+        Dim lApp As BExApplication = Open("SALES_OVERVIEW", Nothing)
 
         Dim lParameter As New BExParameter
         lParameter.Add("CMD", "SHOW_VARIABLE_SCREEN")
@@ -95,11 +97,7 @@ Public Class VariableTests
 
     <Fact>
     Public Sub ValuesSetWithoutTheScreenRestrictTheResult()
-        Dim lApp As BExApplication = Start()
-        SetDataProvider(lApp, "DP_1", "SALES_BY_YEAR")
-
-        lApp.SetVariables(VariableTable("VAR_YEAR", "2025"))
-        lApp.Synchronize = True
+        Dim lApp As BExApplication = Open("SALES_BY_YEAR", "2025")
         Assert.Equal(FactSum("0REVENUE", "0CALYEAR=2025"), Revenue(lApp))
 
         Dim lYear As BExVariable = Variable(lApp, "VAR_YEAR")
@@ -112,38 +110,26 @@ Public Class VariableTests
 
     <Fact>
     Public Sub PersonalizedValueFillsTheVariableInLaterSessionsUntilDeleted()
-        Dim lApp As BExApplication = Start()
-        SetDataProvider(lApp, "DP_1", "SALES_BY_YEAR")
-        lApp.SetVariables(VariableTable("VAR_YEAR", "2024"))
-        lApp.Synchronize = True
+        Dim lApp As BExApplication = Open("SALES_BY_YEAR", "2024")
         Try
             lApp.VariableContainer.PersonalizeVariable(New ArrayList From {"VAR_YEAR"})
             Assert.Equal(BExVariable.VariablePersonalization.Variable, Variable(lApp, "VAR_YEAR").Personalized)
 
-            lApp = Start()
-            SetDataProvider(lApp, "DP_1", "SALES_BY_YEAR")
-            lApp.Synchronize = True
+            lApp = Open("SALES_BY_YEAR", Nothing)
             Assert.Equal(FactSum("0REVENUE", "0CALYEAR=2024"), Revenue(lApp))
         Finally
             lApp.VariableContainer.DeletePersonalizeVariable("VAR_YEAR")
         End Try
         Assert.Equal(BExVariable.VariablePersonalization.NotPersonalized, Variable(lApp, "VAR_YEAR").Personalized)
 
-        lApp = Start()
-        lApp.DisplayObject = New ConsoleDisplay
-        Answer()
-        SetDataProvider(lApp, "DP_1", "SALES_BY_YEAR")
-        lApp.Synchronize = True
+        lApp = Open("SALES_BY_YEAR", Nothing)
         Assert.True(lApp.VariableContainer.Neccessary)
         Assert.False(lApp.VariableContainer.Submitted)
     End Sub
 
     <Fact>
     Public Sub VariantsAreSavedListedChangedAppliedAndDeleted()
-        Dim lApp As BExApplication = Start()
-        SetDataProvider(lApp, "DP_1", "SALES_BY_YEAR")
-        lApp.SetVariables(VariableTable("VAR_YEAR", "2024"))
-        lApp.Synchronize = True
+        Dim lApp As BExApplication = Open("SALES_BY_YEAR", "2024")
         Dim lName As String = lApp.VariableContainer.SaveVariant("Year 2024")
         Try
             Dim lVariables As BExVariables = lApp.VariableContainer
@@ -154,7 +140,7 @@ Public Class VariableTests
             Dim lDetails As BExVariables.VariableDetails = DirectCast(lVariables.GetVariant(lName).Item(0), BExVariables.VariableDetails)
             Assert.Equal("VAR_YEAR/DP_1", lDetails.VariableName & "/" & lDetails.DataProviderName)
 
-            lApp.SetVariables(VariableTable("VAR_YEAR", "2025"))
+            lApp.SetVariables(YearTable("2025"))
             lApp.Refresh(False)
             lApp.FrontendUpdate()
             Assert.Equal("2024", lApp.VariableContainer.SetVariantValues(lName).Cast(Of BExVariable)().Single().VariableValues.Item(0).GetValue().LowInt)
@@ -164,13 +150,9 @@ Public Class VariableTests
             lApp.FrontendUpdate()
             Assert.Equal(FactSum("0REVENUE", "0CALYEAR=2024"), Revenue(lApp))
 
-            lApp.SetVariables(VariableTable("VAR_YEAR", "2025"))
-            lApp.Refresh(False)
             lApp.VariableContainer.setDefaultVariant(lName)
             Assert.Equal(lName, lApp.VariableContainer.getDefaultVariant())
-            lApp = Start()
-            SetDataProvider(lApp, "DP_1", "SALES_BY_YEAR")
-            lApp.Synchronize = True
+            lApp = Open("SALES_BY_YEAR", Nothing)
             Assert.Equal(FactSum("0REVENUE", "0CALYEAR=2024"), Revenue(lApp))
         Finally
             lApp.VariableContainer.DeleteVariant(lName)
@@ -182,10 +164,7 @@ Public Class VariableTests
 
     <Fact>
     Public Sub ValueHelpParametersCarryHierarchiesAndTheOtherVariablesValues()
-        Dim lApp As BExApplication = Start()
-        SetDataProvider(lApp, "DP_1", "SALES_BY_COUNTRY")
-        lApp.SetVariables(VariableTable("VAR_YEAR", "2024"))
-        lApp.Synchronize = True
+        Dim lApp As BExApplication = Open("SALES_BY_COUNTRY", "2024")
         Dim lYear As BExVariable = Variable(lApp, "VAR_YEAR")
         lYear.VariableValues.AddValue(New BExValues.VariableValue With {.VarID = lYear.Name, .VarHandle = lYear.Handle, .LowInt = "2025", .VarLowExt = "2025"})
 
