@@ -131,17 +131,18 @@ Namespace BackendStandIn
 
         ''' <summary>
         ''' The sent values are the complete set: a variable not sent has no value, except a
-        ''' personalized one, which the front end leaves out and which keeps its value.
+        ''' personalized one, which the front end leaves out and which keeps its value. Values of
+        ''' names that are no variable of the workbook's queries (a jump's id) stay.
         ''' </summary>
         Private Function MergeValues(ByVal iWorkbook As WorkbookState, ByVal iSent As Dictionary(Of String, List(Of Selection))) As Dictionary(Of String, List(Of Selection))
-            Dim lResult As New Dictionary(Of String, List(Of Selection))
+            Dim lResult As New Dictionary(Of String, List(Of Selection))(iWorkbook.VariableValues)
             For Each lVariable As KeyValuePair(Of QueryVariable, QueryDefinition) In WorkbookVariables(iWorkbook)
                 Dim lName As String = lVariable.Key.Name
                 Dim lValues As List(Of Selection) = Nothing
                 If iSent.TryGetValue(lName, lValues) Then
                     lResult(lName) = lValues
-                ElseIf VariablePersonalization(lName) <> "" AndAlso iWorkbook.VariableValues.TryGetValue(lName, lValues) Then
-                    lResult(lName) = lValues
+                ElseIf VariablePersonalization(lName) = "" Then
+                    lResult.Remove(lName)
                 End If
             Next
             Return lResult
