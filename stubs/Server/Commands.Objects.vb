@@ -134,32 +134,8 @@ Namespace BackendStandIn
                     ' REMOVE_FILTER when none were left.
                     KnownDataProvider(Workbook(lRequest("WORKBOOK_NAME")), iCall)
                     iCall.Handled = True
-                Case "PROCESS_VARIABLES"
-                    If lRequest("SUBCMD") = "VAR_GET_F4_PARAMETERS" Then
-                        iCall.Output = F4Parameters(Workbook(lRequest("WORKBOOK_NAME")), lRequest("VAR_ID"))
-                        iCall.Handled = True
-                    End If
             End Select
         End Sub
-
-        ''' <summary>
-        ''' F4_PARAMETERS for the variable of VAR_ID (its name padded to 30, then its handle): the
-        ''' characteristic of the variable, read from master data, on the InfoProvider of its
-        ''' query, without restrictions or hierarchies. Empty for a variable the workbook's
-        ''' queries do not have.
-        ''' </summary>
-        Private Function F4Parameters(ByVal iWorkbook As WorkbookState, ByVal iVarId As String) As String
-            Dim lName As String = If(iVarId.Length > 30, iVarId.Substring(0, 30), iVarId).Trim()
-            Dim lHandle As String = If(iVarId.Length > 30, iVarId.Substring(30).Trim(), "")
-            For Each lVariable As KeyValuePair(Of QueryVariable, QueryDefinition) In WorkbookVariables(iWorkbook)
-                If lVariable.Key.Name <> lName Then Continue For
-                Return E("F4_PARAMETERS", E("VAR_ID", E("VNAM", lName), E("HANDLE", lHandle)), E("IOBJNM", lVariable.Key.Characteristic), _
-                         E("F4_TYPE", ""), E("F4_MODE", "M"), E("PRSNT1", ""), E("INFOPROV", lVariable.Value.InfoProvider), _
-                         E("KEY_DATE", DateTime.Today.ToString("yyyyMMdd", CultureInfo.InvariantCulture)), _
-                         E("VAR_TX_HIERARCHY"), E("VAR_TX_SELDR")).ToString(SaveOptions.DisableFormatting)
-            Next
-            Return ""
-        End Function
 
     End Class
 
