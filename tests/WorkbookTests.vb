@@ -105,9 +105,11 @@ Public Class WorkbookTests
         Start()
         Dim lApp As New HostWorkbook()
         Dim lDp As BExDataProvider = SetDataProvider(lApp, "DP_1", "SALES_OVERVIEW")
-        Command(lApp, "CMD", "SET_DATA_PROVIDER", "DATA_PROVIDER", "DP_2", "QUERY", "SALES_BY_YEAR", "INFOCUBE", "SALES", "VAR_NAME", "VAR_YEAR", "VAR_VALUE", "2024")
+        SetDataProvider(lApp, "DP_2", "SALES_PLAN")
         lApp.Synchronize = True
+        lDp.Request.Dimensions("0CALYEAR").Filters.SetFilterValue("2024")
         lDp.SetProvideResultOffline(True)
+        lApp.FrontendUpdate()
         Command(lApp, "CMD", "SET_ITEM", "ITEM_NAME", "GRID_1", "RENDER_CLASS", GetType(GridItem).FullName, "DATA_PROVIDER", "DP_1")
         lApp.Description = "Sales"
         lApp.UseCompression = iCompressed
@@ -126,19 +128,19 @@ Public Class WorkbookTests
         Assert.Equal("Sales Overview", lKeptDp.Request.Properties.QueryDescription)
         Assert.Equal(BExDimension.BExAxis.Rows, lKeptDp.Request.Dimensions("0COUNTRY").Axis)
         Assert.Equal("Revenue", lKeptDp.Request.Dimensions("KEYFIGURES").Members("REVENUE").Text)
+        Assert.Equal("2024", lKeptDp.Request.Dimensions("0CALYEAR").Filters.Cast(Of BExFilter)().Single().Low)
         Assert.Equal(1, lKeptDp.Request.Exceptions.Count)
-        Assert.Equal(1, lKept.DataProviders("DP_2").Request.Conditions.Count)
+        Assert.Equal(FactSum("0REVENUE", "0CALYEAR=2024"), lKeptDp.GetCellDataFromXY("REVENUE", "SUMME"))
         Assert.Equal(GridLines(lDp), GridLines(lKeptDp))
         Assert.Empty(GridLines(lKept.DataProviders("DP_2")))
         Assert.IsType(Of GridItem)(lKept.Items("GRID_1"))
         Assert.Same(lKeptDp, lKept.Items("GRID_1").DataProvider)
 
-        ' On a new session the kept variable values come back with the workbook's refresh.
+        ' On a new session the workbook's refresh sets it up again on the server.
         CommunicationFactory.LogOn("ANALYST", "secret")
         lKept.Synchronize = True
-        Dim lVariable As variables.BExVariable = lKept.VariableContainer.Cast(Of variables.BExVariable)().Single()
-        Assert.Equal("VAR_YEAR", lVariable.Name)
-        Assert.Equal("2024", lVariable.VariableValues.Cast(Of variables.BExValue)().Single().GetValue().LowInt)
+        Assert.True(lKeptDp.Online)
+        Assert.Equal(GridLines(lDp), GridLines(lKeptDp))
         Assert.Equal(lLines2, GridLines(lKept.DataProviders("DP_2")))
     End Sub
 

@@ -104,7 +104,8 @@ Namespace BackendStandIn
                             E("NUM_SCALE", If(lSettings.Scaling < 0, "", lSettings.Scaling.ToString(CultureInfo.InvariantCulture))), _
                             E("NUM_PREC", If(lSettings.Decimals < 0, "", lSettings.Decimals.ToString(CultureInfo.InvariantCulture))), _
                             E("EMPHASIS", Flag(lSettings.Emphasis)), E("PLEVEL", lSettings.ResultCalculation), E("CUMUL", Flag(lSettings.Cumulated)), _
-                            E("LAGGR", lSettings.ValueCalculation), E("NSUBR", lSettings.ListCalculationScope), E("KID", lKid.ToString(CultureInfo.InvariantCulture))))
+                            E("LAGGR", lSettings.ValueCalculation), E("NSUBR", lSettings.ListCalculationScope), E("KID", lKid.ToString(CultureInfo.InvariantCulture)), _
+                            E("FLAT_S_TYP", If(lNav.ValueSortMember = lMember.Name, "W", "")), E("FLAT_S_DIR", If(lNav.ValueSortMember = lMember.Name, lNav.ValueSortDirection, ""))))
                 lKids.Add(E("RSR_XLS_S_KID", E("ELTUID1", lMember.Name), E("ELTUID2", cNoMember), E("KID", lKid.ToString(CultureInfo.InvariantCulture)), _
                             E("INPUTABLE", Flag(iDp.Query.InputReady AndAlso lMember.KeyFigure <> ""))))
             Next
@@ -119,7 +120,7 @@ Namespace BackendStandIn
                                  E("RECEIVER", lNumber.ToString(CultureInfo.InvariantCulture)), E("TYPE", "Q"), _
                                  E("TECHNM", ServerModel.Attr(lReceiver, "query")), E("TEXT", ServerModel.Attr(lReceiver, "text"))))
             Next
-            Return E("REQUEST", lDims, lMems, lCons, lFacs, lAtrs, lCels, E("DRILL"), WriteProperties(iDp), WriteRequestVariables(iWorkbook, iDp), _
+            Return E("REQUEST", lDims, lMems, lCons, lFacs, lAtrs, lCels, E("DRILL"), WriteProperties(iDp), E("VAR"), _
                      E("HANDLE", iDp.Handle.ToString("0000", CultureInfo.InvariantCulture)), WriteState(iDp), lReceivers, lKids)
         End Function
 
@@ -176,7 +177,7 @@ Namespace BackendStandIn
                      E("S_TYP", lSortType), E("S_OBJ", iDimension.SortObject), E("S_DIR", iDimension.SortDirection), _
                      E("HS_TYP", lSortType), E("HS_OBJ", iDimension.SortObject), E("HS_DIR", iDimension.SortDirection), _
                      E("CONTAINS_KYF", Flag(iDimension.IsStructure)), _
-                     E("ACTIVE_SELECTION", ActiveSelection(iDimension)), E("ACTIVE_CONDITION", ""), E("HRY_NODE_POSIT", ""), _
+                     E("ACTIVE_SELECTION", ActiveSelection(iDimension)), E("ACTIVE_CONDITION", ActiveCondition(iDp, iDimension)), E("HRY_NODE_POSIT", ""), _
                      E("ELTUID", iDimension.Name), E("FLAG2", ""), lLevels, _
                      E("MAXTLEVEL", lMaxLevel.ToString(CultureInfo.InvariantCulture)), E("MINTLEVEL", If(lMaxLevel > 0, "1", "0")), _
                      lHierarchies, lNodeTypes, E("HIESID", "0"), E("SVER", ""), E("TXTSHFL", "X"), E("TXTMDFL", "X"), E("TXTLGFL", "X"), _
@@ -223,8 +224,9 @@ Namespace BackendStandIn
 
         ''' <summary>
         ''' A condition (CON type 1) or exception (CON type 2) with its FAC rows: one 1VALUE row
-        ''' per term, a 1STRUC row naming the structure member of each term and, for an
-        ''' exception, one row per characteristic restriction.
+        ''' per term, a 1STRUC row naming the structure member of each term of a condition (one
+        ''' for the whole exception, which reads more than two as none) and, for an exception,
+        ''' one row per characteristic restriction.
         ''' </summary>
         Private Sub WriteDefinition(ByVal iDp As DataProviderState, ByVal iDefinition As Definition, ByVal iCons As XElement, ByVal iFacs As XElement)
             Dim lCharacteristics As List(Of String) = iDefinition.Characteristics
@@ -243,7 +245,7 @@ Namespace BackendStandIn
                             E("SIGN", "I"), E("OPT", lDefinitionTerm.Opt), E("LOW", lDefinitionTerm.Low), E("HIGH", lDefinitionTerm.High), _
                             E("LOWEXT", lDefinitionTerm.Low), E("HIGHEXT", lDefinitionTerm.High), E("LOWTXTLG", ""), E("HIGHTXTLG", ""), _
                             E("ALERTLEVEL", If(iDefinition.Kind = "2", lDefinitionTerm.AlertLevel, ""))))
-                If lDefinitionTerm.Member <> "" Then
+                If lDefinitionTerm.Member <> "" AndAlso (iDefinition.Kind = "1" OrElse lTerm = 1) Then
                     iFacs.Add(E("RRX_FAC", E("ELTUID", iDefinition.Id), E("IOBJNM", "1STRUC"), E("TERM", lTermKey), E("FACTOR", "1"), _
                                 E("ATTRINM", iDp.Query.StructureName), E("LOW", lDefinitionTerm.Member), E("ALERTLEVEL", "00")))
                 End If
@@ -251,7 +253,8 @@ Namespace BackendStandIn
             For Each lRestriction As KeyValuePair(Of String, String) In iDefinition.Restrictions
                 lTerm += 1
                 iFacs.Add(E("RRX_FAC", E("ELTUID", iDefinition.Id), E("IOBJNM", lRestriction.Key), E("TERM", lTerm.ToString("000", CultureInfo.InvariantCulture)), _
-                            E("FACTOR", "1"), E("OPT", lRestriction.Value), E("LOWEXT", ""), E("ALERTLEVEL", "00")))
+                            E("FACTOR", "1"), E("OPT", lRestriction.Value), E("LOWEXT", If(iDefinition.RestrictionValues.ContainsKey(lRestriction.Key), iDefinition.RestrictionValues(lRestriction.Key), "")), _
+                            E("ALERTLEVEL", "00")))
             Next
         End Sub
 
@@ -282,7 +285,7 @@ Namespace BackendStandIn
             lValues("0000000042") = "0"
             lValues("0000000043") = "0"
             lValues("0000000256") = "0"
-            lValues("0000005000") = If(iDp.Query.InputReady, "", "X")
+            lValues("0000005000") = If(iDp.InputMode, "", "X")
             For Each lEntry As KeyValuePair(Of String, String) In iDp.Navigation.Properties
                 lValues(lEntry.Key) = lEntry.Value
             Next
@@ -296,12 +299,13 @@ Namespace BackendStandIn
         Private Function WriteState(ByVal iDp As DataProviderState) As XElement
             Dim lNav As NavigationState = iDp.Navigation
             Dim lCount As Func(Of String, Boolean, Integer) = Function(iAxis, iStructure) lNav.AxisDimensions(iAxis).FindAll(Function(d) d.IsStructure = iStructure).Count
-            Return E("STATE", E("TEMP_QUERY", "0"), E("INPUTMODE", If(iDp.InputMode, "1", "0")), E("FLAT_LIST", ""), E("CURKZ", ""), _
+            Return E("STATE", E("TEMP_QUERY", "0"), E("INPUTMODE", If(iDp.InputMode, "1", "0")), E("FLAT_LIST", PropertyFlag(iDp, "0000000010")), E("CURKZ", ""), _
                      E("SRDATE", iDp.LastRefreshed.ToString("yyyyMMdd", CultureInfo.InvariantCulture)), E("PERIV", ""), E("SUPPRESS_MESSAGE_LIST", ""), _
-                     E("SUMPOSIT_ROWS", "1"), E("SUMPOSIT_COLUMNS", "1"), E("UHRY_ACTIVE_ROWS", ""), E("UHRY_ACTIVE_COLUMNS", ""), _
+                     E("SUMPOSIT_ROWS", "1"), E("SUMPOSIT_COLUMNS", "1"), E("UHRY_ACTIVE_ROWS", PropertyFlag(iDp, "0000000040")), E("UHRY_ACTIVE_COLUMNS", PropertyFlag(iDp, "0000000041")), _
                      E("N_CHARS_ON_ROWS", lCount("Y", False)), E("N_CHARS_ON_COLS", lCount("X", False)), _
                      E("N_STRUC_ON_ROWS", lCount("Y", True)), E("N_STRUC_ON_COLS", lCount("X", True)), _
-                     E("SHOW_DOCUMENTS_META", ""), E("SHOW_DOCUMENTS_MAST", ""), E("SHOW_DOCUMENTS_DATA", ""), _
+                     E("SHOW_DOCUMENTS_META", PropertyFlag(iDp, "0000000021")), E("SHOW_DOCUMENTS_MAST", PropertyFlag(iDp, "0000000022")), _
+                     E("SHOW_DOCUMENTS_DATA", PropertyFlag(iDp, "0000000023")), _
                      E("STRUC1_IOBJNM", iDp.Query.StructureName), E("STRUC2_IOBJNM", ""), _
                      E("NEW_ROWS", Flag(iDp.InputMode)), E("INVALID", ""), E("ISNOTDIRTY", ""), E("HAS_DYN_RRI", Flag(iDp.Query.Receivers.Count > 0)))
         End Function
@@ -320,7 +324,7 @@ Namespace BackendStandIn
                 lDefinitions.Add(E("RSR_S_VARIABLE_DEFINITION", lVarId, E("HANDLE", "0001"), E("VARTYP", "1"), E("VPARSEL", "P"), _
                                    E("ENTRYTP", If(lVar.Mandatory, "1", "0")), E("VNAM", lVar.Name), E("VTXT", lVar.Text), E("HELP_AVAIL", "X"), _
                                    E("IOBJNM", lCha.Name), E("IOBJTXT", lCha.Text), E("QTITLE", lVariable.Value.Text), _
-                                   E("OUTPUTLEN", "30"), E("DATATP", "CHAR"), E("PERSONALIZED", ""), E("DYNCHANGE", ""), E("PRSNT1", "E")))
+                                   E("OUTPUTLEN", "30"), E("DATATP", "CHAR"), E("PERSONALIZED", VariablePersonalization(lVar.Name)), E("DYNCHANGE", ""), E("PRSNT1", "E")))
                 Dim lRanges As New XElement("VALUES")
                 Dim lSelections As List(Of Selection) = Nothing
                 If iWorkbook.VariableValues.TryGetValue(lVar.Name, lSelections) Then
