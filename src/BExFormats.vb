@@ -48,7 +48,8 @@ Public Class BExFormats
     End Sub
 
     ''' <summary>
-    ''' iColumns and iRows are the grid size before the change, iRefRow the grid's reference row.
+    ''' iColumns and iRows are the grid size before the change, iRefRow the grid's reference row
+    ''' (counted from 1, as the grid's RefRow and RefColumn are).
     ''' </summary>
     Friend Sub AppendRows(ByVal iNumber As Integer, ByVal iColumns As Integer, ByVal iRows As Integer, ByVal iRefRow As Integer)
         InsertRows(iRows, iNumber, iColumns, iRows, iRefRow)
@@ -61,7 +62,7 @@ Public Class BExFormats
     Friend Sub InsertRows(ByVal iPos As Integer, ByVal iNumber As Integer, ByVal iColumns As Integer, ByVal iRows As Integer, ByVal iRefRow As Integer)
         Dim lCopies As New ArrayList
         For Each lFormat As BExFormat In pFormats
-            If lFormat.Y1 <= iRefRow + 1 AndAlso iRefRow + 1 <= lFormat.Y2 Then
+            If lFormat.Y1 <= iRefRow AndAlso iRefRow <= lFormat.Y2 Then
                 lCopies.Add(New BExFormat(lFormat.X1, iPos + 1, lFormat.X2, iPos + iNumber, lFormat.Content, lFormat.VBFormat))
             End If
             If lFormat.Y1 > iPos Then
@@ -84,7 +85,7 @@ Public Class BExFormats
     Friend Sub InsertColumns(ByVal iPos As Integer, ByVal iNumber As Integer, ByVal iColumns As Integer, ByVal iRows As Integer, ByVal iRefColumn As Integer)
         Dim lCopies As New ArrayList
         For Each lFormat As BExFormat In pFormats
-            If lFormat.X1 <= iRefColumn + 1 AndAlso iRefColumn + 1 <= lFormat.X2 Then
+            If lFormat.X1 <= iRefColumn AndAlso iRefColumn <= lFormat.X2 Then
                 lCopies.Add(New BExFormat(iPos + 1, lFormat.Y1, iPos + iNumber, lFormat.Y2, lFormat.Content, lFormat.VBFormat))
             End If
             If lFormat.X1 > iPos Then

@@ -53,7 +53,8 @@ Partial Public Class BExGrid
 
     ''' <summary>
     ''' Inserts iNumber rows before the 0-based row iPos. The new rows copy the grid line of the
-    ''' reference row and take input, as appended rows do; the rows below move down.
+    ''' reference row (counted from 1) and take input, as appended rows do; the rows below move
+    ''' down, the reference row with them.
     ''' </summary>
     Friend Sub InsertRows(ByVal iPos As Integer, ByVal iNumber As Integer)
 
@@ -65,7 +66,7 @@ Partial Public Class BExGrid
             For intColumn As Integer = 0 To pColumns - 1
                 If intRow >= iPos AndAlso intRow < iPos + iNumber Then
                     newData(intRow, intColumn) = Nothing
-                    newGridS(intRow, intColumn) = pGrids(pRefRow, intColumn)
+                    newGridS(intRow, intColumn) = pGrids(pRefRow - 1, intColumn)
                     newGridS(intRow, intColumn).X = intColumn
                     newGridS(intRow, intColumn).Y = intRow
                     newGridS(intRow, intColumn).INPUT = True
@@ -80,6 +81,7 @@ Partial Public Class BExGrid
         pData = newData
         pGrids = newGridS
         pRows = pRows + iNumber
+        If iPos < pRefRow Then pRefRow = pRefRow + iNumber
 
     End Sub
 
@@ -95,7 +97,8 @@ Partial Public Class BExGrid
 
     ''' <summary>
     ''' Inserts iNumber columns before the 0-based column iPos, copied from the reference column
-    ''' like AppendRows copies the reference row; the columns to the right move over.
+    ''' (counted from 1) like AppendRows copies the reference row; the columns to the right move
+    ''' over, the reference column with them.
     ''' </summary>
     Friend Sub InsertColumns(ByVal iPos As Integer, ByVal iNumber As Integer)
 
@@ -107,7 +110,7 @@ Partial Public Class BExGrid
             For intColumn As Integer = 0 To pColumns + iNumber - 1
                 If intColumn >= iPos AndAlso intColumn < iPos + iNumber Then
                     newData(intRow, intColumn) = Nothing
-                    newGridS(intRow, intColumn) = pGrids(intRow, pRefColumn)
+                    newGridS(intRow, intColumn) = pGrids(intRow, pRefColumn - 1)
                     newGridS(intRow, intColumn).X = intColumn
                     newGridS(intRow, intColumn).Y = intRow
                     newGridS(intRow, intColumn).INPUT = True
@@ -122,6 +125,7 @@ Partial Public Class BExGrid
         pData = newData
         pGrids = newGridS
         pColumns = pColumns + iNumber
+        If iPos < pRefColumn Then pRefColumn = pRefColumn + iNumber
 
     End Sub
 

@@ -1242,10 +1242,10 @@ Partial Public Class BExGrid
             For intColumn = 0 To pColumns - 1
 
                 newGridsTable(pRows + intRow, intColumn) = Nothing
-                ' Each appended row copies the grid line at row index pRefRow. X and Y are
-                ' then set to the new position, and INPUT is forced to True, so every appended
-                ' cell takes input.
-                newGridS(pRows + intRow, intColumn) = Me.pGrids(pRefRow, intColumn)
+                ' Each appended row copies the grid line of the reference row (pRefRow counts
+                ' from 1). X and Y are then set to the new position, and INPUT is forced to
+                ' True, so every appended cell takes input.
+                newGridS(pRows + intRow, intColumn) = Me.pGrids(pRefRow - 1, intColumn)
                 newGridS(pRows + intRow, intColumn).X = intColumn
                 newGridS(pRows + intRow, intColumn).Y = pRows + intRow
                 newGridS(pRows + intRow, intColumn).INPUT = True

@@ -69,9 +69,9 @@ Namespace BackendStandIn
         ''' <summary>
         ''' The fact rows the data provider reads: those of its InfoProvider with the session's
         ''' unsaved planning values, restricted by the query's fixed filters, the variable values
-        ''' and the filters of the data provider.
+        ''' and the filters of the data provider; none on the characteristic iUnrestricted.
         ''' </summary>
-        Friend Function SelectFacts(ByVal iWorkbook As WorkbookState, ByVal iDp As DataProviderState) As List(Of FactRow)
+        Friend Function SelectFacts(ByVal iWorkbook As WorkbookState, ByVal iDp As DataProviderState, Optional ByVal iUnrestricted As String = "") As List(Of FactRow)
             Dim lResult As New List(Of FactRow)
             Dim lRestrictions As New Dictionary(Of String, List(Of List(Of Selection)))
             Dim lAdd As Action(Of String, List(Of Selection)) = Sub(iCha, iSelections)
@@ -95,6 +95,7 @@ Namespace BackendStandIn
             For Each lFact As FactRow In Facts(iDp.Query.InfoProvider)
                 Dim lPasses As Boolean = True
                 For Each lEntry As KeyValuePair(Of String, List(Of List(Of Selection))) In lRestrictions
+                    If lEntry.Key = iUnrestricted Then Continue For
                     For Each lSelections As List(Of Selection) In lEntry.Value
                         If Not Selection.Passes(lSelections, lFact.Key(lEntry.Key)) Then lPasses = False
                     Next
@@ -414,6 +415,7 @@ Namespace BackendStandIn
                 Next
             Next
             ApplyExceptions(iDp, lResult)
+            If iDp.InputMode Then AddNewLine(iDp, lResult, lHeaderColumns.Count, lColumns, lRows.Count)
             AddFormats(iDp, lResult, lRows, lColumns, lFirstX, lFirstY)
             AddSymbols(lResult)
             AddTextElements(iWorkbook, iDp, lResult)

@@ -282,7 +282,7 @@ Namespace BackendStandIn
             lValues("0000000042") = "0"
             lValues("0000000043") = "0"
             lValues("0000000256") = "0"
-            lValues("0000005000") = If(iDp.Query.InputReady, "", "X")
+            lValues("0000005000") = If(iDp.InputMode, "", "X")
             For Each lEntry As KeyValuePair(Of String, String) In iDp.Navigation.Properties
                 lValues(lEntry.Key) = lEntry.Value
             Next
