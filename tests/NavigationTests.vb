@@ -136,8 +136,10 @@ Public Class NavigationTests
         Assert.True(lProduct().Cumulation)
         Assert.True(lProduct().DetailsOnSelection)
         ' Each country shows all 4 products without a subtotal, each adding up those before it;
-        ' France booked no kids' helmet in 2025, which comes last.
+        ' France booked no kids' helmet in 2025, which comes last. The empty line for new lines
+        ' of the input-ready query follows.
         Dim lLines As List(Of String) = GridLines(lDp)
+        lLines.RemoveAt(lLines.Count - 1)
         Assert.Equal(1 + 3 * 4 + 1, lLines.Count)
         Assert.Equal(Line("France | Bicycle", "0CALYEAR=2025", "0COUNTRY=FR", "0PRODUCT=BIKE"), lLines(5))
         Assert.Equal(Line("France | Helmet", "0CALYEAR=2025", "0COUNTRY=FR"), lLines(8))
@@ -233,7 +235,7 @@ Public Class NavigationTests
         lApp.Synchronize = True
         Dim lProperties As Func(Of BExProperties) = Function() lDp.Request.Properties
 
-        lProperties().SetAllowInput(False)
+        lProperties().SetAllowInput(True)
         lProperties().SetDisplayLinksForDocumentsOnData(True)
         lProperties().SetDisplayScalingFactor(True)
         lProperties().SetListFormat(BExProperties.BExListFormat.Flat)

@@ -3,7 +3,7 @@
 ' RESET), the settings of a dimension (SORT, hierarchies, presentations, result suppression and
 ' access, cumulation, detail on selection, attributes), filters (SET_FILTER,
 ' SET_FILTER_USER_INPUT, REMOVE_FILTER), the member list (APPLICATION=GET_MEMBERS), and the query
-' properties (CURRENCY_CONVERSION, SET_INPUT_MODE, SET_NOMULTTXT, SET_RESULT_POSITION,
+' properties (CURRENCY_CONVERSION, SET_NOMULTTXT, SET_RESULT_POSITION,
 ' SET_PROPERTIES and the property requests that come without a command). Each command changes the
 ' data provider's navigation state; the next template and result show it.
 Imports System.Collections.Generic
@@ -46,7 +46,7 @@ Namespace BackendStandIn
                 Case "EXPAND", "COLLAPSE", "DRILL_TO_LEVEL", "SET_DRILL_STATE", "SET_NAV_STATE", "SWITCH_AXES", "EXCHANGE", "SORT", _
                      "BACK", "FORWARD", "RESET", "SET_HIERARCHY", "SET_HIERARCHY_STATE", "SET_PRESENTATION", "SET_SUPPRESSION", _
                      "SET_RESULT_ACCESS", "SET_CUMULATION", "SET_DETAIL_ON_SELECTION", "SET_ATTRIBUTE", "SET_FILTER", _
-                     "SET_FILTER_USER_INPUT", "REMOVE_FILTER", "CURRENCY_CONVERSION", "SET_INPUT_MODE", "SET_NOMULTTXT", _
+                     "SET_FILTER_USER_INPUT", "REMOVE_FILTER", "CURRENCY_CONVERSION", "SET_NOMULTTXT", _
                      "SET_RESULT_POSITION", "SET_PROPERTIES"
                 Case ""
                     ' Property requests without a command are known by their keys.
@@ -62,8 +62,6 @@ Namespace BackendStandIn
                     StepBack(lDp)
                 Case "FORWARD"
                     StepForward(lDp)
-                Case "SET_INPUT_MODE"
-                    lDp.InputMode = lRequest("ACTIVE") = "X" AndAlso lDp.Query.InputReady
                 Case Else
                     ' A command that fails leaves the navigation as it was.
                     Dim lBefore As NavigationState = lDp.Navigation.Clone()
