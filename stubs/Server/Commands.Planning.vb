@@ -179,13 +179,9 @@ Namespace BackendStandIn
                     If iWorkbook.VariableValues.TryGetValue(lVariable.Name, lValues) AndAlso SingleValue(lValues) <> "" Then lKeys(lVariable.Characteristic) = SingleValue(lValues)
                 Next
                 For Each lTuple As AxisTuple In lChange.Key
+                    lCellFacts = lTuple.Facts(lCellFacts)
                     For Each lEntry As AxisEntry In lTuple.Entries
-                        If lEntry.Keys IsNot Nothing AndAlso Not lEntry.Dimension.IsStructure Then
-                            Dim lEntryKeys As HashSet(Of String) = lEntry.Keys
-                            Dim lCha As String = lEntry.Dimension.Name
-                            lCellFacts = lCellFacts.FindAll(Function(f) lEntryKeys.Contains(f.Key(lCha)))
-                            If lEntryKeys.Count = 1 Then lKeys(lCha) = lEntry.Key
-                        End If
+                        If lEntry.Keys IsNot Nothing AndAlso Not lEntry.Dimension.IsStructure AndAlso lEntry.Keys.Count = 1 Then lKeys(lEntry.Dimension.Name) = lEntry.Key
                     Next
                 Next
                 Dim lDelta As Decimal = Math.Round(lChange.Value, MemberDecimals(lMember)) - Evaluate(iDp, lMember, lCellFacts)

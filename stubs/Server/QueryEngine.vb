@@ -46,6 +46,21 @@ Namespace BackendStandIn
             Next
             Return False
         End Function
+
+        ''' <summary>
+        ''' The fact rows this position stands for: those with the keys of its characteristics.
+        ''' </summary>
+        Public Function Facts(ByVal iFacts As List(Of FactRow)) As List(Of FactRow)
+            Dim lFacts As List(Of FactRow) = iFacts
+            For Each lEntry As AxisEntry In Entries
+                If lEntry.Keys IsNot Nothing AndAlso Not lEntry.Dimension.IsStructure Then
+                    Dim lKeys As HashSet(Of String) = lEntry.Keys
+                    Dim lName As String = lEntry.Dimension.Name
+                    lFacts = lFacts.FindAll(Function(f) lKeys.Contains(f.Key(lName)))
+                End If
+            Next
+            Return lFacts
+        End Function
     End Class
 
     ''' <summary>
@@ -490,16 +505,7 @@ Namespace BackendStandIn
         End Function
 
         Private Function DataCell(ByVal iDp As DataProviderState, ByVal iRow As AxisTuple, ByVal iColumn As AxisTuple, ByVal iFacts As List(Of FactRow), ByVal iX As Integer, ByVal iY As Integer, ByVal iResultRow As Integer, ByVal iResultColumn As Integer) As GridCell
-            Dim lFacts As List(Of FactRow) = iFacts
-            For Each lTuple As AxisTuple In New AxisTuple() {iRow, iColumn}
-                For Each lEntry As AxisEntry In lTuple.Entries
-                    If lEntry.Keys IsNot Nothing AndAlso Not lEntry.Dimension.IsStructure Then
-                        Dim lKeys As HashSet(Of String) = lEntry.Keys
-                        Dim lName As String = lEntry.Dimension.Name
-                        lFacts = lFacts.FindAll(Function(f) lKeys.Contains(f.Key(lName)))
-                    End If
-                Next
-            Next
+            Dim lFacts As List(Of FactRow) = iColumn.Facts(iRow.Facts(iFacts))
             Dim lMember As StructureMember = If(iRow.Member(), iColumn.Member())
             Dim lCell As New GridCell With {.X = iX, .Y = iY, .CellType = "D", .Row = iResultRow, .Column = iResultColumn, .Content = "", .Eltuid2 = cNoMember}
             If lMember IsNot Nothing Then
@@ -602,15 +608,7 @@ Namespace BackendStandIn
                         For Each lTerm As DefinitionTerm In lCondition.Terms
                             Dim lMember As StructureMember = iDp.Navigation.Member(lTerm.Member)
                             If lMember Is Nothing Then Continue For
-                            Dim lFacts As List(Of FactRow) = iFacts
-                            For Each lEntry As AxisEntry In lRow.Entries
-                                If lEntry.Keys IsNot Nothing AndAlso Not lEntry.Dimension.IsStructure Then
-                                    Dim lKeys As HashSet(Of String) = lEntry.Keys
-                                    Dim lName As String = lEntry.Dimension.Name
-                                    lFacts = lFacts.FindAll(Function(f) lKeys.Contains(f.Key(lName)))
-                                End If
-                            Next
-                            If Not Meets(Evaluate(iDp, lMember, lFacts), lTerm.Opt, lTerm.Low, lTerm.High) Then lKeep = False
+                            If Not Meets(Evaluate(iDp, lMember, lRow.Facts(iFacts)), lTerm.Opt, lTerm.Low, lTerm.High) Then lKeep = False
                         Next
                     Next
                 End If
