@@ -43,6 +43,9 @@ Public Class NavigationTests
                                               FactSum("0QUANTITY", "0COUNTRY=DE") + FactSum("0QUANTITY", "0COUNTRY=FR"))
         Assert.Equal(New String() {"Country | Revenue | Quantity", Line("World"), lEurope, Line("Germany", "0COUNTRY=DE"), Line("France", "0COUNTRY=FR"), _
                                    Line("America", "0COUNTRY=US"), Line("Overall Result")}, GridLines(lDp))
+        ' The result's symbols mark the open and closed nodes.
+        Assert.Equal({"ExpandedNode WORLD", "ExpandedNode EUROPE", "CollapsedNode AMERICA"}, _
+                     lDp.Result.Symbols.Cast(Of BExSymbol)().Where(Function(y) y.Type < BExSymbol.SymbolType.UniversalHierarchyNode).Select(Function(y) y.Type.ToString() & " " & y.SubText))
 
         lDims("0COUNTRY").Hierarchies("GEO", "").SetHierarchy(False)
         lApp.FrontendUpdate()
