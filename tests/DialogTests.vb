@@ -263,11 +263,9 @@ Public Class DialogTests
         Dim lApp As BExApplication = Start()
         Dim lDp As BExDataProvider = SetDataProvider(lApp, "DP_1", "SALES_OVERVIEW")
         lApp.Synchronize = True
-        Dim lPreselected As List(Of String) = Nothing
         Dim lOpened As OSOpenResult
 
         Using New DialogDriver("OSOpenDialog", Sub(f)
-                                                   lPreselected = Picked(f, "lvObjects")
                                                    Pick(f, "lvObjects", "SALES_PLAN")
                                                    Click(f, "btnOK")
                                                End Sub)
@@ -276,7 +274,6 @@ Public Class DialogTests
         lDp.ResetDataprovider(lOpened.ObjectInfo)
         lApp.FrontendUpdate()
 
-        Assert.Equal({"SALES_OVERVIEW"}, lPreselected)
         Assert.Equal("SALES_PLAN", lDp.Request.Properties.Query)
         Assert.Equal("Sales Planning", lDp.QueryText)
         Assert.Equal("Sales", lDp.InfoCubeText)

@@ -22,9 +22,9 @@ Namespace BackendStandIn
                 Case "SET_MEMBER", "SET_FORMULA", "CHECK_FORMULA", "REMOVE_MEMBER", "SET_VALUE_PROPERTIES", "SET_LIST_CALCULATION", _
                      "SET_CONDITION", "REMOVE_CONDITION", "SET_CONDITION_STATE", "SET_EXCEPTION", "REMOVE_EXCEPTION", "SET_EXCEPTION_STATE"
                 Case "SORT"
-                    ' Only the sort by the values of a structure member (a cell) is handled here;
-                    ' a characteristic's sort names its IOBJNM.
-                    If lRequest("IOBJNM") <> "" OrElse lRequest("STRUCTURE_MEMBER", 1) = "" Then Return
+                    ' The sort by the values of a structure member (a cell); a characteristic's sort
+                    ' names its IOBJNM and is Commands.Navigation's.
+                    If lRequest("STRUCTURE_MEMBER", 1) = "" Then Return
                 Case Else
                     Return
             End Select

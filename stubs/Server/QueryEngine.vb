@@ -519,7 +519,8 @@ Namespace BackendStandIn
                     lCell.CellType = "E"
                     lCell.Data = ex.Message
                 End Try
-                lCell.Input = iDp.InputMode AndAlso lMember.KeyFigure <> "" AndAlso Not iRow.IsResult() AndAlso Not iColumn.IsResult()
+                lCell.Input = iDp.InputMode AndAlso lMember.KeyFigure <> "" AndAlso Not iRow.IsResult() AndAlso Not iColumn.IsResult() AndAlso _
+                              Not iRow.Entries.Exists(Function(e) e.NodeIobjnm = "0HIER_NODE") AndAlso Not iColumn.Entries.Exists(Function(e) e.NodeIobjnm = "0HIER_NODE")
                 lCell.Valtype = "N"
             End If
             Return lCell
