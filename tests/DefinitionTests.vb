@@ -12,10 +12,10 @@ Public Class DefinitionTests
     End Function
 
     ''' <summary>
-    ''' The captions of the grid's rows, the header row first.
+    ''' The captions of the grid's rows (their first iColumns cells), the header row first.
     ''' </summary>
-    Private Shared Function RowCaptions(ByVal iDataProvider As BExDataProvider) As String()
-        Return GridLines(iDataProvider).Select(Function(l) l.Split("|"c)(0).Trim()).ToArray()
+    Private Shared Function RowCaptions(ByVal iDataProvider As BExDataProvider, Optional ByVal iColumns As Integer = 1) As String()
+        Return GridLines(iDataProvider).Select(Function(l) String.Join(" | ", l.Split("|"c).Take(iColumns).Select(Function(c) c.Trim()))).ToArray()
     End Function
 
     ''' <summary>
@@ -98,11 +98,13 @@ Public Class DefinitionTests
         Dim lQuantity As BExCell = lDp.Request.Cells("QUANTITY")
         Assert.Equal(New Object() {False, -1, 2, False, True, BExCell.BExPerCentLevel.RankedList, BExCell.BExLocalAggregation.Maximum, BExCell.BExDirectionForCalculation.Rows}, _
                      New Object() {lQuantity.Emphasis, lQuantity.ScalingFactor, lQuantity.Precision, lQuantity.ApplyToResults, lQuantity.Cumulate, lQuantity.PerCentLevel, lQuantity.LocalAggregation, lQuantity.DirectionForCalculation})
+        ' Quantity down the rows: each country's rank by quantity (54, 44, 21), cumulated; the
+        ' result the largest quantity.
         Assert.Equal(New String() {"Country | Revenue | Quantity", _
-                                   String.Format("United States | {0} | {1}", Math.Round(FactSum("0REVENUE", "0COUNTRY=US") / 1000, 1), FactSum("0QUANTITY", "0COUNTRY=US")), _
-                                   String.Format("Germany | {0} | {1}", Math.Round(FactSum("0REVENUE", "0COUNTRY=DE") / 1000, 1), FactSum("0QUANTITY", "0COUNTRY=DE")), _
-                                   String.Format("France | {0} | {1}", Math.Round(FactSum("0REVENUE", "0COUNTRY=FR") / 1000, 1), FactSum("0QUANTITY", "0COUNTRY=FR")), _
-                                   String.Format("Overall Result | {0} | {1}", Math.Round(FactSum("0REVENUE") / 1000, 1), FactSum("0QUANTITY"))}, GridLines(lDp))
+                                   String.Format("United States | {0} | 1", Math.Round(FactSum("0REVENUE", "0COUNTRY=US") / 1000, 1)), _
+                                   String.Format("Germany | {0} | 3", Math.Round(FactSum("0REVENUE", "0COUNTRY=DE") / 1000, 1)), _
+                                   String.Format("France | {0} | 6", Math.Round(FactSum("0REVENUE", "0COUNTRY=FR") / 1000, 1)), _
+                                   String.Format("Overall Result | {0} | {1}", Math.Round(FactSum("0REVENUE") / 1000, 1), FactSum("0QUANTITY", "0COUNTRY=US"))}, GridLines(lDp))
     End Sub
 
     <Fact>
@@ -134,10 +136,26 @@ Public Class DefinitionTests
         Assert.Equal(lCondition.ElementUId, lDp.Request.Dimensions("0COUNTRY").ActiveCondition)
         Assert.Equal(New String() {"Country", "United States", "Overall Result"}, RowCaptions(lDp))
 
+        ' With the products on the rows too, the country keeps all its rows; then the best product
+        ' of each country. The library shows the empty cell beside the overall result as "'".
+        lDp.Request.Dimensions("0PRODUCT").Expand(BExDimension.BExAxis.Rows)
+        lApp.FrontendUpdate()
+        Assert.Equal(New String() {"Country | Product", "United States | Bicycle", "United States | Gloves", "United States | Helmet", "United States | Result", _
+                                   "Overall Result | '"}, RowCaptions(lDp, 2))
+        lCondition = lDp.Request.Conditions(lCondition.ElementUId)
+        lCondition.Factors.Cast(Of BExFactor)().Single().Operator = BExFactor.BExFactorOperator.TopN
+        lCondition.Factors.Cast(Of BExFactor)().Single().Low = "1"
+        lCondition.Characteristics.DeleteAll()
+        lCondition.Characteristics.NewCharacteristic("0PRODUCT")
+        lCondition.UpdateToServer()
+        lApp.FrontendUpdate()
+        Assert.Equal(New String() {"Country | Product", "Germany | Bicycle", "Germany | Result", "France | Bicycle", "France | Result", "United States | Bicycle", _
+                                   "United States | Result", "Overall Result | '"}, RowCaptions(lDp, 2))
+
         lCondition.SetActive(False)
         lApp.FrontendUpdate()
         Assert.Equal(BExCondition.BExConditionState.Inactive, lDp.Request.Conditions(lCondition.ElementUId).Active)
-        Assert.Equal(5, RowCaptions(lDp).Length)
+        Assert.Equal(15, RowCaptions(lDp).Length)
 
         lDp.Request.Conditions.Remove(lDp.Request.Conditions(lCondition.ElementUId))
         lApp.FrontendUpdate()

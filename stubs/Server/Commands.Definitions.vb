@@ -268,28 +268,24 @@ Namespace BackendStandIn
         End Sub
 
         ''' <summary>
-        ''' The id of the active condition that filters the rows of a characteristic on the rows,
+        ''' The id of the active condition that filters a characteristic on the rows or columns,
         ''' "" for none.
         ''' </summary>
         Friend Shared Function ActiveCondition(ByVal iDp As DataProviderState, ByVal iDimension As DimensionState) As String
-            If iDimension.IsStructure OrElse iDimension.Axis <> "Y" Then Return ""
             For Each lDefinition As Definition In iDp.Navigation.Definitions
-                If lDefinition.Kind = "1" AndAlso lDefinition.Active AndAlso ConditionCovers(iDp, lDefinition, iDimension.Name) Then Return lDefinition.Id
+                If lDefinition.Kind = "1" AndAlso lDefinition.Active AndAlso ConditionCovers(lDefinition, iDimension) Then Return lDefinition.Id
             Next
             Return ""
         End Function
 
         ''' <summary>
-        ''' A condition applies to the rows when it is set for all characteristics, along the rows,
-        ''' or for the characteristic (Nothing: any characteristic on the rows).
+        ''' A condition applies to a characteristic on the rows or columns when it is set for all
+        ''' characteristics, along its axis (1ROW, 1COLUMN) or for the characteristic.
         ''' </summary>
-        Friend Shared Function ConditionCovers(ByVal iDp As DataProviderState, ByVal iCondition As Definition, ByVal iCharacteristic As String) As Boolean
-            If iCondition.Characteristics.Count = 0 OrElse iCondition.Characteristics.Contains("") OrElse iCondition.Characteristics.Contains("1ROW") Then Return True
-            If iCharacteristic IsNot Nothing Then Return iCondition.Characteristics.Contains(iCharacteristic)
-            For Each lDimension As DimensionState In iDp.Navigation.AxisDimensions("Y")
-                If iCondition.Characteristics.Contains(lDimension.Name) Then Return True
-            Next
-            Return False
+        Friend Shared Function ConditionCovers(ByVal iCondition As Definition, ByVal iDimension As DimensionState) As Boolean
+            If iDimension.IsStructure OrElse iDimension.Axis = "" Then Return False
+            Return iCondition.Characteristics.Count = 0 OrElse iCondition.Characteristics.Contains("") OrElse _
+                   iCondition.Characteristics.Contains(If(iDimension.Axis = "Y", "1ROW", "1COLUMN")) OrElse iCondition.Characteristics.Contains(iDimension.Name)
         End Function
 
         ''' <summary>

@@ -141,7 +141,8 @@ Namespace BackendStandIn
             Dim lFacts As List(Of FactRow) = SelectFacts(iWorkbook, iDp)
             Dim lRows As List(Of AxisTuple) = BuildTuples(iDp, iDp.Navigation.AxisDimensions("Y"), lFacts)
             Dim lColumns As List(Of AxisTuple) = BuildTuples(iDp, iDp.Navigation.AxisDimensions("X"), lFacts)
-            lRows = ApplyConditions(iDp, lRows, lColumns, lFacts)
+            lRows = ApplyConditions(iDp, iDp.Navigation.AxisDimensions("Y"), lRows, lFacts)
+            lColumns = ApplyConditions(iDp, iDp.Navigation.AxisDimensions("X"), lColumns, lFacts)
 
             ' All cells are found before any value is written, so the layout is the one the
             ' front end saw.

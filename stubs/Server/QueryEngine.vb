@@ -400,7 +400,8 @@ Namespace BackendStandIn
             Dim lColumnAxis As List(Of DimensionState) = lNav.AxisDimensions("X")
             Dim lRows As List(Of AxisTuple) = BuildTuples(iDp, lRowAxis, lFacts)
             Dim lColumns As List(Of AxisTuple) = BuildTuples(iDp, lColumnAxis, lFacts)
-            lRows = ApplyConditions(iDp, lRows, lColumns, lFacts)
+            lRows = ApplyConditions(iDp, lRowAxis, lRows, lFacts)
+            lColumns = ApplyConditions(iDp, lColumnAxis, lColumns, lFacts)
 
             ' Header columns: one per characteristic on the rows (two for key and text), one per
             ' structure. Header rows: one per dimension on the columns, at least one.
@@ -452,7 +453,9 @@ Namespace BackendStandIn
                 Next
             Next
             ApplyCumulation(lResult, lRows, lColumns)
-            ApplyExceptions(iDp, lResult, lRows, lColumns)
+            ApplyExceptions(iDp, lResult, lRows, lColumns, False)
+            ApplyListCalculation(iDp, lResult, lRows, lColumns)
+            ApplyExceptions(iDp, lResult, lRows, lColumns, True)
             If iDp.InputMode Then AddNewLine(iDp, lResult, lHeaderColumns.Count, lColumns, lRows.Count)
             AddFormats(iDp, lResult, lRows, lColumns, lFirstX, lFirstY)
             AddSymbols(lResult)
@@ -596,34 +599,211 @@ Namespace BackendStandIn
         End Sub
 
         ''' <summary>
-        ''' Active conditions keep only the rows whose values meet them (the results stay).
+        ''' Active conditions keep on an axis only the members of the characteristic they name
+        ''' (for all characteristics, or along the rows or columns: the innermost one) that meet
+        ''' every term on the fact rows of their position up to that characteristic; a member that
+        ''' fails goes with all positions below it. Results whose group keeps no detail go too;
+        ''' the overall result stays.
         ''' </summary>
-        Private Function ApplyConditions(ByVal iDp As DataProviderState, ByVal iRows As List(Of AxisTuple), ByVal iColumns As List(Of AxisTuple), ByVal iFacts As List(Of FactRow)) As List(Of AxisTuple)
-            Dim lConditions As List(Of Definition) = iDp.Navigation.Definitions.FindAll(Function(d) d.Kind = "1" AndAlso d.Active AndAlso ConditionCovers(iDp, d, Nothing))
-            If lConditions.Count = 0 Then Return iRows
-            Dim lResult As New List(Of AxisTuple)
-            For Each lRow As AxisTuple In iRows
-                Dim lKeep As Boolean = True
-                If Not lRow.IsResult() Then
-                    For Each lCondition As Definition In lConditions
+        Private Function ApplyConditions(ByVal iDp As DataProviderState, ByVal iAxis As List(Of DimensionState), ByVal iTuples As List(Of AxisTuple), ByVal iFacts As List(Of FactRow)) As List(Of AxisTuple)
+            Dim lResult As List(Of AxisTuple) = iTuples
+            Dim lInner As Integer = iAxis.FindLastIndex(Function(d) Not d.IsStructure)
+            For Each lCondition As Definition In iDp.Navigation.Definitions.FindAll(Function(d) d.Kind = "1" AndAlso d.Active)
+                For k As Integer = 0 To iAxis.Count - 1
+                    If Not ConditionCovers(lCondition, iAxis(k)) OrElse (k <> lInner AndAlso Not lCondition.Characteristics.Contains(iAxis(k).Name)) Then Continue For
+                    Dim lLevel As Integer = k
+                    ' The members at this level with their fact rows, by their siblings: the
+                    ' members of the same level after the same position.
+                    Dim lFacts As New Dictionary(Of AxisEntry, List(Of FactRow))
+                    Dim lSiblings As New Dictionary(Of Tuple(Of AxisEntry, Integer), List(Of AxisEntry))
+                    For Each lTuple As AxisTuple In lResult
+                        Dim lEntry As AxisEntry = lTuple.Entries(k)
+                        If lEntry.IsResult OrElse lEntry.IsEmpty OrElse lFacts.ContainsKey(lEntry) Then Continue For
+                        lFacts(lEntry) = New AxisTuple With {.Entries = lTuple.Entries.GetRange(0, k + 1)}.Facts(iFacts)
+                        Dim lKey As Tuple(Of AxisEntry, Integer) = Tuple.Create(If(k > 0, lTuple.Entries(k - 1), Nothing), lEntry.Level)
+                        If Not lSiblings.ContainsKey(lKey) Then lSiblings(lKey) = New List(Of AxisEntry)
+                        lSiblings(lKey).Add(lEntry)
+                    Next
+                    Dim lDropped As New HashSet(Of AxisEntry)
+                    For Each lGroup As List(Of AxisEntry) In lSiblings.Values
                         For Each lTerm As DefinitionTerm In lCondition.Terms
                             Dim lMember As StructureMember = iDp.Navigation.Member(lTerm.Member)
                             If lMember Is Nothing Then Continue For
-                            If Not Meets(Evaluate(iDp, lMember, lRow.Facts(iFacts)), lTerm.Opt, lTerm.Low, lTerm.High) Then lKeep = False
+                            Dim lValues As New List(Of KeyValuePair(Of AxisEntry, Decimal))
+                            For Each lEntry As AxisEntry In lGroup
+                                lValues.Add(New KeyValuePair(Of AxisEntry, Decimal)(lEntry, Evaluate(iDp, lMember, lFacts(lEntry))))
+                            Next
+                            Dim lKept As HashSet(Of AxisEntry) = Kept(lValues, lTerm)
+                            lDropped.UnionWith(lGroup.FindAll(Function(e) Not lKept.Contains(e)))
                         Next
                     Next
-                End If
-                If lKeep Then lResult.Add(lRow)
+                    lResult = lResult.FindAll(Function(t) Not lDropped.Contains(t.Entries(lLevel)))
+                Next
             Next
-            Return lResult
+            If lResult Is iTuples Then Return lResult
+            Dim lLeft As List(Of AxisTuple) = lResult
+            Return lResult.FindAll(Function(t)
+                                       Dim j As Integer = t.Entries.FindIndex(Function(e) e.IsResult)
+                                       Return j < 1 OrElse lLeft.Exists(Function(d) Not d.IsResult() AndAlso d.Entries(j - 1) Is t.Entries(j - 1))
+                                   End Function)
         End Function
 
         ''' <summary>
-        ''' Active exceptions give the data cells of their member that they look at (see
-        ''' ExceptionCovers) the alert level of the first term the value meets.
+        ''' The siblings that meet a term of a condition: those whose value meets its operator,
+        ''' or for a ranking those with the highest (TC, TP, TS) or lowest (BC, BP, BS) values,
+        ''' the first N (TC, BC) or as many as it takes for their sum to reach the percentage of
+        ''' the siblings' total (TP, BP) or the sum (TS, BS) the term gives.
         ''' </summary>
-        Private Sub ApplyExceptions(ByVal iDp As DataProviderState, ByVal cResult As ResultSet, ByVal iRows As List(Of AxisTuple), ByVal iColumns As List(Of AxisTuple))
-            For Each lException As Definition In iDp.Navigation.Definitions.FindAll(Function(d) d.Kind = "2" AndAlso d.Active)
+        Private Shared Function Kept(ByVal iValues As List(Of KeyValuePair(Of AxisEntry, Decimal)), ByVal iTerm As DefinitionTerm) As HashSet(Of AxisEntry)
+            Dim lKept As New HashSet(Of AxisEntry)
+            Select Case iTerm.Opt
+                Case "TC", "BC", "TP", "BP", "TS", "BS"
+                    Dim lLimit As Decimal
+                    Decimal.TryParse(iTerm.Low, NumberStyles.Float, CultureInfo.InvariantCulture, lLimit)
+                    If iTerm.Opt(1) = "P"c Then lLimit = iValues.Sum(Function(v) v.Value) * lLimit / 100D
+                    Dim lSum As Decimal = 0D
+                    For Each lValue As KeyValuePair(Of AxisEntry, Decimal) In If(iTerm.Opt(0) = "T"c, iValues.OrderByDescending(Function(v) v.Value), iValues.OrderBy(Function(v) v.Value))
+                        If If(iTerm.Opt(1) = "C"c, lKept.Count >= lLimit, lSum >= lLimit) Then Exit For
+                        lKept.Add(lValue.Key)
+                        lSum += lValue.Value
+                    Next
+                Case Else
+                    For Each lValue As KeyValuePair(Of AxisEntry, Decimal) In iValues
+                        If Meets(lValue.Value, iTerm.Opt, iTerm.Low, iTerm.High) Then lKept.Add(lValue.Key)
+                    Next
+            End Select
+            Return lKept
+        End Function
+
+        ''' <summary>
+        ''' The list calculation of each structure member (SET_LIST_CALCULATION) on its data
+        ''' cells, along the rows (scope 3, 1), the columns (4, 2) or both (X, ""): the results
+        ''' as the function of the detail values of their group the LAGGR code gives
+        ''' (ValueCalculation, see CalculateResult); then, along the rows or, without a
+        ''' characteristic there, the columns, the single values of the details and, with scope
+        ''' "", 1 and 2, of the results too by the PLEVEL code (ResultCalculation): C the share in
+        ''' percent of the siblings' total, G of all details' total, S the rank (1 for the
+        ''' highest, equal values share a rank), O the olympic rank (the next rank after a tie is
+        ''' skipped), other codes leave the values; and, when cumulated, each value plus those of
+        ''' its siblings before it.
+        ''' </summary>
+        Private Sub ApplyListCalculation(ByVal iDp As DataProviderState, ByVal cResult As ResultSet, ByVal iRows As List(Of AxisTuple), ByVal iColumns As List(Of AxisTuple))
+            For Each lSettings As KeyValuePair(Of String, CellSettings) In iDp.Navigation.MemberSettings
+                Dim lCalc As CellSettings = lSettings.Value
+                If lCalc.ValueCalculation = "00" AndAlso lCalc.ResultCalculation = "" AndAlso Not lCalc.Cumulated Then Continue For
+                Dim lWithResults As Boolean = Array.IndexOf(New String() {"", "1", "2"}, lCalc.ListCalculationScope) >= 0
+                Dim lSingleDone As Boolean = False
+                For Each lAlongRows As Boolean In New Boolean() {True, False}
+                    If Array.IndexOf(If(lAlongRows, New String() {"X", "", "3", "1"}, New String() {"X", "", "4", "2"}), lCalc.ListCalculationScope) < 0 Then Continue For
+                    Dim lTuples As List(Of AxisTuple) = If(lAlongRows, iRows, iColumns)
+                    Dim lInner As Integer = If(lTuples.Count = 0, -1, lTuples(0).Entries.FindLastIndex(Function(e) Not e.Dimension.IsStructure))
+                    If lInner < 0 Then Continue For
+                    ' The level of each position (its result's level, or the innermost for a
+                    ' detail) and its siblings: the positions that differ at that level only.
+                    Dim lLevels(lTuples.Count - 1) As Integer
+                    Dim lGroups(lTuples.Count - 1) As String
+                    For t As Integer = 0 To lTuples.Count - 1
+                        Dim lResultAt As Integer = lTuples(t).Entries.FindIndex(Function(e) e.IsResult)
+                        lLevels(t) = If(lResultAt >= 0, lResultAt - 1, lInner)
+                        lGroups(t) = lLevels(t).ToString(CultureInfo.InvariantCulture) & ":" & EntryText(lTuples(t), lTuples(t).Entries.Count, lLevels(t))
+                    Next
+                    For o As Integer = 1 To If(lAlongRows, iColumns.Count, iRows.Count)
+                        Dim lCells(lTuples.Count - 1) As GridCell
+                        For Each lCell As GridCell In cResult.Cells
+                            If lCell.CellType = "D" AndAlso lCell.Data Is Nothing AndAlso lCell.Eltuid1 = lSettings.Key AndAlso If(lAlongRows, lCell.Column, lCell.Row) = o Then
+                                lCells(If(lAlongRows, lCell.Row, lCell.Column) - 1) = lCell
+                            End If
+                        Next
+                        For t As Integer = 0 To lTuples.Count - 1
+                            If lCells(t) Is Nothing OrElse lLevels(t) = lInner Then Continue For
+                            Dim lPrefix As String = EntryText(lTuples(t), lLevels(t) + 1, -1)
+                            Dim lDetails As New List(Of Decimal)
+                            For u As Integer = 0 To lTuples.Count - 1
+                                If lCells(u) IsNot Nothing AndAlso lLevels(u) = lInner AndAlso EntryText(lTuples(u), lLevels(t) + 1, -1) = lPrefix Then lDetails.Add(lCells(u).Value)
+                            Next
+                            CalculateResult(lCalc.ValueCalculation, lDetails, lCells(t))
+                        Next
+                        If lSingleDone Then Continue For
+                        Dim lIn As Func(Of Integer, Boolean) = Function(t) lCells(t) IsNot Nothing AndAlso lCells(t).Data Is Nothing AndAlso (lWithResults OrElse lLevels(t) = lInner)
+                        Dim lBase(lTuples.Count - 1) As Decimal
+                        Dim lTotal As Decimal = 0D
+                        For t As Integer = 0 To lTuples.Count - 1
+                            If lCells(t) IsNot Nothing Then lBase(t) = lCells(t).Value
+                            If lCells(t) IsNot Nothing AndAlso lLevels(t) = lInner Then lTotal += lBase(t)
+                        Next
+                        Dim lSums As New Dictionary(Of String, Decimal)
+                        For t As Integer = 0 To lTuples.Count - 1
+                            If Not lIn(t) Then Continue For
+                            Dim lGroup As String = lGroups(t)
+                            Dim lSiblings As List(Of Decimal) = Enumerable.Range(0, lTuples.Count).Where(Function(u) lIn(u) AndAlso lGroups(u) = lGroup).Select(Function(u) lBase(u)).ToList()
+                            Dim lValue As Decimal = lBase(t)
+                            Select Case lCalc.ResultCalculation
+                                Case "C" : lCells(t).Value = If(lSiblings.Sum() = 0D, 0D, 100D * lValue / lSiblings.Sum())
+                                Case "G" : lCells(t).Value = If(lTotal = 0D, 0D, 100D * lValue / lTotal)
+                                Case "S" : lCells(t).Value = 1 + lSiblings.Where(Function(v) v > lValue).Distinct().Count()
+                                Case "O" : lCells(t).Value = 1 + lSiblings.FindAll(Function(v) v > lValue).Count
+                            End Select
+                            lCells(t).Value = Math.Round(lCells(t).Value, Math.Max(lCells(t).Decimals, 0))
+                            If lCalc.Cumulated Then
+                                Dim lBefore As Decimal = 0D
+                                lSums.TryGetValue(lGroup, lBefore)
+                                lCells(t).Value += lBefore
+                                lSums(lGroup) = lCells(t).Value
+                            End If
+                        Next
+                    Next
+                    lSingleDone = True
+                Next
+            Next
+        End Sub
+
+        ''' <summary>
+        ''' The keys of a position's first iCount entries but the one at iSkip, as one text.
+        ''' </summary>
+        Private Shared Function EntryText(ByVal iTuple As AxisTuple, ByVal iCount As Integer, ByVal iSkip As Integer) As String
+            Dim lText As New System.Text.StringBuilder
+            For i As Integer = 0 To iCount - 1
+                If i <> iSkip Then lText.Append(iTuple.Entries(i).Key).Append(If(iTuple.Entries(i).IsResult, "|R|", "||"))
+            Next
+            Return lText.ToString()
+        End Function
+
+        ''' <summary>
+        ''' A result cell as the function the LAGGR code gives of its detail values: 01 sum, 02
+        ''' maximum, 03 minimum, 04 count, 05 count of those not zero, 06 average, 07 average of
+        ''' those not zero, 08 standard deviation and 09 variance (over all the values), 10 no
+        ''' result, 11 first and 12 last value, 13 sum of the rounded values (the values are
+        ''' rounded already, so as 01); 00 keeps the result.
+        ''' </summary>
+        Private Shared Sub CalculateResult(ByVal iCode As String, ByVal iValues As List(Of Decimal), ByVal cCell As GridCell)
+            If iCode = "10" Then cCell.Data = ""
+            If iValues.Count = 0 Then Return
+            Dim lNonZero As List(Of Decimal) = iValues.FindAll(Function(v) v <> 0D)
+            Dim lMean As Decimal = iValues.Average()
+            Dim lVariance As Decimal = iValues.Sum(Function(v) (v - lMean) * (v - lMean)) / iValues.Count
+            Select Case iCode
+                Case "01", "13" : cCell.Value = iValues.Sum()
+                Case "02" : cCell.Value = iValues.Max()
+                Case "03" : cCell.Value = iValues.Min()
+                Case "04" : cCell.Value = iValues.Count
+                Case "05" : cCell.Value = lNonZero.Count
+                Case "06" : cCell.Value = lMean
+                Case "07" : cCell.Value = If(lNonZero.Count = 0, 0D, lNonZero.Average())
+                Case "08" : cCell.Value = CDec(Math.Sqrt(CDbl(lVariance)))
+                Case "09" : cCell.Value = lVariance
+                Case "11" : cCell.Value = iValues(0)
+                Case "12" : cCell.Value = iValues(iValues.Count - 1)
+            End Select
+            cCell.Value = Math.Round(cCell.Value, Math.Max(cCell.Decimals, 0))
+        End Sub
+
+        ''' <summary>
+        ''' Active exceptions give the data cells of their member that they look at (see
+        ''' ExceptionCovers) the alert level of the first term the value meets; those set for after
+        ''' the list calculation look at its values, the others at the values before it.
+        ''' </summary>
+        Private Sub ApplyExceptions(ByVal iDp As DataProviderState, ByVal cResult As ResultSet, ByVal iRows As List(Of AxisTuple), ByVal iColumns As List(Of AxisTuple), ByVal iAfterListCalculation As Boolean)
+            For Each lException As Definition In iDp.Navigation.Definitions.FindAll(Function(d) d.Kind = "2" AndAlso d.Active AndAlso d.AfterListCalculation = iAfterListCalculation)
                 For Each lCell As GridCell In cResult.Cells
                     If lCell.CellType <> "D" OrElse Not ExceptionCovers(lException, iRows(lCell.Row - 1), iColumns(lCell.Column - 1)) Then Continue For
                     For Each lTerm As DefinitionTerm In lException.Terms
@@ -649,7 +829,7 @@ Namespace BackendStandIn
                 Case "GE" : Return iValue >= lLow
                 Case "BT" : Return iValue >= lLow AndAlso iValue <= lHigh
                 Case "NB" : Return iValue < lLow OrElse iValue > lHigh
-                Case Else : Return True
+                Case Else : Return False
             End Select
         End Function
 
