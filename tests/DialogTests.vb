@@ -48,6 +48,36 @@ Public Class DialogTests
         End Using
         Assert.Equal(0, lDp.Request.Dimensions("0COUNTRY").Filters.Count)
         Assert.Equal(FactSum("0REVENUE"), lApp.BExGetCellData("REVENUE", "SUMME", "DP_1"))
+
+        ' With the hierarchy on, its nodes are listed: OK keeps a node filter, and a picked node
+        ' filters by the values below it. OK keeps a range the list cannot show.
+        lDp.Request.Dimensions("0COUNTRY").SetHierarchyState(True)
+        lDp.Request.Dimensions("0COUNTRY").Filters.SetFilterValue("EUROPE", "0HIER_NODE")
+        lApp.FrontendUpdate()
+        Using New DialogDriver("SelUIDialog", Sub(f)
+                                                  lListed = Listed(f, "lvValues")
+                                                  lPreselected = Picked(f, "lvValues")
+                                                  Click(f, "btnOK")
+                                              End Sub)
+            lDp.Request.Dimensions("0COUNTRY").Filters.InvokeSelector()
+        End Using
+        Assert.Equal({"WORLD", "EUROPE", "DE", "FR", "AMERICA", "US"}, lListed)
+        Assert.Equal({"EUROPE"}, lPreselected)
+        Assert.Equal("EUROPE", lDp.Request.Dimensions("0COUNTRY").Filters.Cast(Of BExFilter)().Single().Low)
+        Using New DialogDriver("SelUIDialog", Sub(f)
+                                                  Pick(f, "lvValues", "AMERICA")
+                                                  Click(f, "btnOK")
+                                              End Sub)
+            lDp.Request.Dimensions("0COUNTRY").Filters.InvokeSelector()
+        End Using
+        Assert.Equal(FactSum("0REVENUE", "0COUNTRY=US"), lApp.BExGetCellData("REVENUE", "SUMME", "DP_1"))
+        lDp.Request.Dimensions("0COUNTRY").Filters.SetFilterValuesExt(New String() {"DE-FR"}, False)
+        lApp.FrontendUpdate()
+        Using New DialogDriver("SelUIDialog", Sub(f) Click(f, "btnOK"))
+            lDp.Request.Dimensions("0COUNTRY").Filters.InvokeSelector()
+        End Using
+        Assert.Equal("BT", lDp.Request.Dimensions("0COUNTRY").Filters.Cast(Of BExFilter)().Single().OperatorString)
+        Assert.Equal(FactSum("0REVENUE", "0COUNTRY=DE") + FactSum("0REVENUE", "0COUNTRY=FR"), lApp.BExGetCellData("REVENUE", "SUMME", "DP_1"))
     End Sub
 
     <Fact>

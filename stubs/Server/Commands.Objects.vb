@@ -1,8 +1,8 @@
 ' The stand-in back-end server's objects for the open and save dialogs of the front end: the
 ' workbooks, queries, query views, planning functions and planning sequences it holds, the
-' workbooks saved through the save dialog, and the master data the value help lists. Its commands:
-' INVOKE_SELECTOR, with which the front end reports a value help it ran (the picks follow as
-' SET_FILTER or REMOVE_FILTER, Commands.Navigation.vb).
+' workbooks saved through the save dialog, and the master data and hierarchies the value help
+' lists. Its commands: INVOKE_SELECTOR, with which the front end reports a value help it ran (the
+' picks follow as SET_FILTER or REMOVE_FILTER, Commands.Navigation.vb).
 Imports System.Collections.Generic
 Imports System.Globalization
 Imports System.Xml.Linq
@@ -121,6 +121,30 @@ Namespace BackendStandIn
                 For Each lKey As String In lCha.Keys
                     lResult.Add(New KeyValuePair(Of String, String)(lKey, lCha.TextOf(lKey)))
                 Next
+            End If
+            Return lResult
+        End Function
+
+        ''' <summary>
+        ''' The nodes of a hierarchy of a characteristic, each followed by those below it (the
+        ''' values are its leaves); empty for a name the server does not know.
+        ''' </summary>
+        Public Function HierarchyNodes(ByVal iName As String, ByVal iHierarchy As String) As List(Of HierarchyNode)
+            CheckOpen()
+            Dim lResult As New List(Of HierarchyNode)
+            Dim lCha As Characteristic = Nothing
+            If iName IsNot Nothing AndAlso Model.Characteristics.TryGetValue(iName, lCha) Then
+                Dim lOpen As New Stack(Of HierarchyNode)
+                For Each lHierarchy As Hierarchy In lCha.Hierarchies
+                    If lHierarchy.Name = iHierarchy Then lOpen.Push(lHierarchy.Root)
+                Next
+                While lOpen.Count > 0
+                    Dim lNode As HierarchyNode = lOpen.Pop()
+                    lResult.Add(lNode)
+                    For i As Integer = lNode.Children.Count - 1 To 0 Step -1
+                        lOpen.Push(lNode.Children(i))
+                    Next
+                End While
             End If
             Return lResult
         End Function

@@ -1,7 +1,8 @@
 ' Stand-in for the outside value-help selector dialog: a plain Windows Forms dialog that lists
 ' the values of a characteristic (from the stand-in server's master data, or from the value source
 ' the library sets on the context), lets the user pick one or several of them, and returns the
-' picked ones in Selections. Single values only; no hierarchies, ranges or searches.
+' picked ones in Selections. Single values and, when the context asks for a hierarchy, its nodes;
+' no searches. Preselected rows the list cannot show (ranges, excluded values) are kept as they are.
 Imports System.Collections.Generic
 Imports System.Drawing
 Imports System.Windows.Forms
@@ -23,19 +24,33 @@ Namespace com.sap.bi.et.selector.BExSelectorDialog
         ''' <summary>
         ''' Shows the values of the context's characteristic: those of the context's ValueSource
         ''' when there is one, else the master data of the server, followed by the values
-        ''' SelGetMetaData.lDtTable holds for it in a column of its name. The single values of
-        ''' Selections (else of the context's selections) come picked. With OK the picked values,
-        ''' in list order, replace Selections, the context's too, and True is returned; Cancel
-        ''' returns False and leaves them. One value or several can be picked, as the
-        ''' ValueMultiplicity of the characteristic says.
+        ''' SelGetMetaData.lDtTable holds for it in a column of its name. With the hierarchy
+        ''' active the hierarchy's nodes come first, each followed by those below it. The single
+        ''' values and nodes of Selections (else of the context's selections) come picked; their
+        ''' other rows (ranges, excluded values, values of another hierarchy or not listed) are
+        ''' kept. With OK the picked values, in list order, and the kept rows replace Selections,
+        ''' the context's too, and True is returned; Cancel returns False and leaves them. One
+        ''' value or several can be picked, as the ValueMultiplicity of the characteristic says.
         ''' </summary>
         Public Function ShowSelector() As Boolean
             Dim lObject As ISelInfoObject = SelectorContext.SelectionObject
             Dim lPreselected As ISelFullSelectedValues = If(Selections, SelectorContext.Selections)
-            Using lForm As New SelectorForm(lObject.Name, LoadValues(lObject), lObject.ValueMultiplicity = SELTMultiplicity.Multiple)
+            Dim lHierarchy As String = ""
+            If lObject.IsHierarchyActive AndAlso TypeOf lObject Is SelInfoObject Then lHierarchy = If(CType(lObject, SelInfoObject).HierarchyName, "")
+            Dim lValues As List(Of SelectorValue) = LoadValues(lObject, lHierarchy)
+            Dim lKept As New List(Of ISelFullSelectedValue)
+            Using lForm As New SelectorForm(lObject.Name, lValues, lObject.ValueMultiplicity = SELTMultiplicity.Multiple)
                 If lPreselected IsNot Nothing Then
                     For Each lValue As ISelFullSelectedValue In lPreselected
-                        If lValue.ValueSign <> "E" AndAlso (lValue.ValueOperator = "EQ" OrElse lValue.ValueOperator = "") Then lForm.Preselect(lValue.ValueLowInt)
+                        Dim lKey As String = lValue.ValueLowInt
+                        Dim lListed As SelectorValue = lValues.Find(Function(v) v.Key = lKey)
+                        If lListed IsNot Nothing AndAlso lValue.ValueSign <> "E" AndAlso (lValue.ValueOperator = "EQ" OrElse lValue.ValueOperator = "") AndAlso _
+                           (String.IsNullOrEmpty(lValue.HierName) OrElse lValue.HierName = lHierarchy) AndAlso _
+                           (String.IsNullOrEmpty(lValue.NodeIObjName) OrElse lValue.NodeIObjName = lListed.Node) Then
+                            lForm.Preselect(lKey)
+                        Else
+                            lKept.Add(lValue)
+                        End If
                     Next
                 End If
                 If lForm.ShowDialog() <> DialogResult.OK Then
@@ -56,7 +71,14 @@ Namespace com.sap.bi.et.selector.BExSelectorDialog
                     lSelected.ValueHighText = ""
                     lSelected.ValueOperator = "EQ"
                     lSelected.ValueSign = "I"
+                    If lValue.Node IsNot Nothing Then
+                        lSelected.NodeIObjName = lValue.Node
+                        lSelected.HierName = lHierarchy
+                    End If
                     lResult.Add(lSelected)
+                Next
+                For Each lValue As ISelFullSelectedValue In lKept
+                    lResult.Add(lValue)
                 Next
                 Selections = lResult
                 SelectorContext.Selections = lResult
@@ -64,7 +86,7 @@ Namespace com.sap.bi.et.selector.BExSelectorDialog
             End Using
         End Function
 
-        Private Function LoadValues(ByVal iObject As ISelInfoObject) As List(Of SelectorValue)
+        Private Function LoadValues(ByVal iObject As ISelInfoObject, ByVal iHierarchy As String) As List(Of SelectorValue)
             Dim lValues As New List(Of SelectorValue)
             Dim lSource As ISelGetMetaData = SelectorContext.ValueSource
             If lSource IsNot Nothing Then
@@ -80,9 +102,20 @@ Namespace com.sap.bi.et.selector.BExSelectorDialog
                 Return lValues
             End If
             Dim lKeys As New List(Of String)
+            If iHierarchy <> "" Then
+                For Each lNode As BackendStandIn.HierarchyNode In com.sap.bi.et.Communication.CommunicationFactory.Server().HierarchyNodes(iObject.Name, iHierarchy)
+                    Dim lValue As SelectorValue = NewValue(lNode.Name, lNode.Text)
+                    lValue.Display = New String(" "c, 4 * lNode.Level) & lValue.Display
+                    If Not lNode.IsLeaf Then lValue.Node = "0HIER_NODE"
+                    lValues.Add(lValue)
+                    lKeys.Add(lNode.Name)
+                Next
+            End If
             For Each lPair As KeyValuePair(Of String, String) In com.sap.bi.et.Communication.CommunicationFactory.Server().CharacteristicValues(iObject.Name)
-                lValues.Add(NewValue(lPair.Key, lPair.Value))
-                lKeys.Add(lPair.Key)
+                If Not lKeys.Contains(lPair.Key) Then
+                    lValues.Add(NewValue(lPair.Key, lPair.Value))
+                    lKeys.Add(lPair.Key)
+                End If
             Next
             Dim lTable As System.Data.DataTable = SelGetMetaData.lDtTable
             If lTable IsNot Nothing AndAlso lTable.Columns.Contains(iObject.Name) Then
@@ -114,13 +147,15 @@ Namespace com.sap.bi.et.selector.BExSelectorDialog
     End Class
 
     ''' <summary>
-    ''' A value the dialog lists: internal and external key, text, and the line shown.
+    ''' A value the dialog lists: internal and external key, text, the line shown, and for a
+    ''' hierarchy node the InfoObject of nodes (0HIER_NODE).
     ''' </summary>
     Friend Class SelectorValue
         Public Key As String
         Public External As String
         Public Text As String
         Public Display As String
+        Public Node As String
     End Class
 
     ''' <summary>
