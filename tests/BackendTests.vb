@@ -1,7 +1,3 @@
-Imports com.sap.bi.et.analyzer.api
-Imports com.sap.bi.et.Communication
-Imports Xunit
-
 ''' <summary>
 ''' Sessions and data providers on the stand-in back-end server.
 ''' </summary>

@@ -1,6 +1,3 @@
-Imports com.sap.bi.et.analyzer.api
-Imports Xunit
-
 ''' <summary>
 ''' Structure members and local formulas, cell settings, conditions and exceptions of a data
 ''' provider, as a host sets them and reads them back.

@@ -1,10 +1,3 @@
-Imports System.Data
-Imports System.Windows.Forms
-Imports com.sap.bi.et.analyzer.api
-Imports com.sap.bi.et.BExOpenSaveServices
-Imports com.sap.bi.et.common.BExObjects
-Imports Xunit
-
 ''' <summary>
 ''' Value help and the open and save dialogs, driven as a user does: pick, OK, Cancel.
 ''' </summary>

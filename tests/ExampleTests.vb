@@ -1,6 +1,3 @@
-Imports System.IO
-Imports Xunit
-
 ''' <summary>
 ''' The example host program, run in process with its standard input and output redirected.
 ''' </summary>

@@ -1,10 +1,3 @@
-Imports System.Collections
-Imports System.Configuration.Install
-Imports System.IO
-Imports System.Runtime.InteropServices
-Imports com.sap.bi.et.analyzer.api
-Imports Xunit
-
 ''' <summary>
 ''' The library's installer as the installer tools run it, logging to Mono's local event log.
 ''' </summary>

@@ -1,8 +1,3 @@
-Imports System.Drawing
-Imports System.Xml.Linq
-Imports com.sap.bi.et.analyzer.api
-Imports Xunit
-
 ''' <summary>
 ''' Jumps to receivers, links to documents, cell comments, query views and message long texts.
 ''' </summary>

@@ -1,6 +1,3 @@
-Imports com.sap.bi.et.analyzer.api
-Imports Xunit
-
 ''' <summary>
 ''' Navigation, filters, query properties and currency translation through the library, as the
 ''' stand-in server applies them to the next template and result.

@@ -1,7 +1,3 @@
-Imports System.Windows.Forms
-Imports com.sap.bi.et.analyzer.api
-Imports Xunit
-
 ''' <summary>
 ''' Planning on the input-ready query: values entered, checked and transferred, the planning
 ''' area, planning functions and sequences, new lines and the transfer modes.

@@ -1,6 +1,3 @@
-Imports com.sap.bi.et.analyzer.api
-Imports Xunit
-
 ''' <summary>
 ''' The result grid by each route the server's flags select, and reading its cells.
 ''' </summary>

@@ -1,9 +1,3 @@
-Imports System.Globalization
-Imports System.IO
-Imports System.Xml.Linq
-Imports com.sap.bi.et.analyzer.api
-Imports com.sap.bi.et.Communication
-
 ' The tests share the one connection of the process, so they run one after the other.
 <Assembly: Xunit.CollectionBehavior(DisableTestParallelization:=True)>
 

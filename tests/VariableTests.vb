@@ -1,10 +1,3 @@
-Imports System.Data
-Imports System.IO
-Imports com.sap.bi.et.analyzer.api
-Imports com.sap.bi.et.analyzer.api.variables
-Imports Example
-Imports Xunit
-
 ''' <summary>
 ''' Variables: the variable screen (the example's console screen, fed with lines), values set
 ''' without it, personalization, variants and value-help parameters.

@@ -1,11 +1,3 @@
-Imports System.IO
-Imports System.Reflection
-Imports System.Threading
-Imports com.sap.bi.et.analyzer.api
-Imports com.sap.bi.et.Communication
-Imports com.sap.bi.et.Communication.RSR_XLS_RFC
-Imports Xunit
-
 ''' <summary>
 ''' The host's workbook: its item classes live in this assembly, and it keeps the workbook state
 ''' the library writes for local storage.
@@ -288,7 +280,7 @@ Public Class WorkbookTests
         ' The timer counts idle minutes; its tick is shortened here so that one "minute" passes
         ' at once. A timeout of 1 then cuts the connection on the first tick after the last call.
         Dim lTimer As Timers.Timer = CType(GetType(BExApplication).GetField("pTimer", BindingFlags.NonPublic Or BindingFlags.Static).GetValue(Nothing), Timers.Timer)
-        Dim lCut As New ManualResetEvent(False)
+        Dim lCut As New Threading.ManualResetEvent(False)
         Dim lHandler As BExApplication.BackendConnectionCutEventHandler = Sub() lCut.Set()
         Dim lApp As BExApplication = Start("ANA_IDLE_TIMEOUT=1")
         AddHandler BExApplication.BackendConnectionCut, lHandler

@@ -2,7 +2,6 @@
 ' which cannot be had here. It keeps one logon to the stand-in back-end server of this folder
 ' (BackendStandIn.BackendServer) and hands every call on to it. Only the members the library
 ' calls exist, plus LogOn, which the host calls.
-Imports System.Collections.Generic
 
 Namespace com.sap.bi.et.Communication
 

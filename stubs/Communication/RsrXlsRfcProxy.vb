@@ -2,8 +2,6 @@
 ' RZX0 (outside assembly). Each call is handed to the stand-in back-end server of the open
 ' connection; a call while not logged on, or one the server fails, raises BExRfcException as a
 ' real connector does.
-Imports com.sap.bi.et.Communication.RSR_XLS_RFC
-Imports com.sap.bi.et.Communication.RZX0
 
 Namespace com.sap.bi.et.Communication
 

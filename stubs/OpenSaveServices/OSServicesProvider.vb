@@ -2,10 +2,6 @@
 ' open and save dialogs (plain Windows Forms dialogs) over the objects of the stand-in back-end
 ' server of the open connection: workbooks, queries, query views, planning functions and planning
 ' sequences. Saved workbooks are kept on the server; their content stays with the host.
-Imports System.Collections.Generic
-Imports System.Drawing
-Imports System.Windows.Forms
-Imports com.sap.bi.et.common.BExObjects
 
 Namespace com.sap.bi.et.BExOpenSaveServices
 

@@ -1,7 +1,6 @@
 ' Stand-in for the outside open/save services of the front end (the dialogs that list, open
 ' and save the back-end server's objects), which cannot be had here. Only the members the
 ' library calls; the dialogs are plain Windows Forms dialogs over the stand-in server's objects.
-Imports com.sap.bi.et.common.BExObjects
 
 Namespace com.sap.bi.et.BExOpenSaveServices
 

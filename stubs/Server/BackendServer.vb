@@ -4,11 +4,6 @@
 ' workbooks and data providers the front end sets, answers the commands the front end sends in
 ' the XML it reads, and computes result grids from the fact rows. The commands are handled by the
 ' parts of this class in the files beside it.
-Imports System.Collections.Generic
-Imports System.Globalization
-Imports System.IO
-Imports System.Xml.Linq
-Imports com.sap.bi.et.Communication.RSR_XLS_RFC
 
 Namespace BackendStandIn
 

@@ -1,10 +1,6 @@
 ' The stand-in back-end server's commands for sessions and data providers: INIT, GET_TEMPLATE,
 ' SET/RESET/REMOVE_DATA_PROVIDER, the data provider flags, PAGE_FREE, SET_ITEM, and the services
 ' for statistics events, currency translations and message long texts.
-Imports System.Collections.Generic
-Imports System.Globalization
-Imports System.Xml.Linq
-Imports com.sap.bi.et.Communication.RSR_XLS_RFC
 
 Namespace BackendStandIn
 

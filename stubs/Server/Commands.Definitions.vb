@@ -3,8 +3,6 @@
 ' REMOVE_MEMBER), cell settings (SET_VALUE_PROPERTIES, SET_LIST_CALCULATION, SORT on a cell),
 ' conditions (SET_CONDITION, REMOVE_CONDITION, SET_CONDITION_STATE) and exceptions
 ' (SET_EXCEPTION, REMOVE_EXCEPTION, SET_EXCEPTION_STATE).
-Imports System.Collections.Generic
-Imports System.Globalization
 
 Namespace BackendStandIn
 

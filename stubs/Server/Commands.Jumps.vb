@@ -4,9 +4,6 @@
 ' an object or a cell (DOCUMENT_INTEGRATION_URL, DISPLAY_CELL_DOCUMENTS), the documents on the
 ' cells of a result (APPLICATION=GET_CELL_COMMENTS), and saving and listing query views (SAVE,
 ' GET_QUERY_VIEWS).
-Imports System.Collections.Generic
-Imports System.Globalization
-Imports System.Xml.Linq
 
 Namespace BackendStandIn
 

@@ -6,9 +6,6 @@
 ' properties (CURRENCY_CONVERSION, SET_NOMULTTXT, SET_RESULT_POSITION,
 ' SET_PROPERTIES and the property requests that come without a command). Each command changes the
 ' data provider's navigation state; the next template and result show it.
-Imports System.Collections.Generic
-Imports System.Globalization
-Imports System.Xml.Linq
 
 Namespace BackendStandIn
 

@@ -3,10 +3,6 @@
 ' workbooks saved through the save dialog, and the master data and hierarchies the value help
 ' lists. Its commands: INVOKE_SELECTOR, with which the front end reports a value help it ran (the
 ' picks follow as SET_FILTER or REMOVE_FILTER, Commands.Navigation.vb).
-Imports System.Collections.Generic
-Imports System.Globalization
-Imports System.Xml.Linq
-Imports com.sap.bi.et.Communication.RSR_XLS_RFC
 
 Namespace BackendStandIn
 

@@ -3,10 +3,6 @@
 ' workbook's InfoProviders), EXECUTE_PLANNING_FUNCTION and EXECUTE_PLANNING_SEQUENCE (the
 ' planning functions and sequences of the data file), SET_INPUT_MODE, and the template line for
 ' new lines in the result of a data provider in input mode.
-Imports System.Collections.Generic
-Imports System.Globalization
-Imports System.Xml.Linq
-Imports com.sap.bi.et.Communication.RSR_XLS_RFC
 
 Namespace BackendStandIn
 

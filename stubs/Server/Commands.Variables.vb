@@ -2,10 +2,6 @@
 ' submit, provisional values, personalization, value-help parameters) and APPLICATION=VARIANTS.
 ' Values are checked against the master data of the variable's characteristic. Variants and
 ' personalized values are kept in the server store, so they outlive the session.
-Imports System.Collections.Generic
-Imports System.Globalization
-Imports System.Xml.Linq
-Imports com.sap.bi.et.Communication.RSR_XLS_RFC
 
 Namespace BackendStandIn
 

@@ -1,8 +1,6 @@
 ' Computes the result of a data provider on the stand-in back-end server: the fact rows that pass
 ' the query's filters, the data provider's filters and the variable values, aggregated along the
 ' characteristics and structure members on the rows and columns, laid out as the result grid.
-Imports System.Collections.Generic
-Imports System.Globalization
 
 Namespace BackendStandIn
 

@@ -1,9 +1,6 @@
 ' A result the stand-in back-end server computed for a data provider, and its conversion into
 ' the three table forms the front end reads: the classic grid lines, the SID tables (strings
 ' sent once as ids through the buffer) and the mass tables of several data providers.
-Imports System.Collections.Generic
-Imports System.Globalization
-Imports com.sap.bi.et.Communication.RSR_XLS_RFC
 
 Namespace BackendStandIn
 

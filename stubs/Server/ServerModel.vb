@@ -1,9 +1,6 @@
 ' The stand-in back-end server's data, read from its data file (ServerData.xml): master data
 ' of the characteristics, key figures, the InfoProvider with its fact rows, the queries and the
 ' planning objects.
-Imports System.Collections.Generic
-Imports System.Globalization
-Imports System.Xml.Linq
 
 Namespace BackendStandIn
 

@@ -1,7 +1,5 @@
 ' A command the stand-in back-end server received: the rows of name, index and value that the
 ' front end serializes (ArrayOfBExSer_ParameterValue).
-Imports System.Collections.Generic
-Imports System.Xml.Linq
 
 Namespace BackendStandIn
 

@@ -1,6 +1,5 @@
 ' The state the stand-in back-end server keeps per session: the workbooks the front end opened,
 ' their data providers with the navigation state the commands set, and the variable values.
-Imports System.Collections.Generic
 
 Namespace BackendStandIn
 

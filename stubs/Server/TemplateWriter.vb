@@ -1,9 +1,6 @@
 ' Writes the stand-in back-end server's answers in the XML the front end reads: the PAGE of a
 ' GET_TEMPLATE (data providers with their dimensions, members, filters, conditions, exceptions,
 ' cells, properties and state) and the variable CONTAINER.
-Imports System.Collections.Generic
-Imports System.Globalization
-Imports System.Xml.Linq
 
 Namespace BackendStandIn
 

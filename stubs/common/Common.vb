@@ -1,9 +1,6 @@
 ' Stand-in for the outside common assembly of the front end (ids, compression, registry access,
 ' the performance trace, object types and message lists), which cannot be had here. Only the
 ' members the library calls; each does its work for real.
-Imports System.IO
-Imports System.IO.Compression
-Imports System.Text
 
 Namespace com.sap.bi.et.common
 

@@ -3,10 +3,6 @@
 ' the library sets on the context), lets the user pick one or several of them, and returns the
 ' picked ones in Selections. Single values and, when the context asks for a hierarchy, its nodes;
 ' no searches. Preselected rows the list cannot show (ranges, excluded values) are kept as they are.
-Imports System.Collections.Generic
-Imports System.Drawing
-Imports System.Windows.Forms
-Imports com.sap.bi.et.selector.api
 
 Namespace com.sap.bi.et.selector.BExSelectorDialog
 

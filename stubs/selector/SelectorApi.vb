@@ -2,7 +2,6 @@
 ' be had here): the context the library builds for a value help, the selections it reads back,
 ' the interfaces the library implements for structure members, and the value-help parameters of
 ' variables. Only the members the library calls. The dialog itself is in SelUIDialog.vb.
-Imports System.Collections.Generic
 
 Namespace com.sap.bi.et.selector.api
 
