@@ -49,16 +49,18 @@ Public Class BackendTests
     End Sub
 
     <Fact>
-    Public Sub LostConnectionTakesDataProvidersOfflineAndCallsFail()
+    Public Sub FailedCallLosesTheConnectionAndTakesDataProvidersOffline()
         Dim lApp As BExApplication = Start()
         Dim lDp As BExDataProvider = SetDataProvider(lApp, "DP_1", "SALES_OVERVIEW")
         lApp.Synchronize = True
 
-        CommunicationFactory.LogOff()
+        ' The server ends the session; the next call fails as on a real connection.
+        CommunicationFactory.SAPConnection.Server.Close()
 
+        Assert.Throws(Of BExApplication.BExConnectionLostException)(Sub() lApp.Refresh())
+        Assert.False(CommunicationFactory.Connected)
         Assert.False(lDp.Online)
         Assert.False(lApp.Synchronize)
-        Assert.Throws(Of BExApplication.BExConnectionLostException)(Sub() BExApplication.SendProcessDialogStartEvent("SELECTOR"))
     End Sub
 
 End Class

@@ -167,6 +167,8 @@ Public Class DefinitionTests
         Dim lException As BExException = lDp.Request.Exceptions("EXC_REVENUE")
         Assert.False(lException.Active)
         Assert.Equal("REVENUE", lException.DefinitionStructure1)
+        ' The text of the alert level is the server's, from its text pool.
+        Assert.Equal("Good (level 1)", lException.Terms.Cast(Of BExExceptionTerm)().Single().AlertLevelText)
         Assert.Empty(Alerts(lDp))
 
         lException.SetActive(True)

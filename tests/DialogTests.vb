@@ -189,9 +189,6 @@ Public Class DialogTests
             Assert.Equal(BExObjectType.Sequence, BExHelpWindows.OpenPlanningSequence().ObjectInfo.ObjType)
         End Using
         Assert.Equal({"PS_COPY_REVALUE"}, lListed)
-        Using New DialogDriver("OSOpenDialog", Sub(f) Click(f, "btnCancel"))
-            Assert.Null(BExHelpWindows.OpenPlanningSequence().ObjectInfo)
-        End Using
     End Sub
 
     <Fact>

@@ -10,9 +10,11 @@ Public Class ResultGridTests
     Public Sub EachRouteFillsHeadersAndSums(ByVal iSidGrid As String, ByVal iMass As String)
         Dim lApp As BExApplication = Start(iSidGrid, iMass)
         Dim lDp As BExDataProvider = SetDataProvider(lApp, "DP_1", "SALES_OVERVIEW")
+        SetDataProvider(lApp, "DP_2", "SALES_PLAN")
         lApp.Synchronize = True
         Dim lGrid As BExGrid = lDp.Result.Grid
 
+        Assert.Equal(FactSum("0REVENUE", "0CALYEAR=2025"), lApp.BExGetCellData("REVENUE", "SUMME", "DP_2"))
         Assert.Equal(New String() {"Country | Revenue | Quantity", _
                                    String.Format("Germany | {0} | {1}", FactSum("0REVENUE", "0COUNTRY=DE"), FactSum("0QUANTITY", "0COUNTRY=DE")), _
                                    String.Format("France | {0} | {1}", FactSum("0REVENUE", "0COUNTRY=FR"), FactSum("0QUANTITY", "0COUNTRY=FR")), _
@@ -41,7 +43,8 @@ Public Class ResultGridTests
         Assert.Equal("#NU", lGrid.GetData(New String() {"REVENUE", "DE", "Helmet"}))
         Assert.Equal("#NAME", lApp.BExGetCellData("REVENUE", "DE;BIKE", "DP_9"))
         Assert.Equal("Sales Planning", lDp.Result.TextElements.Cast(Of BExTextElement)().First(Function(t) t.ID = "REPTXTLG").Value)
-        Assert.True(lDp.Result.Formats.Count > 0)
+        Dim lFormat As BExFormat = lDp.Result.Formats.Cast(Of BExFormat)().First(Function(f) f.X1 = 3 AndAlso f.Y1 = 2)
+        Assert.Equal("#,##0.00", lFormat.VBFormat)
     End Sub
 
 End Class

@@ -249,6 +249,8 @@ Public Class WorkbookTests
 
         Assert.Equal(New String() {"DP_1"}, lRemoved)
         Assert.Throws(Of BExApplication.DeleteMe)(Function() lApp.DataProviders)
+        ' The freed page is seen on the server: the result call the library made before now
+        ' finds no data provider.
         CommunicationFactory.RSR_XLS_RFC.RSR_NET_RESULTSET_GET(lApp.Name, "DP_1", lMaxX, lMaxY, lEditable, lGrid, Nothing, Nothing, Nothing, Nothing, lMessages, Nothing)
         Assert.Empty(lGrid)
         Assert.Equal("008", lMessages.Single().Msgno)

@@ -124,7 +124,7 @@ Namespace com.sap.bi.et.Communication
         ''' named by the setting BackendDataFile (application settings, else the environment
         ''' variable of that name), or from the data file that ships with it.
         ''' </summary>
-        Public Shared Sub LogOn(ByVal iUser As String, ByVal iPassword As String, Optional ByVal iLanguage As String = "EN")
+        Public Shared Sub LogOn(ByVal iUser As String, ByVal iPassword As String)
             If Connected Then
                 LogOff()
             End If
@@ -134,7 +134,7 @@ Namespace com.sap.bi.et.Communication
             End If
             Dim lServer As BackendStandIn.BackendServer
             Try
-                lServer = BackendStandIn.BackendServer.Open(lFile, iUser, iPassword, iLanguage)
+                lServer = BackendStandIn.BackendServer.Open(lFile, iUser, iPassword)
             Catch ex As BackendStandIn.BackendException
                 Throw New BExRfcException(ex.Message, ex)
             End Try

@@ -77,7 +77,6 @@ Namespace BackendStandIn
 
         Private pStore As ServerStore
         Private pUser As String
-        Private pLanguage As String
         Private pOpen As Boolean
         Private pSids As New SidBuffer
         Private pWorkbooks As New Dictionary(Of String, WorkbookState)
@@ -95,13 +94,13 @@ Namespace BackendStandIn
         ''' Opens a session for the user on the data of the file (the shipped data file when it is
         ''' empty). A user the data file does not list is refused.
         ''' </summary>
-        Public Shared Function Open(ByVal iDataFile As String, ByVal iUser As String, ByVal iPassword As String, ByVal iLanguage As String) As BackendServer
+        Public Shared Function Open(ByVal iDataFile As String, ByVal iUser As String, ByVal iPassword As String) As BackendServer
             Dim lStore As ServerStore = ServerStore.ForFile(iDataFile)
             Dim lUser As String = If(iUser, "").ToUpperInvariant()
             If lStore.Model.Users.Count > 0 AndAlso Not lStore.Model.Users.Contains(lUser) Then
                 Throw New BackendException("User " & iUser & " is not known on the server.")
             End If
-            Return New BackendServer With {.pStore = lStore, .pUser = lUser, .pLanguage = iLanguage, .pOpen = True}
+            Return New BackendServer With {.pStore = lStore, .pUser = lUser, .pOpen = True}
         End Function
 
         Public Sub Close()
@@ -135,7 +134,7 @@ Namespace BackendStandIn
         End Property
 
         ''' <summary>
-        ''' How many statistics rows arrived with the calls of this session.
+        ''' The rows of the statistics table the front end sent with its last call.
         ''' </summary>
         Public ReadOnly Property StatisticEvents() As Integer
             Get
@@ -168,8 +167,11 @@ Namespace BackendStandIn
         End Property
 
         Public Function InfoObjectProperties(ByVal iName As String) As com.sap.bi.et.Communication.RZX0.RSZ_X_COBPRO
-            If iName Is Nothing OrElse Not Model.Characteristics.ContainsKey(iName) Then Return Nothing
-            Return New com.sap.bi.et.Communication.RZX0.RSZ_X_COBPRO With {.IOBJNM = iName, .TXTSHFL = "X", .TXTMDFL = "X", .TXTLGFL = "X"}
+            Dim lCha As Characteristic = Nothing
+            If iName Is Nothing OrElse Not Model.Characteristics.TryGetValue(iName, lCha) Then Return Nothing
+            ' The data file gives each value one text, which serves as short, medium and long text.
+            Dim lTexts As String = If(lCha.Texts.Values.Any(Function(t) t <> ""), "X", "")
+            Return New com.sap.bi.et.Communication.RZX0.RSZ_X_COBPRO With {.IOBJNM = iName, .TXTSHFL = lTexts, .TXTMDFL = lTexts, .TXTLGFL = lTexts}
         End Function
 
         Private Sub CheckOpen()
@@ -198,10 +200,6 @@ Namespace BackendStandIn
                 pWorkbooks(If(iName, "")) = lWorkbook
             End If
             Return lWorkbook
-        End Function
-
-        Friend Function HasWorkbook(ByVal iName As String) As Boolean
-            Return pWorkbooks.ContainsKey(If(iName, ""))
         End Function
 
         Friend Sub FreeWorkbook(ByVal iName As String)

@@ -11,7 +11,6 @@ Namespace BackendStandIn
         ''' A leaf is a value of the characteristic; a node only groups values.
         ''' </summary>
         Public IsLeaf As Boolean
-        Public Parent As HierarchyNode
         Public Children As New List(Of HierarchyNode)
         Public Level As Integer
 
@@ -215,7 +214,7 @@ Namespace BackendStandIn
                         Next
                         For Each lHierarchy As XElement In lElement.Elements("hierarchy")
                             Dim lHry As New Hierarchy With {.Name = Attr(lHierarchy, "name"), .Text = Attr(lHierarchy, "text")}
-                            lHry.Root = ReadNode(lHierarchy.Element("node"), lCha, Nothing, 0)
+                            lHry.Root = ReadNode(lHierarchy.Element("node"), lCha, 0)
                             lCha.Hierarchies.Add(lHry)
                         Next
                         lModel.Characteristics(lCha.Name) = lCha
@@ -255,8 +254,8 @@ Namespace BackendStandIn
             Return lModel
         End Function
 
-        Private Shared Function ReadNode(ByVal iElement As XElement, ByVal iCha As Characteristic, ByVal iParent As HierarchyNode, ByVal iLevel As Integer) As HierarchyNode
-            Dim lNode As New HierarchyNode With {.Parent = iParent, .Level = iLevel}
+        Private Shared Function ReadNode(ByVal iElement As XElement, ByVal iCha As Characteristic, ByVal iLevel As Integer) As HierarchyNode
+            Dim lNode As New HierarchyNode With {.Level = iLevel}
             If iElement.Name.LocalName = "leaf" Then
                 lNode.Name = Attr(iElement, "key")
                 lNode.Text = iCha.TextOf(lNode.Name)
@@ -266,7 +265,7 @@ Namespace BackendStandIn
                 lNode.Text = Attr(iElement, "text")
             End If
             For Each lChild As XElement In iElement.Elements()
-                lNode.Children.Add(ReadNode(lChild, iCha, lNode, iLevel + 1))
+                lNode.Children.Add(ReadNode(lChild, iCha, iLevel + 1))
             Next
             Return lNode
         End Function
