@@ -120,7 +120,7 @@ Public Class NavigationTests
     End Sub
 
     <Fact>
-    Public Sub ResultSuppressionAccessCumulationAndDetailOnSelectionChangeTheResult()
+    Public Sub ResultSuppressionAccessAndCumulationShapeTheResult()
         Dim lApp As BExApplication = Start()
         Dim lDp As BExDataProvider = SetDataProvider(lApp, "DP_1", "SALES_PLAN")
         lApp.Synchronize = True
