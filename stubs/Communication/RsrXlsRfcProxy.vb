@@ -19,6 +19,19 @@ Namespace com.sap.bi.et.Communication
             End Try
         End Function
 
+        ''' <summary>
+        ''' The result of a data provider and its size; Nothing when the server has no result.
+        ''' </summary>
+        Private Shared Function Fetch(ByVal iWorkbookName As String, ByVal iDataProvider As String, ByVal tMessages As BICS_PROV_T_MESSAGE, ByRef eMaxX As Integer, ByRef eMaxY As Integer, ByRef eEditable As Integer) As BackendStandIn.ResultSet
+            Dim lResult As BackendStandIn.ResultSet = Run(Function(s) s.ResultSet(iWorkbookName, iDataProvider, tMessages))
+            If lResult IsNot Nothing Then
+                eMaxX = lResult.MaxX
+                eMaxY = lResult.MaxY
+                eEditable = If(lResult.Editable, 1, 0)
+            End If
+            Return lResult
+        End Function
+
         Public Sub RSR_NET_INTERFACE(ByVal iInput As String, ByRef eOutput As String, ByRef eRaw As Byte(), ByRef tMessages As BICS_PROV_T_MESSAGE, ByRef tStatistic As RSSTA_S_EVENTINPUTTable)
             If tMessages Is Nothing Then tMessages = New BICS_PROV_T_MESSAGE
             Dim lMessages As BICS_PROV_T_MESSAGE = tMessages
@@ -47,13 +60,9 @@ Namespace com.sap.bi.et.Communication
             If tText Is Nothing Then tText = New RRX_TEXTTable
             If tTextElements Is Nothing Then tTextElements = New RRX_TXT_SYMBOLSTable
             If tMessages Is Nothing Then tMessages = New BICS_PROV_T_MESSAGE
-            Dim lMessages As BICS_PROV_T_MESSAGE = tMessages
-            Dim lResult As BackendStandIn.ResultSet = Run(Function(s) s.ResultSet(iWorkbookName, iDataProvider, lMessages))
+            Dim lResult As BackendStandIn.ResultSet = Fetch(iWorkbookName, iDataProvider, tMessages, eMaxX, eMaxY, eEditable)
             If lResult Is Nothing Then Return
-            eMaxX = lResult.MaxX
-            eMaxY = lResult.MaxY
-            eEditable = If(lResult.Editable, 1, 0)
-            lResult.FillClassic(tGrid, tRanges, tSymbols, tText, tTextElements)
+            lResult.FillClassic(tGrid, tRanges, tSymbols, tTextElements)
             CommunicationFactory.CountBytes(tGrid.Count * 64)
         End Sub
 
@@ -72,14 +81,10 @@ Namespace com.sap.bi.et.Communication
             If tText Is Nothing Then tText = New RRX_TEXTTable
             If tTextElements Is Nothing Then tTextElements = New RRX_TXT_SYMBOLSTable
             If tMessages Is Nothing Then tMessages = New BICS_PROV_T_MESSAGE
-            Dim lMessages As BICS_PROV_T_MESSAGE = tMessages
-            Dim lResult As BackendStandIn.ResultSet = Run(Function(s) s.ResultSet(iWorkbookName, iDataProvider, lMessages))
+            Dim lResult As BackendStandIn.ResultSet = Fetch(iWorkbookName, iDataProvider, tMessages, eMaxX, eMaxY, eEditable)
             If lResult Is Nothing Then Return
-            eMaxX = lResult.MaxX
-            eMaxY = lResult.MaxY
-            eEditable = If(lResult.Editable, 1, 0)
             Dim lSids As BackendStandIn.SidBuffer = CommunicationFactory.Server().Sids
-            lResult.FillSid(lSids, 0, tGridCha, tGridChaVl, tGridData, tGridError, tGridFormat, tRanges, tSymbols, tText, tTextElements)
+            lResult.FillSid(lSids, tGridCha, tGridChaVl, tGridData, tGridError, tGridFormat, tRanges, tSymbols, tTextElements)
             If iDeltaRequested AndAlso tDelta IsNot Nothing Then
                 lSids.TakeDelta(tDelta)
             End If
@@ -111,7 +116,7 @@ Namespace com.sap.bi.et.Communication
                 lDp.Max_X = lResult.MaxX
                 lDp.Max_Y = lResult.MaxY
                 lDp.Editable = If(lResult.Editable, "X", "")
-                lResult.FillMass(lServer.Sids, lDp.Dpno, tGridData, tGridCha, tGridChaVl, tGridFormat, tGridError, tRanges, tSymbols, tText, tTextElements)
+                lResult.FillMass(lServer.Sids, lDp.Dpno, tGridData, tGridCha, tGridChaVl, tGridFormat, tGridError, tRanges, tSymbols, tTextElements)
             Next
             lServer.Sids.TakeDelta(tDelta)
             CommunicationFactory.CountBytes((tGridCha.Count + tGridChaVl.Count + tGridData.Count) * 32)

@@ -189,7 +189,7 @@ Namespace BackendStandIn
                 lDp.ViewText = lView.Text
             Else
                 Dim lQueryName As String = iRequest("QUERY")
-                If lQueryName = "" AndAlso lDefinition IsNot Nothing Then lQueryName = Child(lDefinition, "QUERY")
+                If lQueryName = "" AndAlso lDefinition IsNot Nothing Then lQueryName = ServerModel.Child(lDefinition, "QUERY")
                 If lQueryName = "" AndAlso lCopy IsNot Nothing Then lQueryName = lCopy.Query.Name
                 ' An InfoProvider comes as "PROVIDER/!PROVIDER".
                 If lQueryName.Contains("/") Then lQueryName = lQueryName.Substring(lQueryName.IndexOf("/"c) + 1)
@@ -255,12 +255,6 @@ Namespace BackendStandIn
             Return Nothing
         End Function
 
-        Private Shared Function Child(ByVal iElement As XElement, ByVal iName As String) As String
-            Dim lChild As XElement = iElement.Element(iName)
-            If lChild Is Nothing Then Return ""
-            Return lChild.Value
-        End Function
-
         ''' <summary>
         ''' INIT: (re)builds the workbook from the page the front end sends: data providers it
         ''' does not have yet are set from their query, or view, and the navigation their
@@ -274,25 +268,25 @@ Namespace BackendStandIn
                 Dim lProviders As XElement = lPage.Element("T_DATAPROVIDER")
                 If lProviders IsNot Nothing Then
                     For Each lDefinition As XElement In lProviders.Elements("RSR_SX_DATAPROVIDER")
-                        Dim lName As String = Child(lDefinition, "NAME")
+                        Dim lName As String = ServerModel.Child(lDefinition, "NAME")
                         If iWorkbook.DataProvider(lName) IsNot Nothing Then Continue For
                         Dim lDp As DataProviderState = Nothing
-                        Dim lView As SavedView = FindView(Child(lDefinition, "QUERY_VIEW"))
+                        Dim lView As SavedView = FindView(ServerModel.Child(lDefinition, "QUERY_VIEW"))
                         If lView IsNot Nothing Then
                             lDp = NewDataProvider(lName, lView.Query)
                             lDp.Navigation = lView.Navigation.Clone()
                             lDp.ViewId = lView.Name
                             lDp.ViewText = lView.Text
                         Else
-                            Dim lQuery As QueryDefinition = FindQuery(Child(lDefinition, "QUERY"))
+                            Dim lQuery As QueryDefinition = FindQuery(ServerModel.Child(lDefinition, "QUERY"))
                             If lQuery Is Nothing Then
-                                AddMessage(tMessages, "001", Child(lDefinition, "QUERY"))
+                                AddMessage(tMessages, "001", ServerModel.Child(lDefinition, "QUERY"))
                                 Continue For
                             End If
                             lDp = NewDataProvider(lName, lQuery)
                         End If
                         ApplyDataProviderDefinition(lDp, lDefinition)
-                        lDp.Position = If(Child(lDefinition, "POSITION") = "", iWorkbook.DataProviders.Count, CInt(Val(Child(lDefinition, "POSITION"))))
+                        lDp.Position = If(ServerModel.Child(lDefinition, "POSITION") = "", iWorkbook.DataProviders.Count, CInt(Val(ServerModel.Child(lDefinition, "POSITION"))))
                         iWorkbook.DataProviders.Add(lDp)
                     Next
                     iWorkbook.Renumber()
@@ -323,14 +317,11 @@ Namespace BackendStandIn
                 Dim lRanges As XElement = lValue.Element("VALUES")
                 If lRanges IsNot Nothing Then
                     For Each lRange As XElement In lRanges.Elements("RSRRANGEEXT")
-                        Dim lLow As String = Child(lRange, "LOW")
-                        If lLow = "" Then lLow = Child(lRange, "LOW_EXT")
-                        If lLow.Trim() = "" Then Continue For
-                        lSelections.Add(New Selection With {.Sign = If(Child(lRange, "SIGN") = "", "I", Child(lRange, "SIGN")), _
-                                                            .Opt = If(Child(lRange, "OPT") = "", "EQ", Child(lRange, "OPT")), .Low = lLow, .High = Child(lRange, "HIGH")})
+                        Dim lSelection As Selection = Selection.FromRange(lRange)
+                        If lSelection IsNot Nothing Then lSelections.Add(lSelection)
                     Next
                 End If
-                If lSelections.Count > 0 Then iWorkbook.VariableValues(Child(lVarId, "VNAM")) = lSelections
+                If lSelections.Count > 0 Then iWorkbook.VariableValues(ServerModel.Child(lVarId, "VNAM")) = lSelections
             Next
         End Sub
 
@@ -340,24 +331,24 @@ Namespace BackendStandIn
         ''' visibility and order of its structure members.
         ''' </summary>
         Private Sub ApplyDataProviderDefinition(ByVal iDp As DataProviderState, ByVal iDefinition As XElement)
-            iDp.ResultOffline = Child(iDefinition, "PROFF") = "X"
-            iDp.ReferenceView = Child(iDefinition, "RQV") = "X"
-            iDp.CellLimit = Child(iDefinition, "CELL_LIMIT")
+            iDp.ResultOffline = ServerModel.Child(iDefinition, "PROFF") = "X"
+            iDp.ReferenceView = ServerModel.Child(iDefinition, "RQV") = "X"
+            iDp.CellLimit = ServerModel.Child(iDefinition, "CELL_LIMIT")
             Dim lRequest As XElement = iDefinition.Element("REQUEST")
             If lRequest Is Nothing OrElse lRequest.Element("DIM") Is Nothing OrElse Not lRequest.Element("DIM").HasElements Then Return
             Dim lNav As NavigationState = iDp.Navigation
             For Each lDim As XElement In lRequest.Element("DIM").Elements("RRX_XLS_DIM")
                 Dim lDimension As DimensionState = Nothing
-                If Not lNav.Dimensions.TryGetValue(Child(lDim, "IOBJNM"), lDimension) Then Continue For
-                lDimension.Axis = If(Child(lDim, "AXIS") = "X" OrElse Child(lDim, "AXIS") = "Y", Child(lDim, "AXIS"), "")
-                lDimension.Position = CInt(Val(Child(lDim, "POSIT")))
-                If Not lDimension.IsStructure AndAlso Child(lDim, "IOBJPRSNT") <> "" Then lDimension.Presentation = Child(lDim, "IOBJPRSNT")
-                lDimension.HierarchyActive = Child(lDim, "HRY_ACTIVE") = "X"
-                If Child(lDim, "HIENM") <> "" Then lDimension.HierarchyName = Child(lDim, "HIENM")
-                lDimension.Suppression = Child(lDim, "NOSUMS")
-                If Child(lDim, "S_TYP") <> "" Then lDimension.SortType = Child(lDim, "S_TYP")
-                If Child(lDim, "S_DIR") <> "" Then lDimension.SortDirection = Child(lDim, "S_DIR")
-                lDimension.SortObject = Child(lDim, "S_OBJ")
+                If Not lNav.Dimensions.TryGetValue(ServerModel.Child(lDim, "IOBJNM"), lDimension) Then Continue For
+                lDimension.Axis = If(ServerModel.Child(lDim, "AXIS") = "X" OrElse ServerModel.Child(lDim, "AXIS") = "Y", ServerModel.Child(lDim, "AXIS"), "")
+                lDimension.Position = CInt(Val(ServerModel.Child(lDim, "POSIT")))
+                If Not lDimension.IsStructure AndAlso ServerModel.Child(lDim, "IOBJPRSNT") <> "" Then lDimension.Presentation = ServerModel.Child(lDim, "IOBJPRSNT")
+                lDimension.HierarchyActive = ServerModel.Child(lDim, "HRY_ACTIVE") = "X"
+                If ServerModel.Child(lDim, "HIENM") <> "" Then lDimension.HierarchyName = ServerModel.Child(lDim, "HIENM")
+                lDimension.Suppression = ServerModel.Child(lDim, "NOSUMS")
+                If ServerModel.Child(lDim, "S_TYP") <> "" Then lDimension.SortType = ServerModel.Child(lDim, "S_TYP")
+                If ServerModel.Child(lDim, "S_DIR") <> "" Then lDimension.SortDirection = ServerModel.Child(lDim, "S_DIR")
+                lDimension.SortObject = ServerModel.Child(lDim, "S_OBJ")
                 lDimension.Filters.Clear()
             Next
             For Each lAxis As String In New String() {"X", "Y", ""}
@@ -368,12 +359,12 @@ Namespace BackendStandIn
             If lCons IsNot Nothing AndAlso lFacs IsNot Nothing Then
                 For Each lCon As XElement In lCons.Elements("RRX_CON")
                     Dim lDimension As DimensionState = Nothing
-                    If Child(lCon, "CONTYPE") <> "3" OrElse Not lNav.Dimensions.TryGetValue(Child(lCon, "IOBJNM"), lDimension) OrElse lDimension.IsStructure Then Continue For
+                    If ServerModel.Child(lCon, "CONTYPE") <> "3" OrElse Not lNav.Dimensions.TryGetValue(ServerModel.Child(lCon, "IOBJNM"), lDimension) OrElse lDimension.IsStructure Then Continue For
                     For Each lFac As XElement In lFacs.Elements("RRX_FAC")
-                        If Child(lFac, "ELTUID") <> Child(lCon, "ELTUID") Then Continue For
-                        Dim lLow As String = If(Child(lFac, "LOW") <> "", Child(lFac, "LOW"), Child(lFac, "LOWEXT"))
-                        lDimension.Filters.Add(New Selection With {.Sign = If(Child(lFac, "SIGN") = "E", "E", "I"), .Opt = If(Child(lFac, "OPT") = "", "EQ", Child(lFac, "OPT")), _
-                                                                   .Low = lLow, .High = If(Child(lFac, "HIGH") <> "", Child(lFac, "HIGH"), Child(lFac, "HIGHEXT"))})
+                        If ServerModel.Child(lFac, "ELTUID") <> ServerModel.Child(lCon, "ELTUID") Then Continue For
+                        Dim lLow As String = If(ServerModel.Child(lFac, "LOW") <> "", ServerModel.Child(lFac, "LOW"), ServerModel.Child(lFac, "LOWEXT"))
+                        lDimension.Filters.Add(New Selection With {.Sign = If(ServerModel.Child(lFac, "SIGN") = "E", "E", "I"), .Opt = If(ServerModel.Child(lFac, "OPT") = "", "EQ", ServerModel.Child(lFac, "OPT")), _
+                                                                   .Low = lLow, .High = If(ServerModel.Child(lFac, "HIGH") <> "", ServerModel.Child(lFac, "HIGH"), ServerModel.Child(lFac, "HIGHEXT"))})
                     Next
                 Next
             End If
@@ -381,10 +372,10 @@ Namespace BackendStandIn
             If lMems IsNot Nothing Then
                 Dim lOrder As New List(Of KeyValuePair(Of Integer, StructureMember))
                 For Each lMem As XElement In lMems.Elements("RSR_XLS_S_MEM")
-                    Dim lMember As StructureMember = lNav.Member(Child(lMem, "CHAVL"))
+                    Dim lMember As StructureMember = lNav.Member(ServerModel.Child(lMem, "CHAVL"))
                     If lMember Is Nothing Then Continue For
-                    lMember.Hidden = Child(lMem, "HIDDEN") = "X" OrElse Child(lMem, "HIDDEN") = "Y"
-                    lOrder.Add(New KeyValuePair(Of Integer, StructureMember)(CInt(Val(Child(lMem, "POSIT"))), lMember))
+                    lMember.Hidden = ServerModel.Child(lMem, "HIDDEN") = "X" OrElse ServerModel.Child(lMem, "HIDDEN") = "Y"
+                    lOrder.Add(New KeyValuePair(Of Integer, StructureMember)(CInt(Val(ServerModel.Child(lMem, "POSIT"))), lMember))
                 Next
                 If lOrder.Count = lNav.Members.Count Then
                     lOrder.Sort(Function(a, b) a.Key.CompareTo(b.Key))

@@ -165,13 +165,7 @@ Namespace BackendStandIn
             Dim lDp As DataProviderState = KnownDataProvider(lWorkbook, iCall)
             If lDp IsNot Nothing AndAlso lDp.Query.Receivers.Count > 0 AndAlso _
                     CellContext(lWorkbook, lDp, CInt(Val(lRequest("DATA_ROW"))), CInt(Val(lRequest("DATA_COLUMN")))) IsNot Nothing Then
-                Dim lNumber As Integer = 0
-                For Each lReceiver As XElement In lDp.Query.Receivers
-                    lNumber += 1
-                    lList.Add(E("RSR_XLS_S_RECIEVER", E("NODEKEY", lNumber.ToString(CultureInfo.InvariantCulture)), E("PARENT", ""), E("IS_FOLDER", ""), _
-                                E("RECEIVER", lNumber.ToString(CultureInfo.InvariantCulture)), E("TYPE", "Q"), _
-                                E("TECHNM", ServerModel.Attr(lReceiver, "query")), E("TEXT", ServerModel.Attr(lReceiver, "text"))))
-                Next
+                lList = WriteReceivers(lDp.Query, "T_LIST")
             End If
             Return E("RECIEVERS", lList).ToString(SaveOptions.DisableFormatting)
         End Function

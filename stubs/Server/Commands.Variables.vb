@@ -240,17 +240,15 @@ Namespace BackendStandIn
                     If Not iWorkbook.VariableValues.ContainsKey(lEntry.Key) Then iWorkbook.VariableValues(lEntry.Key) = CopyValues(lEntry.Value)
                 Next
             End If
-            If iPage Is Nothing OrElse iPage.Element("T_DATAPROVIDER") Is Nothing OrElse Child(iPage, "STATE_MODE") = "I" Then Return
+            If iPage Is Nothing OrElse iPage.Element("T_DATAPROVIDER") Is Nothing OrElse ServerModel.Child(iPage, "STATE_MODE") = "I" Then Return
             Dim lSent As New Dictionary(Of String, List(Of Selection))
             For Each lRow As XElement In iPage.Element("T_DATAPROVIDER").Descendants("RRX_VAR")
-                Dim lName As String = Child(lRow, "VNAM")
+                Dim lName As String = ServerModel.Child(lRow, "VNAM")
                 If Not lSent.ContainsKey(lName) Then lSent(lName) = New List(Of Selection)
-                Dim lLow As String = If(Child(lRow, "LOW") <> "", Child(lRow, "LOW"), Child(lRow, "LOW_EXT"))
+                Dim lSelection As Selection = Selection.FromRange(lRow)
                 ' SetVariables puts the same rows into the request of every data provider.
-                If lLow.Trim() = "" OrElse lSent(lName).Exists(Function(s) s.Low = lLow) Then Continue For
-                lSent(lName).Add(New Selection With {.Sign = If(Child(lRow, "SIGN") = "", "I", Child(lRow, "SIGN")), _
-                                                     .Opt = If(Child(lRow, "OPT") = "", "EQ", Child(lRow, "OPT")), .Low = lLow, _
-                                                     .High = If(Child(lRow, "HIGH") <> "", Child(lRow, "HIGH"), Child(lRow, "HIGH_EXT"))})
+                If lSelection Is Nothing OrElse lSent(lName).Exists(Function(s) s.Low = lSelection.Low) Then Continue For
+                lSent(lName).Add(lSelection)
             Next
             Dim lErrors As New List(Of BICS_PROV_MESSAGE)
             For Each lEntry As KeyValuePair(Of String, List(Of Selection)) In lSent

@@ -224,7 +224,7 @@ Namespace BackendStandIn
         End Function
 
         Private Shared Function MemberEntry(ByVal iDimension As DimensionState, ByVal iMember As StructureMember) As AxisEntry
-            Return New AxisEntry With {.Dimension = iDimension, .Key = iMember.Name, .Text = MemberText(iMember), .Member = iMember}
+            Return New AxisEntry With {.Dimension = iDimension, .Key = iMember.Name, .Text = iMember.Text, .Member = iMember}
         End Function
 
         ''' <summary>

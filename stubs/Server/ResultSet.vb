@@ -108,7 +108,7 @@ Namespace BackendStandIn
             Return iCell.Tlevel.ToString(CultureInfo.InvariantCulture)
         End Function
 
-        Private Sub FillCommon(ByVal tRanges As RRX_RANGESTable, ByVal tSymbols As RSR_XLS_SYMBOLSTable, ByVal tText As RRX_TEXTTable, ByVal tTextElements As RRX_TXT_SYMBOLSTable)
+        Private Sub FillCommon(ByVal tRanges As RRX_RANGESTable, ByVal tSymbols As RSR_XLS_SYMBOLSTable, ByVal tTextElements As RRX_TXT_SYMBOLSTable)
             For Each lRange As ResultRange In Ranges
                 tRanges.Add(New RRX_RANGES With {.X1 = lRange.X1, .Y1 = lRange.Y1, .X2 = lRange.X2, .Y2 = lRange.Y2, .Content = lRange.Content, .Vbformat = lRange.VbFormat})
             Next
@@ -127,7 +127,7 @@ Namespace BackendStandIn
         ''' <summary>
         ''' The classic form: one grid line per cell.
         ''' </summary>
-        Public Sub FillClassic(ByVal tGrid As RRX_XLS_GRIDTable, ByVal tRanges As RRX_RANGESTable, ByVal tSymbols As RSR_XLS_SYMBOLSTable, ByVal tText As RRX_TEXTTable, ByVal tTextElements As RRX_TXT_SYMBOLSTable)
+        Public Sub FillClassic(ByVal tGrid As RRX_XLS_GRIDTable, ByVal tRanges As RRX_RANGESTable, ByVal tSymbols As RSR_XLS_SYMBOLSTable, ByVal tTextElements As RRX_TXT_SYMBOLSTable)
             For Each lCell As GridCell In Cells
                 Dim lLine As New RRX_XLS_GRID With {.X = lCell.X, .Y = lCell.Y, .Row = lCell.Row, .Column = lCell.Column, .Content = lCell.Content, _
                                                    .Tlevel = Level(lCell), .Drillstate = lCell.Drillstate, .Icon_Shift = "", .Datacelltype = lCell.CellType, _
@@ -137,14 +137,14 @@ Namespace BackendStandIn
                 lLine.Data = If(lCell.CellType = "D" AndAlso lCell.Data Is Nothing, Number(lCell), lCell.Data)
                 tGrid.Add(lLine)
             Next
-            FillCommon(tRanges, tSymbols, tText, tTextElements)
+            FillCommon(tRanges, tSymbols, tTextElements)
         End Sub
 
         ''' <summary>
         ''' The SID form: captions, characteristic values, data, errors and formats in their own
         ''' tables, every string as an id of the buffer.
         ''' </summary>
-        Public Sub FillSid(ByVal iSids As SidBuffer, ByVal iDpno As Short, ByVal tGridCha As RSR_NET_GRID_CHA_STable, ByVal tGridChaVl As RSR_NET_GRID_CHAVL_STable, ByVal tGridData As RSR_NET_GRID_DATA_STable, ByVal tGridError As RSR_NET_GRID_ERROR_STable, ByVal tGridFormat As RSR_NET_GRID_FORMAT_STable, ByVal tRanges As RRX_RANGESTable, ByVal tSymbols As RSR_XLS_SYMBOLSTable, ByVal tText As RRX_TEXTTable, ByVal tTextElements As RRX_TXT_SYMBOLSTable)
+        Public Sub FillSid(ByVal iSids As SidBuffer, ByVal tGridCha As RSR_NET_GRID_CHA_STable, ByVal tGridChaVl As RSR_NET_GRID_CHAVL_STable, ByVal tGridData As RSR_NET_GRID_DATA_STable, ByVal tGridError As RSR_NET_GRID_ERROR_STable, ByVal tGridFormat As RSR_NET_GRID_FORMAT_STable, ByVal tRanges As RRX_RANGESTable, ByVal tSymbols As RSR_XLS_SYMBOLSTable, ByVal tTextElements As RRX_TXT_SYMBOLSTable)
             For Each lCell As GridCell In Cells
                 Select Case lCell.CellType
                     Case "HK", "HT", "ACK", "ACT"
@@ -176,13 +176,13 @@ Namespace BackendStandIn
                         tGridFormat.Add(New RSR_NET_GRID_FORMAT_S With {.X = lCell.X, .Y = lCell.Y, .Data_S = iSids.Sid(lCell.Data), .Content = lCell.Content, .Datacelltype = lCell.CellType})
                 End Select
             Next
-            FillCommon(tRanges, tSymbols, tText, tTextElements)
+            FillCommon(tRanges, tSymbols, tTextElements)
         End Sub
 
         ''' <summary>
         ''' The mass form: the SID tables of one data provider, each row marked with its number.
         ''' </summary>
-        Public Sub FillMass(ByVal iSids As SidBuffer, ByVal iDpno As Short, ByVal tGridData As RSR_NET_GRID_DATA_MASSTable, ByVal tGridCha As RSR_NET_GRID_CHA_MASSTable, ByVal tGridChaVl As RSR_NET_GRID_CHAVL_MASSTable, ByVal tGridFormat As RSR_NET_GRID_FORMAT_MASSTable, ByVal tGridError As RSR_NET_GRID_ERROR_MASSTable, ByVal tRanges As RRX_RANGES_MASSTable, ByVal tSymbols As RSR_XLS_SYMBOLS_MASSTable, ByVal tText As RRX_TEXT_MASSTable, ByVal tTextElements As RRX_TXT_SYMBOLS_MASSTable)
+        Public Sub FillMass(ByVal iSids As SidBuffer, ByVal iDpno As Short, ByVal tGridData As RSR_NET_GRID_DATA_MASSTable, ByVal tGridCha As RSR_NET_GRID_CHA_MASSTable, ByVal tGridChaVl As RSR_NET_GRID_CHAVL_MASSTable, ByVal tGridFormat As RSR_NET_GRID_FORMAT_MASSTable, ByVal tGridError As RSR_NET_GRID_ERROR_MASSTable, ByVal tRanges As RRX_RANGES_MASSTable, ByVal tSymbols As RSR_XLS_SYMBOLS_MASSTable, ByVal tTextElements As RRX_TXT_SYMBOLS_MASSTable)
             Dim lCha As New RSR_NET_GRID_CHA_STable
             Dim lChaVl As New RSR_NET_GRID_CHAVL_STable
             Dim lData As New RSR_NET_GRID_DATA_STable
@@ -190,40 +190,29 @@ Namespace BackendStandIn
             Dim lFormat As New RSR_NET_GRID_FORMAT_STable
             Dim lRanges As New RRX_RANGESTable
             Dim lSymbols As New RSR_XLS_SYMBOLSTable
-            Dim lText As New RRX_TEXTTable
             Dim lTextElements As New RRX_TXT_SYMBOLSTable
-            FillSid(iSids, iDpno, lCha, lChaVl, lData, lError, lFormat, lRanges, lSymbols, lText, lTextElements)
-            For Each r As RSR_NET_GRID_CHA_S In lCha
-                tGridCha.Add(New RSR_NET_GRID_CHA_MASS With {.Dpno = iDpno, .X = r.X, .Y = r.Y, .Data_S = r.Data_S, .Iobjnm_S = r.Iobjnm_S, .Iobjnm_Column_S = r.Iobjnm_Column_S, _
-                                                            .Iobjnm_Row_S = r.Iobjnm_Row_S, .Attrinm_S = r.Attrinm_S, .Content = r.Content, .Tlevel = r.Tlevel, _
-                                                            .Drillstate = r.Drillstate, .Icon_Shift = r.Icon_Shift, .Datacelltype = r.Datacelltype, .Valtype = r.Valtype})
-            Next
-            For Each r As RSR_NET_GRID_CHAVL_S In lChaVl
-                tGridChaVl.Add(New RSR_NET_GRID_CHAVL_MASS With {.Dpno = iDpno, .X = r.X, .Y = r.Y, .Row = r.Row, .Column = r.Column, .Data_S = r.Data_S, _
-                                                                .Chavl_Ext_S = r.Chavl_Ext_S, .Iobjnm_S = r.Iobjnm_S, .Node_Iobjnm_S = r.Node_Iobjnm_S, .Content = r.Content, _
-                                                                .Tlevel = r.Tlevel, .Drillstate = r.Drillstate, .Icon_Shift = r.Icon_Shift, .Datacelltype = r.Datacelltype, .Valtype = r.Valtype})
-            Next
-            For Each r As RSR_NET_GRID_DATA_S In lData
-                tGridData.Add(New RSR_NET_GRID_DATA_MASS With {.Dpno = iDpno, .X = r.X, .Y = r.Y, .Row = r.Row, .Column = r.Column, .Kid = r.Kid, .Data = r.Data, _
-                                                              .Content = r.Content, .Input = r.Input, .Isstring = r.Isstring, .Valtype = r.Valtype, .Num_Prec = r.Num_Prec, .Num_Scale = r.Num_Scale})
-            Next
-            For Each r As RSR_NET_GRID_ERROR_S In lError
-                tGridError.Add(New RSR_NET_GRID_ERROR_MASS With {.Dpno = iDpno, .X = r.X, .Y = r.Y, .Data_S = r.Data_S, .Content = r.Content, .Datacelltype = r.Datacelltype})
-            Next
-            For Each r As RSR_NET_GRID_FORMAT_S In lFormat
-                tGridFormat.Add(New RSR_NET_GRID_FORMAT_MASS With {.Dpno = iDpno, .X = r.X, .Y = r.Y, .Data_S = r.Data_S, .Content = r.Content, .Datacelltype = r.Datacelltype})
-            Next
-            For Each r As RRX_RANGES In lRanges
-                tRanges.Add(New RRX_RANGES_MASS With {.Dpno = iDpno, .X1 = r.X1, .Y1 = r.Y1, .X2 = r.X2, .Y2 = r.Y2, .Content = r.Content, .Vbformat = r.Vbformat})
-            Next
-            For Each r As RSR_XLS_SYMBOLS In lSymbols
-                tSymbols.Add(New RSR_XLS_SYMBOLS_MASS With {.Dpno = iDpno, .X = r.X, .Y = r.Y, .Position = r.Position, .Type = r.Type, .Axis = r.Axis, .Node_Posit = r.Node_Posit, _
-                                                           .Tlevel = r.Tlevel, .Txtid = r.Txtid, .Txtindex = r.Txtindex, .Icon_Shift = r.Icon_Shift, .Url = r.Url})
-            Next
-            For Each r As RRX_TXT_SYMBOLS In lTextElements
-                tTextElements.Add(New RRX_TXT_SYMBOLS_MASS With {.Dpno = iDpno, .Sym_Type = r.Sym_Type, .Sym_Timedep = r.Sym_Timedep, .Sym_Name = r.Sym_Name, .Sym_Fs = r.Sym_Fs, _
-                                                                .Sym_Begin_Group = r.Sym_Begin_Group, .Sym_Caption = r.Sym_Caption, .Sym_Value_Type = r.Sym_Value_Type, _
-                                                                .Sym_Value = r.Sym_Value, .Sym_Outputlen = r.Sym_Outputlen})
+            FillSid(iSids, lCha, lChaVl, lData, lError, lFormat, lRanges, lSymbols, lTextElements)
+            AddNumbered(lCha, iDpno, tGridCha)
+            AddNumbered(lChaVl, iDpno, tGridChaVl)
+            AddNumbered(lData, iDpno, tGridData)
+            AddNumbered(lError, iDpno, tGridError)
+            AddNumbered(lFormat, iDpno, tGridFormat)
+            AddNumbered(lRanges, iDpno, tRanges)
+            AddNumbered(lSymbols, iDpno, tSymbols)
+            AddNumbered(lTextElements, iDpno, tTextElements)
+        End Sub
+
+        ''' <summary>
+        ''' A mass row for each row: the row's fields, and the data provider's number.
+        ''' </summary>
+        Private Shared Sub AddNumbered(Of TRow, TMass As {TRow, New})(ByVal iRows As List(Of TRow), ByVal iDpno As Short, ByVal tTarget As List(Of TMass))
+            For Each lRow As TRow In iRows
+                Dim lMass As New TMass
+                For Each lField As Reflection.FieldInfo In GetType(TRow).GetFields()
+                    lField.SetValue(lMass, lField.GetValue(lRow))
+                Next
+                GetType(TMass).GetField("Dpno").SetValue(lMass, iDpno)
+                tTarget.Add(lMass)
             Next
         End Sub
     End Class

@@ -315,6 +315,15 @@ Namespace BackendStandIn
             If lAttribute Is Nothing Then Return ""
             Return lAttribute.Value
         End Function
+
+        ''' <summary>
+        ''' The text of a child element, "" when there is none.
+        ''' </summary>
+        Public Shared Function Child(ByVal iElement As XElement, ByVal iName As String) As String
+            Dim lChild As XElement = iElement.Element(iName)
+            If lChild Is Nothing Then Return ""
+            Return lChild.Value
+        End Function
     End Class
 
 End Namespace

@@ -19,10 +19,10 @@ Namespace BackendStandIn
                 Throw New BackendException("The request is not well-formed: " & ex.Message)
             End Try
             For Each lRow As XElement In lDocument.Root.Elements()
-                Dim lName As String = Child(lRow, "Name")
+                Dim lName As String = ServerModel.Child(lRow, "Name")
                 Dim lIndex As Integer
-                Integer.TryParse(Child(lRow, "Index"), lIndex)
-                Dim lValue As String = Child(lRow, "Value")
+                Integer.TryParse(ServerModel.Child(lRow, "Index"), lIndex)
+                Dim lValue As String = ServerModel.Child(lRow, "Value")
                 ' Values with a leading blank arrive wrapped in quotes.
                 If lValue.Length >= 3 AndAlso lValue.StartsWith("""") AndAlso lValue.EndsWith("""") AndAlso lValue(1) = " "c Then
                     lValue = lValue.Substring(1, lValue.Length - 2)
@@ -30,12 +30,6 @@ Namespace BackendStandIn
                 lRequest.Add(lName, lIndex, lValue)
             Next
             Return lRequest
-        End Function
-
-        Private Shared Function Child(ByVal iRow As XElement, ByVal iName As String) As String
-            Dim lElement As XElement = iRow.Element(iName)
-            If lElement Is Nothing Then Return ""
-            Return lElement.Value
         End Function
 
         Public Sub Add(ByVal iName As String, ByVal iIndex As Integer, ByVal iValue As String)

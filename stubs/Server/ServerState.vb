@@ -51,6 +51,18 @@ Namespace BackendStandIn
         Public Function Clone() As Selection
             Return CType(MemberwiseClone(), Selection)
         End Function
+
+        ''' <summary>
+        ''' A value row as variables carry it (SIGN, OPT, LOW or LOW_EXT, HIGH or HIGH_EXT);
+        ''' Nothing when it has no low value.
+        ''' </summary>
+        Public Shared Function FromRange(ByVal iRow As System.Xml.Linq.XElement) As Selection
+            Dim lLow As String = If(ServerModel.Child(iRow, "LOW") <> "", ServerModel.Child(iRow, "LOW"), ServerModel.Child(iRow, "LOW_EXT"))
+            If lLow.Trim() = "" Then Return Nothing
+            Return New Selection With {.Sign = If(ServerModel.Child(iRow, "SIGN") = "", "I", ServerModel.Child(iRow, "SIGN")), _
+                                       .Opt = If(ServerModel.Child(iRow, "OPT") = "", "EQ", ServerModel.Child(iRow, "OPT")), .Low = lLow, _
+                                       .High = If(ServerModel.Child(iRow, "HIGH") <> "", ServerModel.Child(iRow, "HIGH"), ServerModel.Child(iRow, "HIGH_EXT"))}
+        End Function
     End Class
 
     ''' <summary>

@@ -89,7 +89,7 @@ Namespace BackendStandIn
             For Each lMember As StructureMember In lNav.Members
                 lPosit += 1
                 Dim lType As String = If(lMember.IsLocal, "C", If(lMember.Steps IsNot Nothing, "F", "S"))
-                lMems.Add(E("RSR_XLS_S_MEM", E("IOBJNM", iDp.Query.StructureName), E("CHAVL", lMember.Name), E("CHAVLTXT", MemberText(lMember)), _
+                lMems.Add(E("RSR_XLS_S_MEM", E("IOBJNM", iDp.Query.StructureName), E("CHAVL", lMember.Name), E("CHAVLTXT", lMember.Text), _
                             E("POSIT", lPosit.ToString(CultureInfo.InvariantCulture)), E("HIDDEN", If(lMember.Hidden, "Y", "")), _
                             E("MEM_TYPE", lType), E("PARENT", ""), E("DRILLSTATE", ""), E("HASDEFAULTDOCU", ""), E("MAPNAME", "")))
                 If lMember.IsLocal Then
@@ -109,20 +109,23 @@ Namespace BackendStandIn
             For Each lDefinition As Definition In lNav.Definitions
                 WriteDefinition(iDp, lDefinition, lCons, lFacs)
             Next
-            Dim lReceivers As New XElement("RECIEVER")
+            Return E("REQUEST", lDims, lMems, lCons, lFacs, lAtrs, lCels, E("DRILL"), WriteProperties(iDp), E("VAR"), _
+                     E("HANDLE", iDp.Handle.ToString("0000", CultureInfo.InvariantCulture)), WriteState(iDp), WriteReceivers(iDp.Query, "RECIEVER"), lKids)
+        End Function
+
+        ''' <summary>
+        ''' The receivers of the query (its receiver elements) as rows under an element of the name.
+        ''' </summary>
+        Friend Function WriteReceivers(ByVal iQuery As QueryDefinition, ByVal iElementName As String) As XElement
+            Dim lReceivers As New XElement(iElementName)
             Dim lNumber As Integer = 0
-            For Each lReceiver As XElement In iDp.Query.Receivers
+            For Each lReceiver As XElement In iQuery.Receivers
                 lNumber += 1
                 lReceivers.Add(E("RSR_XLS_S_RECIEVER", E("NODEKEY", lNumber.ToString(CultureInfo.InvariantCulture)), E("PARENT", ""), E("IS_FOLDER", ""), _
                                  E("RECEIVER", lNumber.ToString(CultureInfo.InvariantCulture)), E("TYPE", "Q"), _
                                  E("TECHNM", ServerModel.Attr(lReceiver, "query")), E("TEXT", ServerModel.Attr(lReceiver, "text"))))
             Next
-            Return E("REQUEST", lDims, lMems, lCons, lFacs, lAtrs, lCels, E("DRILL"), WriteProperties(iDp), E("VAR"), _
-                     E("HANDLE", iDp.Handle.ToString("0000", CultureInfo.InvariantCulture)), WriteState(iDp), lReceivers, lKids)
-        End Function
-
-        Friend Shared Function MemberText(ByVal iMember As StructureMember) As String
-            Return iMember.Text
+            Return lReceivers
         End Function
 
         Private Function NodeOrValueText(ByVal iCha As Characteristic, ByVal iKey As String) As String
