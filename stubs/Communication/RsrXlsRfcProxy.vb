@@ -46,8 +46,7 @@ Namespace com.sap.bi.et.Communication
             If tDelta Is Nothing Then tDelta = New RRS_NET_S_DELTATable
             If tMessages Is Nothing Then tMessages = New BICS_PROV_T_MESSAGE
             Dim lDelta As RRS_NET_S_DELTATable = tDelta
-            Dim lRequest As RRS_NET_S_DELTATable = tRequest
-            Run(Function(s) s.Buffer(lRequest, lDelta))
+            Run(Function(s) s.Buffer(lDelta))
             CommunicationFactory.CountBytes(lDelta.Count * 16)
         End Sub
 

@@ -275,7 +275,7 @@ Namespace BackendStandIn
         ''' <summary>
         ''' Rsr_Net_Buffer: the strings of the ids the front end has not received yet.
         ''' </summary>
-        Public Function Buffer(ByVal tRequest As RRS_NET_S_DELTATable, ByVal tDelta As RRS_NET_S_DELTATable) As Boolean
+        Public Function Buffer(ByVal tDelta As RRS_NET_S_DELTATable) As Boolean
             CheckOpen()
             pSids.TakeDelta(tDelta)
             Return True

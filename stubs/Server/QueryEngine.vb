@@ -436,7 +436,7 @@ Namespace BackendStandIn
                     If lColumnAxis.Count = 0 Then
                         lResult.Cells.Add(New GridCell With {.X = lFirstX + c, .Y = y, .CellType = "EMT", .Data = ""})
                     Else
-                        lResult.Cells.Add(HeaderCell(lColumns(c).Entries(y - 1), lFirstX + c, y, If(Parts(lColumnAxis(y - 1)).Count > 0, Parts(lColumnAxis(y - 1))(0), "T")))
+                        lResult.Cells.Add(HeaderCell(lColumns(c).Entries(y - 1), lFirstX + c, y, Parts(lColumnAxis(y - 1))(0)))
                     End If
                 Next
             Next
@@ -455,7 +455,7 @@ Namespace BackendStandIn
             ApplyListCalculation(iDp, lResult, lRows, lColumns)
             ApplyExceptions(iDp, lResult, lRows, lColumns, True)
             If iDp.InputMode Then AddNewLine(iDp, lResult, lHeaderColumns.Count, lColumns, lRows.Count)
-            AddFormats(iDp, lResult, lRows, lColumns, lFirstX, lFirstY)
+            AddFormats(lResult)
             AddSymbols(lResult)
             AddTextElements(iWorkbook, iDp, lResult)
             lResult.Editable = iDp.InputMode
@@ -538,7 +538,7 @@ Namespace BackendStandIn
         ''' ALERTLEVEL_01 to ALERTLEVEL_09 for each data cell an exception marks: the library
         ''' hands formats on to the host (Result.Formats) but reads no alert level from the grid.
         ''' </summary>
-        Private Sub AddFormats(ByVal iDp As DataProviderState, ByVal cResult As ResultSet, ByVal iRows As List(Of AxisTuple), ByVal iColumns As List(Of AxisTuple), ByVal iFirstX As Integer, ByVal iFirstY As Integer)
+        Private Sub AddFormats(ByVal cResult As ResultSet)
             For Each lCell As GridCell In cResult.Cells
                 If lCell.CellType = "D" Then
                     Dim lFormat As String = If(lCell.Decimals > 0, "#,##0." & New String("0"c, lCell.Decimals), "#,##0")

@@ -24,7 +24,7 @@ Namespace BackendStandIn
             Dim lProviders As New XElement("T_DATAPROVIDER")
             For Each lDp As DataProviderState In iWorkbook.DataProviders
                 If iDataProviders.Count = 0 OrElse iDataProviders.Contains(lDp.Name) Then
-                    lProviders.Add(WriteDataProvider(iWorkbook, lDp))
+                    lProviders.Add(WriteDataProvider(lDp))
                 End If
             Next
             Dim lPage As XElement = E("PAGE", E("PAGENO", "1"), E("VERSION", "1"), lProviders, _
@@ -34,16 +34,16 @@ Namespace BackendStandIn
             Return lPage.ToString(SaveOptions.DisableFormatting)
         End Function
 
-        Private Function WriteDataProvider(ByVal iWorkbook As WorkbookState, ByVal iDp As DataProviderState) As XElement
+        Private Function WriteDataProvider(ByVal iDp As DataProviderState) As XElement
             Dim lProvider As InfoProvider = Model.InfoProviders(iDp.Query.InfoProvider)
-            Return E("RSR_SX_DATAPROVIDER", E("NAME", iDp.Name), WriteRequest(iWorkbook, iDp), _
+            Return E("RSR_SX_DATAPROVIDER", E("NAME", iDp.Name), WriteRequest(iDp), _
                      E("PROFF", Flag(iDp.ResultOffline)), E("RQV", Flag(iDp.ReferenceView)), _
                      E("QUERY", iDp.Query.Name), E("QUERY_VIEW", iDp.ViewId), E("QUERY_VIEW_TEXT", iDp.ViewText), _
                      E("INFOCUBE", lProvider.Name), E("GENUNIID", iDp.GenUniId), E("INFOCUBETEXT", lProvider.Text), _
                      E("POSITION", iDp.Position.ToString(CultureInfo.InvariantCulture)))
         End Function
 
-        Private Function WriteRequest(ByVal iWorkbook As WorkbookState, ByVal iDp As DataProviderState) As XElement
+        Private Function WriteRequest(ByVal iDp As DataProviderState) As XElement
             Dim lNav As NavigationState = iDp.Navigation
             Dim lDims As New XElement("DIM")
             Dim lMems As New XElement("MEM")
