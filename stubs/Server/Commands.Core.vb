@@ -183,10 +183,7 @@ Namespace BackendStandIn
                     AddMessage(tMessages, "001", iRequest("DATA_PROVIDER_ID"))
                     Return
                 End If
-                lDp = NewDataProvider(lName, lView.Query)
-                lDp.Navigation = lView.Navigation.Clone()
-                lDp.ViewId = lView.Name
-                lDp.ViewText = lView.Text
+                lDp = ViewDataProvider(lName, lView)
             Else
                 Dim lQueryName As String = iRequest("QUERY")
                 If lQueryName = "" AndAlso lDefinition IsNot Nothing Then lQueryName = ServerModel.Child(lDefinition, "QUERY")
@@ -249,6 +246,17 @@ Namespace BackendStandIn
             iWorkbook.VariablesSubmitted = lSubmitted
         End Sub
 
+        ''' <summary>
+        ''' A data provider on a saved view: its query with the view's navigation.
+        ''' </summary>
+        Friend Function ViewDataProvider(ByVal iName As String, ByVal iView As SavedView) As DataProviderState
+            Dim lDp As DataProviderState = NewDataProvider(iName, iView.Query)
+            lDp.Navigation = iView.Navigation.Clone()
+            lDp.ViewId = iView.Name
+            lDp.ViewText = iView.Text
+            Return lDp
+        End Function
+
         Friend Function FindView(ByVal iName As String) As SavedView
             Dim lView As Object = Nothing
             If Store.Objects("VIEW").TryGetValue(If(iName, ""), lView) Then Return CType(lView, SavedView)
@@ -273,10 +281,7 @@ Namespace BackendStandIn
                         Dim lDp As DataProviderState = Nothing
                         Dim lView As SavedView = FindView(ServerModel.Child(lDefinition, "QUERY_VIEW"))
                         If lView IsNot Nothing Then
-                            lDp = NewDataProvider(lName, lView.Query)
-                            lDp.Navigation = lView.Navigation.Clone()
-                            lDp.ViewId = lView.Name
-                            lDp.ViewText = lView.Text
+                            lDp = ViewDataProvider(lName, lView)
                         Else
                             Dim lQuery As QueryDefinition = FindQuery(ServerModel.Child(lDefinition, "QUERY"))
                             If lQuery Is Nothing Then

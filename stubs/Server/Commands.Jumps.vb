@@ -264,8 +264,7 @@ Namespace BackendStandIn
                             Return ""
                         End If
                         lWorkbook = New WorkbookState With {.Name = ""}
-                        lDp = NewDataProvider(lView.Name, lView.Query)
-                        lDp.Navigation = lView.Navigation.Clone()
+                        lDp = ViewDataProvider(lView.Name, lView)
                     Else
                         lWorkbook = Workbook(lRequest("WORKBOOK_NAME"))
                         lDp = KnownDataProvider(lWorkbook, iCall)
