@@ -146,8 +146,10 @@ Public Class WorkbookTests
         lApp.UseCompression = False
         Dim lPlain As String = lApp.Keep()
 
-        ' Cut short: the compressed text at a whole Base64 group, so it still decompresses.
-        For Each lText As String In New String() {lCompressed.Substring(0, (lCompressed.Length \ 8) * 4), lPlain.Substring(0, lPlain.Length \ 2)}
+        ' Cut short: the compressed text at a whole Base64 group, so it still decompresses; and
+        ' Base64 of text that is not compressed.
+        For Each lText As String In New String() {lCompressed.Substring(0, (lCompressed.Length \ 8) * 4), lPlain.Substring(0, lPlain.Length \ 2), _
+                                                  Convert.ToBase64String(System.Text.Encoding.UTF8.GetBytes(lPlain))}
             Dim lKept As New HostWorkbook(lText)
 
             Assert.Equal(0, lKept.DataProviders.Count)

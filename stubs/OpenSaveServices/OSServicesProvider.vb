@@ -124,7 +124,7 @@ Namespace com.sap.bi.et.BExOpenSaveServices
         Private WithEvents pList As New ListView With {.Name = "lvObjects", .Dock = DockStyle.Fill, .View = View.Details, .FullRowSelect = True, _
                                                        .HideSelection = False, .MultiSelect = False, .HeaderStyle = ColumnHeaderStyle.Nonclickable}
         Private WithEvents pName As New TextBox With {.Name = "txtName", .Dock = DockStyle.Top}
-        Private pText As New TextBox With {.Name = "txtText", .Dock = DockStyle.Top}
+        Private WithEvents pText As New TextBox With {.Name = "txtText", .Dock = DockStyle.Top}
         Private pFolder As New ComboBox With {.Name = "cboFolder", .Dock = DockStyle.Top, .DropDownStyle = ComboBoxStyle.DropDownList}
         Private pOk As New Button With {.Name = "btnOK", .DialogResult = DialogResult.OK}
         Private pSaving As Boolean
@@ -173,9 +173,10 @@ Namespace com.sap.bi.et.BExOpenSaveServices
         End Sub
 
         Public Sub SetNameAndText(ByVal iName As String, ByVal iText As String, ByVal iNameEditable As Boolean)
-            pName.Text = iName
             pName.ReadOnly = Not iNameEditable
+            pName.Text = iName
             pText.Text = iText
+            UpdateOk()
         End Sub
 
         Public Sub Pick(ByVal iName As String)
@@ -233,15 +234,16 @@ Namespace com.sap.bi.et.BExOpenSaveServices
             If pOk.Enabled Then DialogResult = DialogResult.OK
         End Sub
 
-        Private Sub pName_TextChanged(ByVal sender As Object, ByVal e As EventArgs) Handles pName.TextChanged
+        Private Sub pName_TextChanged(ByVal sender As Object, ByVal e As EventArgs) Handles pName.TextChanged, pText.TextChanged
             UpdateOk()
         End Sub
 
         ''' <summary>
-        ''' Opening needs a picked object, saving a name.
+        ''' Opening needs a picked object, saving a name, and where the name is a fixed key (a
+        ''' workbook) a description.
         ''' </summary>
         Private Sub UpdateOk()
-            pOk.Enabled = If(pSaving, ObjectName <> "", Picked IsNot Nothing)
+            pOk.Enabled = If(pSaving, ObjectName <> "" AndAlso (Not pName.ReadOnly OrElse ObjectText <> ""), Picked IsNot Nothing)
         End Sub
     End Class
 

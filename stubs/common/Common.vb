@@ -51,21 +51,21 @@ Namespace com.sap.bi.et.common
         End Function
 
         ''' <summary>
-        ''' Throws FormatException for text that Compress did not produce.
+        ''' Throws FormatException for text that is not Base64, so not compressed. Of compressed
+        ''' data that is damaged or cut short it returns what reads before the damage, as the
+        ''' caller's own check of the workbook's XML then finds it corrupted.
         ''' </summary>
         Public Shared Function DeCompress(ByVal iText As String, ByVal iOptions As Object) As String
             Dim lBytes As Byte() = Convert.FromBase64String(iText.Trim())
-            Try
-                Using lSource As New MemoryStream(lBytes)
-                    Using lDeflate As New DeflateStream(lSource, CompressionMode.Decompress)
-                        Using lReader As New StreamReader(lDeflate, Encoding.UTF8)
-                            Return lReader.ReadToEnd()
-                        End Using
+            Using lTarget As New MemoryStream
+                Try
+                    Using lDeflate As New DeflateStream(New MemoryStream(lBytes), CompressionMode.Decompress)
+                        lDeflate.CopyTo(lTarget)
                     End Using
-                End Using
-            Catch ex As InvalidDataException
-                Throw New FormatException("The text is not compressed.", ex)
-            End Try
+                Catch ex As IOException
+                End Try
+                Return Encoding.UTF8.GetString(lTarget.ToArray())
+            End Using
         End Function
     End Class
 

@@ -179,8 +179,8 @@ Namespace com.sap.bi.et.selector.BExSelectorDialog
             For Each lValue As SelectorValue In iValues
                 pList.Items.Add(New ListViewItem(lValue.Display) With {.Name = lValue.Key, .Tag = lValue})
             Next
-            Dim lOk As New Button With {.Name = "btnOK", .Text = "OK", .DialogResult = DialogResult.OK, .Anchor = AnchorStyles.Top Or AnchorStyles.Right}
-            Dim lCancel As New Button With {.Name = "btnCancel", .Text = "Cancel", .DialogResult = DialogResult.Cancel, .Anchor = AnchorStyles.Top Or AnchorStyles.Right}
+            Dim lOk As New Button With {.Name = "btnOK", .Text = "OK", .DialogResult = DialogResult.OK}
+            Dim lCancel As New Button With {.Name = "btnCancel", .Text = "Cancel", .DialogResult = DialogResult.Cancel}
             Dim lButtons As New Panel With {.Dock = DockStyle.Bottom, .Height = 40}
             lOk.Location = New Point(ClientSize.Width - 170, 8)
             lCancel.Location = New Point(ClientSize.Width - 85, 8)
