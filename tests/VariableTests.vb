@@ -74,6 +74,12 @@ Public Class VariableTests
         Dim lErrors As List(Of String) = lApp.Messages.Cast(Of BExMessage)().Where(Function(m) m.MsgTy = BExMessage.MessageType.Error).Select(Function(m) m.Text).ToList()
         Assert.Equal(New String() {"Enter a value for the mandatory variable Calendar Year", "Value 1999 is not valid for variable Calendar Year"}, lErrors)
         Assert.False(lApp.VariableContainer.Submitted)
+
+        ' A value emptied on the screen is missing, though the server held one.
+        lApp = Open("SALES_BY_YEAR", "2024")
+        Variable(lApp, "VAR_YEAR").VariableValues.RemoveAll()
+        Assert.False(lApp.VariableContainer.CheckVariables())
+        Assert.Contains(lApp.Messages.Cast(Of BExMessage)(), Function(m) m.Text = "Enter a value for the mandatory variable Calendar Year")
     End Sub
 
     <Fact>
@@ -99,6 +105,16 @@ Public Class VariableTests
         lApp.VariableContainer.SubmitVariables()
         lApp.FrontendUpdate()
         Assert.Equal(FactSum("0REVENUE", "0CALYEAR=2024"), Revenue(lApp))
+
+        ' VAR_COUNTRY takes several values.
+        lApp = Open("SALES_BY_COUNTRY", "2024")
+        Dim lCountry As BExVariable = Variable(lApp, "VAR_COUNTRY")
+        For Each lKey As String In New String() {"DE", "FR"}
+            lCountry.VariableValues.AddValue(New BExValues.VariableValue With {.VarID = lCountry.Name, .VarHandle = lCountry.Handle, .LowInt = lKey, .VarLowExt = lKey})
+        Next
+        lApp.VariableContainer.SubmitVariables()
+        lApp.FrontendUpdate()
+        Assert.Equal(FactSum("0REVENUE", "0CALYEAR=2024", "0COUNTRY=DE") + FactSum("0REVENUE", "0CALYEAR=2024", "0COUNTRY=FR"), Revenue(lApp))
     End Sub
 
     <Fact>

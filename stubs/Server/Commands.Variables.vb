@@ -46,9 +46,10 @@ Namespace BackendStandIn
                 Case "VARIABLE_SCREEN_OPEN", "VARIABLE_SCREEN_CLOSE"
                     iCall.Output = ""
                 Case "VAR_CHECK", "VAR_SUBMIT"
-                    ' A request without values submits the values the server holds.
+                    ' A submit without values submits the values the server holds; a check
+                    ' without values checks that no variable has one.
                     Dim lValues As Dictionary(Of String, List(Of Selection)) = lWorkbook.VariableValues
-                    If lRequest.Has("VAR_ID") Then lValues = MergeValues(lWorkbook, RequestValues(lRequest))
+                    If lRequest.Has("VAR_ID") OrElse lRequest("SUBCMD") = "VAR_CHECK" Then lValues = MergeValues(lWorkbook, RequestValues(lRequest))
                     Dim lErrors As New List(Of BICS_PROV_MESSAGE)
                     For Each lVariable As KeyValuePair(Of QueryVariable, QueryDefinition) In WorkbookVariables(lWorkbook)
                         CheckVariable(lVariable.Key, lValues, True, lErrors)

@@ -136,6 +136,11 @@ Namespace BackendStandIn
         Public Text As String
         Public Characteristic As String
         Public Mandatory As Boolean
+        ''' <summary>
+        ''' The kind of values it takes: P a single value, M several values, I an interval, S a
+        ''' selection option.
+        ''' </summary>
+        Public Selection As String
     End Class
 
     Public Class QueryDefinition
@@ -294,7 +299,8 @@ Namespace BackendStandIn
             Next
             For Each lVariable As XElement In iElement.Elements("variable")
                 lQuery.Variables.Add(New QueryVariable With {.Name = Attr(lVariable, "name"), .Text = Attr(lVariable, "text"), _
-                                                             .Characteristic = Attr(lVariable, "characteristic"), .Mandatory = Attr(lVariable, "mandatory") = "X"})
+                                                             .Characteristic = Attr(lVariable, "characteristic"), .Mandatory = Attr(lVariable, "mandatory") = "X", _
+                                                             .Selection = If(Attr(lVariable, "selection") = "", "P", Attr(lVariable, "selection"))})
             Next
             For Each lFilter As XElement In iElement.Elements("filter")
                 lQuery.Filters(Attr(lFilter, "characteristic")) = Attr(lFilter, "value")

@@ -321,7 +321,7 @@ Namespace BackendStandIn
                 Dim lVar As QueryVariable = lVariable.Key
                 Dim lCha As Characteristic = Model.Characteristics(lVar.Characteristic)
                 Dim lVarId As XElement = E("VAR_ID", E("VNAM", lVar.Name), E("HANDLE", "0001"))
-                lDefinitions.Add(E("RSR_S_VARIABLE_DEFINITION", lVarId, E("HANDLE", "0001"), E("VARTYP", "1"), E("VPARSEL", "P"), _
+                lDefinitions.Add(E("RSR_S_VARIABLE_DEFINITION", lVarId, E("HANDLE", "0001"), E("VARTYP", "1"), E("VPARSEL", lVar.Selection), _
                                    E("ENTRYTP", If(lVar.Mandatory, "1", "0")), E("VNAM", lVar.Name), E("VTXT", lVar.Text), E("HELP_AVAIL", "X"), _
                                    E("IOBJNM", lCha.Name), E("IOBJTXT", lCha.Text), E("QTITLE", lVariable.Value.Text), _
                                    E("OUTPUTLEN", "30"), E("DATATP", "CHAR"), E("PERSONALIZED", VariablePersonalization(lVar.Name)), E("DYNCHANGE", ""), E("PRSNT1", "E")))
