@@ -74,6 +74,9 @@ Public Class VariableTests
         Dim lErrors As List(Of String) = lApp.Messages.Cast(Of BExMessage)().Where(Function(m) m.MsgTy = BExMessage.MessageType.Error).Select(Function(m) m.Text).ToList()
         Assert.Equal(New String() {"Enter a value for the mandatory variable Calendar Year", "Value 1999 is not valid for variable Calendar Year"}, lErrors)
         Assert.False(lApp.VariableContainer.Submitted)
+        Dim lWrong As BExMessage = lApp.Messages.Cast(Of BExMessage)().First(Function(m) m.TextNR = "003")
+        Assert.Equal("The value 1999 does not exist in the master data of Calendar Year.", _
+                     BExTextPool.BWMessageLongText(lWrong.Arbgb, lWrong.TextNR, lWrong.Text, New String() {lWrong.MSGV1, lWrong.MSGV2, lWrong.MSGV3, lWrong.MSGV4}))
 
         ' A value emptied on the screen is missing, though the server held one.
         lApp = Open("SALES_BY_YEAR", "2024")

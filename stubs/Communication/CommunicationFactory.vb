@@ -217,7 +217,8 @@ Namespace com.sap.bi.et.Communication
 
         ''' <summary>
         ''' The server's text for the group and key when it has one, else iDefaultText; the
-        ''' arguments replace the placeholders &amp;1 to &amp;4, and then each plain &amp; in order.
+        ''' arguments replace the placeholders &amp;1 to &amp;4, or in a text without them each plain
+        ''' &amp; in order.
         ''' </summary>
         Public Shared Function BWTextReport(ByVal iTextGroup As String, ByVal iKey As String, ByVal iDefaultText As String, ByVal ParamArray iArgs As String()) As String
             Dim lText As String = Nothing
@@ -250,7 +251,7 @@ Namespace com.sap.bi.et.Communication
                 Return iText
             End If
             Dim lText As String = iText
-            If lText.Contains("&1") Then
+            If RegularExpressions.Regex.IsMatch(lText, "&[1-4]") Then
                 For i As Integer = 0 To Math.Min(iArgs.Length, 4) - 1
                     lText = lText.Replace("&" & (i + 1).ToString(), If(iArgs(i), ""))
                 Next
