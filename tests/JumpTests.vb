@@ -111,6 +111,7 @@ Public Class JumpTests
         Assert.Equal(WebAddress() & "/documents?DOCTYPE=META&TLOGO=ELEM&OBJNM=SALES_OVERVIEW", lDp.DocumentationIntegrationURLMeta)
         Assert.Equal(WebAddress() & "/documents?DOCTYPE=META&TLOGO=IOBJ&OBJNM=0COUNTRY", lCountry.DocumentationIntegrationURLMeta())
         Assert.Equal(WebAddress() & "/documents?DOCTYPE=MSD&OBJNM=0COUNTRY&CHAVL=DE", lCountry.DocumentationIntegrationURLMSD("DE"))
+        Assert.Equal(WebAddress() & "/documents?DOCTYPE=META&TLOGO=IOBJ&OBJNM=0REVENUE", lDp.Request.Dimensions("KEYFIGURES").DocumentationIntegrationURLMSD("REVENUE"))
         Assert.Equal(lCellLink, lDp.Request.DocumentationIntegrationURLTran(lCell.Y, lCell.X))
 
         ' With the server's own browser the cell is looked up in the data provider itself.

@@ -91,7 +91,8 @@ Namespace BackendStandIn
                 Dim lType As String = If(lMember.IsLocal, "C", If(lMember.Steps IsNot Nothing, "F", "S"))
                 lMems.Add(E("RSR_XLS_S_MEM", E("IOBJNM", iDp.Query.StructureName), E("CHAVL", lMember.Name), E("CHAVLTXT", lMember.Text), _
                             E("POSIT", lPosit.ToString(CultureInfo.InvariantCulture)), E("HIDDEN", If(lMember.Hidden, "Y", "")), _
-                            E("MEM_TYPE", lType), E("PARENT", ""), E("DRILLSTATE", ""), E("HASDEFAULTDOCU", ""), E("MAPNAME", "")))
+                            E("MEM_TYPE", lType), E("PARENT", ""), E("DRILLSTATE", ""), E("HASDEFAULTDOCU", ""), E("MAPNAME", ""), _
+                            E("BASED_ON_TLOGO", If(lMember.KeyFigure <> "", "IOBJ", If(lMember.IsLocal, "", "ELEM"))), E("BASED_ON_OBJNM", lMember.KeyFigure)))
                 If lMember.IsLocal Then
                     WriteFormula(lMember, lCons, lFacs)
                 End If
