@@ -98,6 +98,9 @@ Public Class WorkbookTests
         Dim lApp As New HostWorkbook()
         Dim lDp As BExDataProvider = SetDataProvider(lApp, "DP_1", "SALES_OVERVIEW")
         SetDataProvider(lApp, "DP_2", "SALES_PLAN")
+        Dim lYearDp As BExDataProvider = SetDataProvider(lApp, "DP_3", "SALES_BY_YEAR")
+        lApp.DisplayObject = New ConsoleDisplay
+        Console.SetIn(New StringReader("2024" & vbLf))
         lApp.Synchronize = True
         lDp.Request.Dimensions("0CALYEAR").Filters.SetFilterValue("2024")
         lDp.SetProvideResultOffline(True)
@@ -113,7 +116,7 @@ Public Class WorkbookTests
 
         Assert.Equal(Not iCompressed, lText.StartsWith("<?xml"))
         Assert.Equal("Sales", lKept.Description)
-        Assert.Equal(2, lKept.DataProviders.Count)
+        Assert.Equal(3, lKept.DataProviders.Count)
         Dim lKeptDp As BExDataProvider = lKept.DataProviders("DP_1")
         Assert.False(lKeptDp.Online)
         Assert.True(lKeptDp.ProvideResultOffline)
@@ -134,6 +137,7 @@ Public Class WorkbookTests
         Assert.True(lKeptDp.Online)
         Assert.Equal(GridLines(lDp), GridLines(lKeptDp))
         Assert.Equal(lLines2, GridLines(lKept.DataProviders("DP_2")))
+        Assert.Equal(GridLines(lYearDp), GridLines(lKept.DataProviders("DP_3")))
     End Sub
 
     <Fact>

@@ -231,8 +231,8 @@ Namespace BackendStandIn
         ''' <summary>
         ''' The variable values INIT brings: the start variant's values for variables without a
         ''' value, then the values the front end set (REQUEST/VAR of each data provider in the
-        ''' page) unless the page's state mode says to ignore them. Values not in the master data
-        ''' are reported and not taken.
+        ''' page, unless they are the rows of its last template) unless the page's state mode says
+        ''' to ignore them. Values not in the master data are reported and not taken.
         ''' </summary>
         Friend Sub ApplyInitVariables(ByVal iWorkbook As WorkbookState, ByVal iPage As XElement, ByVal iRequest As ServerRequest, ByVal tMessages As BICS_PROV_T_MESSAGE)
             Dim lVariant As SavedVariant = FindVariant(iRequest("START_VARIANT"))
@@ -243,7 +243,9 @@ Namespace BackendStandIn
             End If
             If iPage Is Nothing OrElse iPage.Element("T_DATAPROVIDER") Is Nothing OrElse ServerModel.Child(iPage, "STATE_MODE") = "I" Then Return
             Dim lSent As New Dictionary(Of String, List(Of Selection))
-            For Each lRow As XElement In iPage.Element("T_DATAPROVIDER").Descendants("RRX_VAR")
+            Dim lSetByFrontEnd As Func(Of XElement, Boolean) = Function(p) iWorkbook.DataProvider(ServerModel.Child(p, "NAME")) Is Nothing OrElse _
+                                                                      iWorkbook.DataProvider(ServerModel.Child(p, "NAME")).VariableRows <> VariableRowsText(p)
+            For Each lRow As XElement In iPage.Element("T_DATAPROVIDER").Elements("RSR_SX_DATAPROVIDER").Where(lSetByFrontEnd).SelectMany(Function(p) p.Descendants("RRX_VAR"))
                 Dim lName As String = ServerModel.Child(lRow, "VNAM")
                 If Not lSent.ContainsKey(lName) Then lSent(lName) = New List(Of Selection)
                 Dim lSelection As Selection = Selection.FromRange(lRow)
@@ -261,6 +263,14 @@ Namespace BackendStandIn
             Next
             ReportErrors(tMessages, lErrors)
         End Sub
+
+        ''' <summary>
+        ''' The variable rows (RRX_VAR) under the element as one text.
+        ''' </summary>
+        Friend Shared Function VariableRowsText(ByVal iElement As XElement) As String
+            Return String.Join(";", iElement.Descendants("RRX_VAR").Select(Function(r) String.Join(" ", ServerModel.Child(r, "VNAM"), ServerModel.Child(r, "SIGN"), _
+                                                                                                       ServerModel.Child(r, "OPT"), ServerModel.Child(r, "LOW"), ServerModel.Child(r, "HIGH"))))
+        End Function
 
 #End Region
 

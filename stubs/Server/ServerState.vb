@@ -304,6 +304,11 @@ Namespace BackendStandIn
         Public History As New List(Of NavigationState)
         Public HistoryIndex As Integer = -1
         Public LastRefreshed As DateTime = DateTime.Now
+        ''' <summary>
+        ''' The variable rows of its last template (VariableRowsText), which the front end sends
+        ''' back with INIT unless it set others.
+        ''' </summary>
+        Public VariableRows As String
 
         ''' <summary>
         ''' Remembers the current navigation before a command changes it, for BACK; a new step

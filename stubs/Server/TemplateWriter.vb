@@ -24,7 +24,7 @@ Namespace BackendStandIn
             Dim lProviders As New XElement("T_DATAPROVIDER")
             For Each lDp As DataProviderState In iWorkbook.DataProviders
                 If iDataProviders.Count = 0 OrElse iDataProviders.Contains(lDp.Name) Then
-                    lProviders.Add(WriteDataProvider(lDp))
+                    lProviders.Add(WriteDataProvider(iWorkbook, lDp))
                 End If
             Next
             Dim lPage As XElement = E("PAGE", E("PAGENO", "1"), E("VERSION", "1"), lProviders, _
@@ -34,16 +34,16 @@ Namespace BackendStandIn
             Return lPage.ToString(SaveOptions.DisableFormatting)
         End Function
 
-        Private Function WriteDataProvider(ByVal iDp As DataProviderState) As XElement
+        Private Function WriteDataProvider(ByVal iWorkbook As WorkbookState, ByVal iDp As DataProviderState) As XElement
             Dim lProvider As InfoProvider = Model.InfoProviders(iDp.Query.InfoProvider)
-            Return E("RSR_SX_DATAPROVIDER", E("NAME", iDp.Name), WriteRequest(iDp), _
+            Return E("RSR_SX_DATAPROVIDER", E("NAME", iDp.Name), WriteRequest(iWorkbook, iDp), _
                      E("PROFF", Flag(iDp.ResultOffline)), E("RQV", Flag(iDp.ReferenceView)), _
                      E("QUERY", iDp.Query.Name), E("QUERY_VIEW", iDp.ViewId), E("QUERY_VIEW_TEXT", iDp.ViewText), _
                      E("INFOCUBE", lProvider.Name), E("GENUNIID", iDp.GenUniId), E("INFOCUBETEXT", lProvider.Text), _
                      E("POSITION", iDp.Position.ToString(CultureInfo.InvariantCulture)))
         End Function
 
-        Private Function WriteRequest(ByVal iDp As DataProviderState) As XElement
+        Private Function WriteRequest(ByVal iWorkbook As WorkbookState, ByVal iDp As DataProviderState) As XElement
             Dim lNav As NavigationState = iDp.Navigation
             Dim lDims As New XElement("DIM")
             Dim lMems As New XElement("MEM")
@@ -110,7 +110,7 @@ Namespace BackendStandIn
             For Each lDefinition As Definition In lNav.Definitions
                 WriteDefinition(iDp, lDefinition, lCons, lFacs)
             Next
-            Return E("REQUEST", lDims, lMems, lCons, lFacs, lAtrs, lCels, E("DRILL"), WriteProperties(iDp), E("VAR"), _
+            Return E("REQUEST", lDims, lMems, lCons, lFacs, lAtrs, lCels, E("DRILL"), WriteProperties(iDp), WriteVariableRows(iWorkbook, iDp), _
                      E("HANDLE", iDp.Handle.ToString("0000", CultureInfo.InvariantCulture)), WriteState(iDp), WriteReceivers(iDp.Query, "RECIEVER"), lKids)
         End Function
 
@@ -343,6 +343,25 @@ Namespace BackendStandIn
             Dim lPossible As Boolean = lDefinitions.HasElements
             Return E(iElementName, E("NECESSARY", Flag(lNecessary AndAlso Not iWorkbook.VariablesSubmitted)), E("POSSIBLE", Flag(lPossible)), _
                      lDefinitions, lValues, E("T_MESSAGE"), E("SUBMITTED", Flag(iWorkbook.VariablesSubmitted OrElse Not lPossible)), E("T_RUNTIME_INFO"))
+        End Function
+
+        ''' <summary>
+        ''' The values of the variables of the data provider's query as rows of its request, which
+        ''' the front end keeps with the workbook and sends with INIT; the data provider remembers
+        ''' them.
+        ''' </summary>
+        Private Function WriteVariableRows(ByVal iWorkbook As WorkbookState, ByVal iDp As DataProviderState) As XElement
+            Dim lRows As New XElement("VAR")
+            For Each lVar As QueryVariable In iDp.Query.Variables
+                Dim lSelections As List(Of Selection) = Nothing
+                If Not iWorkbook.VariableValues.TryGetValue(lVar.Name, lSelections) Then Continue For
+                For Each lSelection As Selection In lSelections
+                    lRows.Add(E("RRX_VAR", E("VNAM", lVar.Name), E("VARTYP", "1"), E("VPARSEL", lVar.Selection), E("SIGN", lSelection.Sign), E("OPT", lSelection.Opt), _
+                                E("LOW", lSelection.Low), E("LOW_EXT", lSelection.Low), E("HIGH", lSelection.High), E("HIGH_EXT", lSelection.High), E("IOBJNM", lVar.Characteristic)))
+                Next
+            Next
+            iDp.VariableRows = VariableRowsText(lRows)
+            Return lRows
         End Function
 
         ''' <summary>
