@@ -46,9 +46,10 @@ Namespace BackendStandIn
                 Case "VARIABLE_SCREEN_OPEN", "VARIABLE_SCREEN_CLOSE"
                     iCall.Output = ""
                 Case "VAR_CHECK", "VAR_SUBMIT"
-                    ' A request without values submits the values the server holds.
+                    ' A submit without values submits the values the server holds; a check
+                    ' without values checks that no variable has one.
                     Dim lValues As Dictionary(Of String, List(Of Selection)) = lWorkbook.VariableValues
-                    If lRequest.Has("VAR_ID") Then lValues = MergeValues(lWorkbook, RequestValues(lRequest))
+                    If lRequest.Has("VAR_ID") OrElse lRequest("SUBCMD") = "VAR_CHECK" Then lValues = MergeValues(lWorkbook, RequestValues(lRequest))
                     Dim lErrors As New List(Of BICS_PROV_MESSAGE)
                     For Each lVariable As KeyValuePair(Of QueryVariable, QueryDefinition) In WorkbookVariables(lWorkbook)
                         CheckVariable(lVariable.Key, lValues, True, lErrors)
@@ -230,8 +231,8 @@ Namespace BackendStandIn
         ''' <summary>
         ''' The variable values INIT brings: the start variant's values for variables without a
         ''' value, then the values the front end set (REQUEST/VAR of each data provider in the
-        ''' page) unless the page's state mode says to ignore them. Values not in the master data
-        ''' are reported and not taken.
+        ''' page, unless they are the rows of its last template) unless the page's state mode says
+        ''' to ignore them. Values not in the master data are reported and not taken.
         ''' </summary>
         Friend Sub ApplyInitVariables(ByVal iWorkbook As WorkbookState, ByVal iPage As XElement, ByVal iRequest As ServerRequest, ByVal tMessages As BICS_PROV_T_MESSAGE)
             Dim lVariant As SavedVariant = FindVariant(iRequest("START_VARIANT"))
@@ -242,7 +243,9 @@ Namespace BackendStandIn
             End If
             If iPage Is Nothing OrElse iPage.Element("T_DATAPROVIDER") Is Nothing OrElse ServerModel.Child(iPage, "STATE_MODE") = "I" Then Return
             Dim lSent As New Dictionary(Of String, List(Of Selection))
-            For Each lRow As XElement In iPage.Element("T_DATAPROVIDER").Descendants("RRX_VAR")
+            Dim lSetByFrontEnd As Func(Of XElement, Boolean) = Function(p) iWorkbook.DataProvider(ServerModel.Child(p, "NAME")) Is Nothing OrElse _
+                                                                      iWorkbook.DataProvider(ServerModel.Child(p, "NAME")).VariableRows <> VariableRowsText(p)
+            For Each lRow As XElement In iPage.Element("T_DATAPROVIDER").Elements("RSR_SX_DATAPROVIDER").Where(lSetByFrontEnd).SelectMany(Function(p) p.Descendants("RRX_VAR"))
                 Dim lName As String = ServerModel.Child(lRow, "VNAM")
                 If Not lSent.ContainsKey(lName) Then lSent(lName) = New List(Of Selection)
                 Dim lSelection As Selection = Selection.FromRange(lRow)
@@ -260,6 +263,14 @@ Namespace BackendStandIn
             Next
             ReportErrors(tMessages, lErrors)
         End Sub
+
+        ''' <summary>
+        ''' The variable rows (RRX_VAR) under the element as one text.
+        ''' </summary>
+        Friend Shared Function VariableRowsText(ByVal iElement As XElement) As String
+            Return String.Join(";", iElement.Descendants("RRX_VAR").Select(Function(r) String.Join(" ", ServerModel.Child(r, "VNAM"), ServerModel.Child(r, "SIGN"), _
+                                                                                                       ServerModel.Child(r, "OPT"), ServerModel.Child(r, "LOW"), ServerModel.Child(r, "HIGH"))))
+        End Function
 
 #End Region
 
