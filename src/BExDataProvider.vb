@@ -1944,14 +1944,14 @@ Public Class BExDataProvider
     ' Process a command.
     Private Sub ProcessCmd(ByVal iParameter As BExParameter) Handles pApp.ProcessCmd
         ' Every provider of the application receives each command, and only the one named in
-        ' DATA_PROVIDER handles it.
+        ' DATA_PROVIDER handles it; a provider the same command removed does not.
         Dim lResult As String = ""
 
         Dim lData(1) As Byte
         Dim deSerRRIContext As New BExDeSer_RriContext
         ' The command should be processed by this object.
 
-        If iParameter("DATA_PROVIDER", 0) <> Name Then
+        If pInvalid OrElse iParameter("DATA_PROVIDER", 0) <> Name Then
             Exit Sub
         End If
 

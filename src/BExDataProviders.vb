@@ -98,7 +98,7 @@ Public Class BExDataProviders
     ''' </summary>
     Friend Sub Remove()
         Dim wDataProvider As BExDataProvider
-        For Each wDataProvider In Me
+        For Each wDataProvider In New ArrayList(pDic.Values)
             wDataProvider.Delete()
         Next wDataProvider
         pDic = Nothing
@@ -125,6 +125,7 @@ Public Class BExDataProviders
         wDP.Position = pDic.Count
         ' Add DataProvider to collection
         pDic.Add(iParameter("DATA_PROVIDER", 0), wDP)
+        AddHandler wDP.Remove, AddressOf DeleteDP
         ' The source named in COPY_DP must already be in this collection, because Item returns
         ' Nothing for unknown names.
         If iParameter("COPY_DP", 0) <> "" And wDP.View <> "" Then
@@ -178,6 +179,7 @@ Public Class BExDataProviders
             ' entries added.
             iDataProviders(i).Position = CStr(i)
             pDic.Add(iDataProviders(i).NAME, New BExDataProvider(iDataProviders(i), pApp))
+            AddHandler Item(iDataProviders(i).NAME).Remove, AddressOf DeleteDP
         Next i
     End Sub
 

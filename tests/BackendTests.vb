@@ -32,9 +32,18 @@ Public Class BackendTests
 
         Assert.Equal(BExDimension.BExAxis.Rows, lCopy.Request.Dimensions("0CALYEAR").Axis)
         Assert.Equal(FactSum("0QUANTITY", "0CALYEAR=2024"), lCopy.GetCellDataFromXY("0QUANTITY", "2024"))
-        lApp.DataProviders.Remove("DP_2")
+        Dim lParameter As New BExParameter
+        lParameter.Add("CMD", "REMOVE_DATA_PROVIDER")
+        lParameter.Add("DATA_PROVIDER", "DP_2")
+        lApp.Process(lParameter)
         Assert.Null(lApp.DataProviders("DP_2"))
         Assert.Equal(1, lApp.DataProviders.Count)
+        ' Set again on its name, the data provider is replaced; deleted, it leaves the collection.
+        lDp = SetDataProvider(lApp, "DP_1", "SALES_PLAN")
+        lApp.FrontendUpdate()
+        Assert.Equal("Sales Planning", lDp.Request.Properties.QueryDescription)
+        lDp.Delete()
+        Assert.Equal(0, lApp.DataProviders.Count)
     End Sub
 
     <Fact>

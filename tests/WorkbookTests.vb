@@ -134,6 +134,8 @@ Public Class WorkbookTests
         Assert.True(lKeptDp.Online)
         Assert.Equal(GridLines(lDp), GridLines(lKeptDp))
         Assert.Equal(lLines2, GridLines(lKept.DataProviders("DP_2")))
+        lKept.DataProviders("DP_2").Delete()
+        Assert.Null(lKept.DataProviders("DP_2"))
     End Sub
 
     <Fact>
