@@ -1521,11 +1521,13 @@ Public Class BExApplication
                         Properties.AllowDragAndDrop = Not Properties.AllowDragAndDrop
                         SetServerStateChanged()
                     Case "VALUE_CHECK"
-                        ' With DATA_PROVIDER present, nothing is checked here.
+                        ' With DATA_PROVIDER present, the named provider checks its values.
                         If Not iParameter.Exist("DATA_PROVIDER") Then
                             For Each lDataProvider In DataProviders
                                 lDataProvider.CheckValues()
                             Next
+                        Else
+                            RaiseEvent ProcessCmd(iParameter)
                         End If
                     Case "SHOW_VARIABLE_SCREEN"
                         ' The screen opens once per round trip unless it was cancelled. When a

@@ -49,7 +49,7 @@ Public Class PlanningTests
 
         Assert.Equal(2000.0, lGrid.SetData(2000, psBike))
         Assert.False(lApp.CheckPlanValuesTransferred(False))
-        lDp.CheckValues()
+        Command(lApp, "CMD", "VALUE_CHECK", "DATA_PROVIDER", "DP_1")
         Assert.True(lApp.CheckPlanValuesTransferred())
         lApp.FrontendUpdate()
         lGrid = lDp.Result.Grid
