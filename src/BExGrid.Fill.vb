@@ -82,6 +82,7 @@ Partial Public Class BExGrid
         pGrids = newGridS
         pRows = pRows + iNumber
         If iPos < pRefRow Then pRefRow = pRefRow + iNumber
+        ShiftKeys(pSetXxRow, pXxSetRow, iPos, iNumber)
 
     End Sub
 
@@ -126,6 +127,26 @@ Partial Public Class BExGrid
         pGrids = newGridS
         pColumns = pColumns + iNumber
         If iPos < pRefColumn Then pRefColumn = pRefColumn + iNumber
+        ShiftKeys(pSetXxColumn, pXxSetColumn, iPos, iNumber)
+
+    End Sub
+
+    ''' <summary>
+    ''' Moves the entries of a pair of member key tables (key to index, index to key) whose
+    ''' index is at or after iPos by iNumber, as lines are inserted there. Tables not built yet
+    ''' are left to BuildSetXx.
+    ''' </summary>
+    Private Shared Sub ShiftKeys(ByVal iSetXx As IDictionary, ByRef cXxSet As IDictionary, ByVal iPos As Integer, ByVal iNumber As Integer)
+
+        If iSetXx Is Nothing Then Return
+        For Each lKey As Object In New ArrayList(iSetXx.Keys)
+            If CInt(iSetXx(lKey)) >= iPos Then iSetXx(lKey) = CInt(iSetXx(lKey)) + iNumber
+        Next
+        Dim lXxSet As New Hashtable(cXxSet.Count)
+        For Each lIndex As Integer In cXxSet.Keys
+            lXxSet.Add(If(lIndex >= iPos, lIndex + iNumber, lIndex), cXxSet(lIndex))
+        Next
+        cXxSet = lXxSet
 
     End Sub
 

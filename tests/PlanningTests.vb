@@ -156,6 +156,8 @@ Public Class PlanningTests
         Assert.True(lGrid.Inputable(2, 1))
         Assert.Equal("Germany | Bicycle", String.Join(" | ", lGrid.Data(0, 2), lGrid.Data(1, 2)))
         Assert.Equal(lRows + 1, lGrid.RefRow)
+        Assert.Equal(Plan2025("0QUANTITY", "0COUNTRY=DE", "0PRODUCT=BIKE"), lGrid.GetData(New String() {"QUANTITY", "DE", "BIKE"}))
+        Assert.Equal("DE;BIKE", lGrid.MemberY(2))
 
         ' New columns copy the first data column.
         lDp.AppendColumns(1)
@@ -163,6 +165,7 @@ Public Class PlanningTests
         Assert.Equal(lColumns + 2, lGrid.Columns)
         Assert.Equal(lGrid.Cell(New Drawing.Point(3, 2)), lGrid.Cell(New Drawing.Point(2, 2)))
         Assert.True(lGrid.Inputable(lColumns + 1, 3))
+        Assert.Equal(Plan2025("0REVENUE", "0COUNTRY=DE", "0PRODUCT=BIKE"), lGrid.GetData(psBike))
     End Sub
 
     <Fact>
