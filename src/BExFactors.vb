@@ -216,6 +216,7 @@ Public Class BExFactor
 			Case "TC" : Return BExFactorOperator.TopN
 			Case "BC" : Return BExFactorOperator.BottomN
 			Case "TP" : Return BExFactorOperator.TopPercent
+			Case "BP" : Return BExFactorOperator.BottomPercent
 			Case "TS" : Return BExFactorOperator.TopSum
 			Case "BS" : Return BExFactorOperator.BottomTotal
 		End Select

@@ -148,6 +148,20 @@ Public Class DefinitionTests
         lApp.FrontendUpdate()
         Assert.Equal(New String() {"Country | Product", "Germany | Bicycle", "Germany | Result", "France | Bicycle", "France | Result", "United States | Bicycle", _
                                    "United States | Result", "Overall Result | '"}, RowCaptions(lDp, 2))
+        ' The bottom products making up 2 percent of each country's revenue, the gloves; they
+        ' stay when only the text changes.
+        lCondition = lDp.Request.Conditions(lCondition.ElementUId)
+        lCondition.Factors.Cast(Of BExFactor)().Single().Operator = BExFactor.BExFactorOperator.BottomPercent
+        lCondition.Factors.Cast(Of BExFactor)().Single().Low = "2"
+        lCondition.UpdateToServer()
+        lApp.FrontendUpdate()
+        lCondition = lDp.Request.Conditions(lCondition.ElementUId)
+        Assert.Equal(BExFactor.BExFactorOperator.BottomPercent, lCondition.Factors.Cast(Of BExFactor)().Single().Operator)
+        lCondition.Text = "Bottom 2 percent"
+        lCondition.UpdateToServer()
+        lApp.FrontendUpdate()
+        Assert.Equal(New String() {"Country | Product", "Germany | Gloves", "Germany | Result", "France | Gloves", "France | Result", "United States | Gloves", _
+                                   "United States | Result", "Overall Result | '"}, RowCaptions(lDp, 2))
 
         lCondition.SetActive(False)
         lApp.FrontendUpdate()
