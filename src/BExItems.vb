@@ -258,6 +258,7 @@ Public Class BExItems
             Case "SET_ITEM"
                 CreateItem(iParameter)
             Case "REMOVE_ITEM"
+                Delete(iParameter("ITEM_NAME", 0))
         End Select
     End Sub
 

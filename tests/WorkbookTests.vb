@@ -195,7 +195,7 @@ Public Class WorkbookTests
         lApp.Render(iDataProviders:=New ArrayList({lDp1}))
         Assert.Equal(New String() {"DP_1", "DP_2"}, lGrid1.Lines.Where(Function(l) l.StartsWith("DP_")).OrderBy(Function(l) l))
         Assert.Equal(GridLines(lDp1).Concat(GridLines(lDp2)).Count() + 2, lGrid1.Lines.Count)
-        lApp.Items.Delete("GRID_1")
+        Command(lApp, "CMD", "REMOVE_ITEM", "ITEM_NAME", "GRID_1")
         Assert.True(lGrid1.Deleted)
         Assert.Null(lApp.Items("GRID_1"))
         Assert.Equal(1, lApp.Items.Count)
