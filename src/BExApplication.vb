@@ -1798,7 +1798,7 @@ Public Class BExApplication
                             End If
                         End If
                     End If
-                    Return lVariableNeccessary
+                    Refresh = lVariableNeccessary
                 End If
             End If
             BExUtil.BExTrace.EndTrace("BExApplication.Refresh - Synchronize with Backend")

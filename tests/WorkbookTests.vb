@@ -358,6 +358,8 @@ Public Class WorkbookTests
             Assert.StartsWith("TraceLevel;Class;Method;", lLines.First(Function(l) l <> ""))
             Assert.Contains(lLines, Function(l) l.StartsWith("2;BExApplication.Refresh - Backend Call;"))
             Assert.Contains(lLines, Function(l) l.StartsWith("3;BExApplication.GetTemplate;"))
+            Assert.Contains(lLines, Function(l) l.StartsWith("2;BExApplication.Refresh - Synchronize with Backend;"))
+            Assert.Contains(lLines, Function(l) l.StartsWith("1;BExApplication.Refresh;"))
         Finally
             Environment.SetEnvironmentVariable("TEMP", lOldTemp)
             AppDomain.Unload(lDomain)
