@@ -138,6 +138,8 @@ Public Class WorkbookTests
         Assert.Equal(GridLines(lDp), GridLines(lKeptDp))
         Assert.Equal(lLines2, GridLines(lKept.DataProviders("DP_2")))
         Assert.Equal(GridLines(lYearDp), GridLines(lKept.DataProviders("DP_3")))
+        lKept.DataProviders("DP_2").Delete()
+        Assert.Null(lKept.DataProviders("DP_2"))
     End Sub
 
     <Fact>
@@ -199,7 +201,7 @@ Public Class WorkbookTests
         lApp.Render(iDataProviders:=New ArrayList({lDp1}))
         Assert.Equal(New String() {"DP_1", "DP_2"}, lGrid1.Lines.Where(Function(l) l.StartsWith("DP_")).OrderBy(Function(l) l))
         Assert.Equal(GridLines(lDp1).Concat(GridLines(lDp2)).Count() + 2, lGrid1.Lines.Count)
-        lApp.Items.Delete("GRID_1")
+        Command(lApp, "CMD", "REMOVE_ITEM", "ITEM_NAME", "GRID_1")
         Assert.True(lGrid1.Deleted)
         Assert.Null(lApp.Items("GRID_1"))
         Assert.Equal(1, lApp.Items.Count)
@@ -362,6 +364,8 @@ Public Class WorkbookTests
             Assert.StartsWith("TraceLevel;Class;Method;", lLines.First(Function(l) l <> ""))
             Assert.Contains(lLines, Function(l) l.StartsWith("2;BExApplication.Refresh - Backend Call;"))
             Assert.Contains(lLines, Function(l) l.StartsWith("3;BExApplication.GetTemplate;"))
+            Assert.Contains(lLines, Function(l) l.StartsWith("2;BExApplication.Refresh - Synchronize with Backend;"))
+            Assert.Contains(lLines, Function(l) l.StartsWith("1;BExApplication.Refresh;"))
         Finally
             Environment.SetEnvironmentVariable("TEMP", lOldTemp)
             AppDomain.Unload(lDomain)
