@@ -30,6 +30,7 @@ Public Class BackendTests
         Dim lCopy As BExDataProvider = lDp.CreateCopy("DP_2")
         lApp.FrontendUpdate()
 
+        Assert.Equal({0, 1}, {lDp.Position, lCopy.Position})
         Assert.Equal(BExDimension.BExAxis.Rows, lCopy.Request.Dimensions("0CALYEAR").Axis)
         Assert.Equal(FactSum("0QUANTITY", "0CALYEAR=2024"), lCopy.GetCellDataFromXY("0QUANTITY", "2024"))
         lApp.DataProviders.Remove("DP_2")
@@ -46,6 +47,11 @@ Public Class BackendTests
         Assert.False(lDp.Online)
         Assert.Equal(BExMessage.MessageType.Error, lApp.Messages.WorstMessageType)
         Assert.Contains(lApp.Messages.Cast(Of BExMessage)(), Function(m) m.Text.Contains("NO_SUCH_QUERY"))
+        ' It keeps its position on the server too: the next data provider comes after it.
+        Dim lNext As BExDataProvider = SetDataProvider(lApp, "DP_2", "SALES_OVERVIEW")
+        lApp.FrontendUpdate()
+        Assert.True(lNext.Online)
+        Assert.Equal(1, lNext.Position)
     End Sub
 
     <Fact>

@@ -170,7 +170,6 @@ Namespace BackendStandIn
         ''' </summary>
         Private Sub SetDataProvider(ByVal iWorkbook As WorkbookState, ByVal iRequest As ServerRequest, ByVal tMessages As BICS_PROV_T_MESSAGE)
             Dim lName As String = iRequest("DATA_PROVIDER")
-            Dim lOld As DataProviderState = iWorkbook.DataProvider(lName)
             Dim lDp As DataProviderState = Nothing
             Dim lCopy As DataProviderState = iWorkbook.DataProvider(iRequest("COPY_DP"))
             Dim lDefinition As XElement = Nothing
@@ -180,7 +179,7 @@ Namespace BackendStandIn
             If iRequest("DATA_PROVIDER_ID") <> "" Then
                 Dim lView As SavedView = FindView(iRequest("DATA_PROVIDER_ID"))
                 If lView Is Nothing Then
-                    AddMessage(tMessages, "001", iRequest("DATA_PROVIDER_ID"))
+                    NotFound(iWorkbook, iRequest, iRequest("DATA_PROVIDER_ID"), tMessages)
                     Return
                 End If
                 lDp = ViewDataProvider(lName, lView)
@@ -192,7 +191,7 @@ Namespace BackendStandIn
                 If lQueryName.Contains("/") Then lQueryName = lQueryName.Substring(lQueryName.IndexOf("/"c) + 1)
                 Dim lQuery As QueryDefinition = FindQuery(lQueryName)
                 If lQuery Is Nothing Then
-                    AddMessage(tMessages, "001", lQueryName)
+                    NotFound(iWorkbook, iRequest, lQueryName, tMessages)
                     Return
                 End If
                 lDp = NewDataProvider(lName, lQuery)
@@ -206,19 +205,44 @@ Namespace BackendStandIn
             lDp.ResultOffline = iRequest("PROFF") = "X"
             lDp.ReferenceView = iRequest("RQV") = "X"
             lDp.CellLimit = iRequest("CELL_LIMIT")
-            If lOld IsNot Nothing Then
-                lDp.Position = lOld.Position
-                iWorkbook.DataProviders.Remove(lOld)
-            Else
-                lDp.Position = If(iRequest("POSITION") = "", iWorkbook.DataProviders.Count, CInt(Val(iRequest("POSITION"))))
-                For Each lOther As DataProviderState In iWorkbook.DataProviders
-                    If lOther.Position >= lDp.Position Then lOther.Position += 1
-                Next
-            End If
-            iWorkbook.DataProviders.Add(lDp)
-            iWorkbook.Renumber()
+            Place(iWorkbook, lDp, iWorkbook.DataProviders, iRequest)
             ApplyVariableValuesFromRequest(iWorkbook, iRequest)
             UpdateSubmitted(iWorkbook)
+        End Sub
+
+        ''' <summary>
+        ''' Puts a data provider where the front end has it, into the list given (the workbook's
+        ''' data providers or those on unknown queries): SET_DATA_PROVIDER drops the one of the
+        ''' same name and sets the new one last (a copy too, whatever POSITION it sends);
+        ''' RESET_DATA_PROVIDER keeps the place of the one it resets, else takes POSITION.
+        ''' </summary>
+        Private Shared Sub Place(ByVal iWorkbook As WorkbookState, ByVal iDp As DataProviderState, ByVal cList As List(Of DataProviderState), ByVal iRequest As ServerRequest)
+            Dim lOld As DataProviderState = If(iWorkbook.DataProvider(iDp.Name), iWorkbook.Unknown.Find(Function(d) d.Name = iDp.Name))
+            iWorkbook.DataProviders.Remove(lOld)
+            iWorkbook.Unknown.Remove(lOld)
+            If iRequest.Command = "SET_DATA_PROVIDER" OrElse (lOld Is Nothing AndAlso iRequest("POSITION") = "") Then
+                iDp.Position = Integer.MaxValue
+            ElseIf lOld IsNot Nothing Then
+                iDp.Position = lOld.Position
+            Else
+                iDp.Position = CInt(Val(iRequest("POSITION")))
+                For Each lOther As DataProviderState In iWorkbook.DataProviders.Concat(iWorkbook.Unknown)
+                    If lOther.Position >= iDp.Position Then lOther.Position += 1
+                Next
+            End If
+            cList.Add(iDp)
+            iWorkbook.Renumber()
+        End Sub
+
+        ''' <summary>
+        ''' A query or view the server does not know: the message, and the data provider holds
+        ''' its place as in the front end (a reset that fails leaves the one it would reset).
+        ''' </summary>
+        Private Sub NotFound(ByVal iWorkbook As WorkbookState, ByVal iRequest As ServerRequest, ByVal iName As String, ByVal tMessages As BICS_PROV_T_MESSAGE)
+            AddMessage(tMessages, "001", iName)
+            If iRequest.Command = "SET_DATA_PROVIDER" OrElse iWorkbook.DataProvider(iRequest("DATA_PROVIDER")) Is Nothing Then
+                Place(iWorkbook, New DataProviderState With {.Name = iRequest("DATA_PROVIDER")}, iWorkbook.Unknown, iRequest)
+            End If
         End Sub
 
         ''' <summary>
@@ -279,6 +303,7 @@ Namespace BackendStandIn
                         Dim lName As String = ServerModel.Child(lDefinition, "NAME")
                         If iWorkbook.DataProvider(lName) IsNot Nothing Then Continue For
                         Dim lDp As DataProviderState = Nothing
+                        Dim lPosition As Integer = If(ServerModel.Child(lDefinition, "POSITION") = "", iWorkbook.DataProviders.Count, CInt(Val(ServerModel.Child(lDefinition, "POSITION"))))
                         Dim lView As SavedView = FindView(ServerModel.Child(lDefinition, "QUERY_VIEW"))
                         If lView IsNot Nothing Then
                             lDp = ViewDataProvider(lName, lView)
@@ -286,12 +311,14 @@ Namespace BackendStandIn
                             Dim lQuery As QueryDefinition = FindQuery(ServerModel.Child(lDefinition, "QUERY"))
                             If lQuery Is Nothing Then
                                 AddMessage(tMessages, "001", ServerModel.Child(lDefinition, "QUERY"))
+                                ' It holds its place all the same, as in the front end.
+                                If Not iWorkbook.Unknown.Exists(Function(d) d.Name = lName) Then iWorkbook.Unknown.Add(New DataProviderState With {.Name = lName, .Position = lPosition})
                                 Continue For
                             End If
                             lDp = NewDataProvider(lName, lQuery)
                         End If
                         ApplyDataProviderDefinition(lDp, lDefinition)
-                        lDp.Position = If(ServerModel.Child(lDefinition, "POSITION") = "", iWorkbook.DataProviders.Count, CInt(Val(ServerModel.Child(lDefinition, "POSITION"))))
+                        lDp.Position = lPosition
                         iWorkbook.DataProviders.Add(lDp)
                     Next
                     iWorkbook.Renumber()

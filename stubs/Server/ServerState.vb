@@ -327,6 +327,11 @@ Namespace BackendStandIn
         Public VariableValues As New Dictionary(Of String, List(Of Selection))
         Public VariablesSubmitted As Boolean
         Public Properties As New Dictionary(Of String, String)
+        ''' <summary>
+        ''' Data providers set on a query or view the server does not know: the front end gives
+        ''' them a position all the same, so they hold one here, and nothing else.
+        ''' </summary>
+        Public Unknown As New List(Of DataProviderState)
 
         Public Function DataProvider(ByVal iName As String) As DataProviderState
             For Each lDp As DataProviderState In DataProviders
@@ -336,13 +341,17 @@ Namespace BackendStandIn
         End Function
 
         ''' <summary>
-        ''' Numbers the data providers 0, 1, ... in their current order.
+        ''' Numbers the data providers, those on unknown queries among them, 0, 1, ... in their
+        ''' current order.
         ''' </summary>
         Public Sub Renumber()
-            DataProviders.Sort(Function(a, b) a.Position.CompareTo(b.Position))
-            For i As Integer = 0 To DataProviders.Count - 1
-                DataProviders(i).Position = i
+            Dim lAll As New List(Of DataProviderState)(DataProviders)
+            lAll.AddRange(Unknown)
+            lAll.Sort(Function(a, b) a.Position.CompareTo(b.Position))
+            For i As Integer = 0 To lAll.Count - 1
+                lAll(i).Position = i
             Next
+            DataProviders.Sort(Function(a, b) a.Position.CompareTo(b.Position))
         End Sub
     End Class
 
