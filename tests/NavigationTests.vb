@@ -72,6 +72,11 @@ Public Class NavigationTests
         Assert.Equal(2, lDp.Request.Dimensions("0CALYEAR").Posit)
         Assert.Equal(BExDimension.BExAxis.Rows, lDp.Request.Dimensions("0PRODUCT").Axis)
         Assert.Equal(Line("Bicycle | 2024", "0PRODUCT=BIKE", "0CALYEAR=2024"), GridLines(lDp)(1))
+
+        ' A characteristic after the structure has its result under each member.
+        lDp.Request.Dimensions.SetNavigationState({"KEYFIGURES", "0COUNTRY"}, {"0CALYEAR"}, {"0PRODUCT"})
+        lApp.FrontendUpdate()
+        Assert.Equal(String.Format("Revenue | Result | {0} | {1} | {2}", FactSum("0REVENUE", "0CALYEAR=2024"), FactSum("0REVENUE", "0CALYEAR=2025"), FactSum("0REVENUE")), GridLines(lDp)(4))
     End Sub
 
     <Fact>

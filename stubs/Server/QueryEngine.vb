@@ -206,7 +206,7 @@ Namespace BackendStandIn
                 Else
                     Expand(iDp, iAxis, iIndex + 1, lFacts, lPrefix, cTuples)
                     Dim lNext As DimensionState = iAxis(iIndex + 1)
-                    If Not lNext.IsStructure AndAlso Not lDimension.IsStructure AndAlso ShowsResult(lNext, Members(iDp, lNext, lFacts)) Then
+                    If Not lNext.IsStructure AndAlso ShowsResult(lNext, Members(iDp, lNext, lFacts)) Then
                         Dim lSubtotal As New AxisTuple
                         lSubtotal.Entries.AddRange(lPrefix)
                         lSubtotal.Entries.Add(New AxisEntry With {.Dimension = lNext, .IsResult = True, .Text = cResult})
