@@ -250,6 +250,8 @@ Public Class NavigationTests
         lProperties().SetUniversalPresentationHierarchyOnRows(True, 2)
         lProperties().SetZeroPresentation(BExProperties.BExZeroPresentation.Text, "none")
         lProperties().SetZeroSuppression(BExProperties.BExZeroSuppression.Active, BExProperties.BExZeroSuppressionAxis.Rows, True, False)
+        ' The products a country has no values for come as rows of zeros.
+        lDp.Request.Dimensions("0PRODUCT").SetResultAccessMode(BExDimension.BExResultSetAcessMode.MasterData)
         lApp.FrontendUpdate()
 
         Assert.False(lProperties().AllowInput)
@@ -268,6 +270,15 @@ Public Class NavigationTests
         Assert.Equal(BExProperties.BExZeroSuppression.Active, lProperties().ZeroSuppression)
         Assert.Equal(BExProperties.BExZeroSuppressionAxis.Rows, lProperties().ZeroSuppressionAxis)
         Assert.True(lProperties().ApplyZeroSuppressionToMembersOfStructure1)
+
+        ' The result applies them: no rows of zeros, each country on its first row only, and
+        ' the results above the values they sum up.
+        Dim lHeads As Func(Of IEnumerable(Of String)) = Function() GridLines(lDp).Skip(1).Select(Function(l) l.Substring(0, l.IndexOf(" | ", l.IndexOf(" | ") + 1)))
+        Assert.Equal({"Germany | Bicycle", "' | Helmet", "' | Helmet", "' | Result", "France | Bicycle", "' | Gloves", "' | Result", _
+                      "United States | Bicycle", "' | Gloves", "' | Helmet", "' | Result", "Overall Result | '"}, lHeads())
+        lProperties().SetResultPositionColumns(BExProperties.BExResultPositionColumns.Top)
+        lApp.FrontendUpdate()
+        Assert.Equal({"Overall Result | '", "Germany | Result", "' | Bicycle"}, lHeads().Take(3))
     End Sub
 
     <Fact>

@@ -45,6 +45,11 @@ Public Class ResultGridTests
         Assert.Equal("Sales Planning", lDp.Result.TextElements.Cast(Of BExTextElement)().First(Function(t) t.ID = "REPTXTLG").Value)
         Dim lFormat As BExFormat = lDp.Result.Formats.Cast(Of BExFormat)().First(Function(f) f.X1 = 3 AndAlso f.Y1 = 2)
         Assert.Equal("#,##0.00", lFormat.VBFormat)
+
+        ' With the results above their values the cells are read past them.
+        lDp.Request.Properties.SetResultPositionColumns(BExProperties.BExResultPositionColumns.Top)
+        lApp.FrontendUpdate()
+        Assert.Equal(FactSum("0REVENUE", "0CALYEAR=2025", "0COUNTRY=FR", "0PRODUCT=BIKE"), lDp.Result.Grid.GetData(New String() {"Revenue", "France", "Bicycle"}))
     End Sub
 
 End Class

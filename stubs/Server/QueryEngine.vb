@@ -142,7 +142,8 @@ Namespace BackendStandIn
 
         ''' <summary>
         ''' The positions of an axis: every combination of the members of its dimensions that
-        ''' has fact rows, with a result after the members of each dimension but the last.
+        ''' has fact rows, with a result after the members of each dimension but the last (before
+        ''' them when the results come first).
         ''' </summary>
         Friend Function BuildTuples(ByVal iDp As DataProviderState, ByVal iAxis As List(Of DimensionState), ByVal iFacts As List(Of FactRow)) As List(Of AxisTuple)
             Dim lTuples As New List(Of AxisTuple)
@@ -159,7 +160,7 @@ Namespace BackendStandIn
                     lTotal.Entries.Add(New AxisEntry With {.Dimension = iAxis(i), .IsEmpty = True})
                 Next
                 ' A structure further in keeps its members on the result.
-                lTuples.AddRange(WithMembers(iDp, iAxis, lTotal))
+                lTuples.InsertRange(If(ResultsFirst(iDp, lFirst.Axis), 0, lTuples.Count), WithMembers(iDp, iAxis, lTotal))
             End If
             Return lTuples
         End Function
@@ -204,6 +205,7 @@ Namespace BackendStandIn
                     lTuple.Entries.AddRange(lPrefix)
                     cTuples.Add(lTuple)
                 Else
+                    Dim lStart As Integer = cTuples.Count
                     Expand(iDp, iAxis, iIndex + 1, lFacts, lPrefix, cTuples)
                     Dim lNext As DimensionState = iAxis(iIndex + 1)
                     If Not lNext.IsStructure AndAlso ShowsResult(lNext, Members(iDp, lNext, lFacts)) Then
@@ -213,11 +215,21 @@ Namespace BackendStandIn
                         For i As Integer = iIndex + 2 To iAxis.Count - 1
                             lSubtotal.Entries.Add(New AxisEntry With {.Dimension = iAxis(i), .IsEmpty = True})
                         Next
-                        cTuples.AddRange(WithMembers(iDp, iAxis, lSubtotal))
+                        cTuples.InsertRange(If(ResultsFirst(iDp, lDimension.Axis), lStart, cTuples.Count), WithMembers(iDp, iAxis, lSubtotal))
                     End If
                 End If
             Next
         End Sub
+
+        ''' <summary>
+        ''' True when the results of the axis (Y rows, X columns) come before the members they sum
+        ''' up: at the top or on the left (query property 0000000104, see SetProperties).
+        ''' </summary>
+        Private Shared Function ResultsFirst(ByVal iDp As DataProviderState, ByVal iAxis As String) As Boolean
+            Dim lCode As String = Nothing
+            iDp.Navigation.Properties.TryGetValue("0000000104", lCode)
+            Return If(iAxis = "Y", lCode = "2" OrElse lCode = "4", lCode = "2" OrElse lCode = "3")
+        End Function
 
         Friend Function VisibleMembers(ByVal iDp As DataProviderState) As List(Of StructureMember)
             Return iDp.Navigation.Members.FindAll(Function(m) Not m.Hidden)
@@ -400,6 +412,8 @@ Namespace BackendStandIn
             Dim lColumns As List(Of AxisTuple) = BuildTuples(iDp, lColumnAxis, lFacts)
             lRows = ApplyConditions(iDp, lRowAxis, lRows, lFacts)
             lColumns = ApplyConditions(iDp, lColumnAxis, lColumns, lFacts)
+            lRows = SuppressZeros(iDp, lRows, lColumns, lFacts, True)
+            lColumns = SuppressZeros(iDp, lColumns, lRows, lFacts, False)
 
             ' Header columns: one per characteristic on the rows (two for key and text), one per
             ' structure. Header rows: one per dimension on the columns, at least one.
@@ -436,7 +450,7 @@ Namespace BackendStandIn
                     If lColumnAxis.Count = 0 Then
                         lResult.Cells.Add(New GridCell With {.X = lFirstX + c, .Y = y, .CellType = "EMT", .Data = ""})
                     Else
-                        lResult.Cells.Add(HeaderCell(lColumns(c).Entries(y - 1), lFirstX + c, y, Parts(lColumnAxis(y - 1))(0)))
+                        lResult.Cells.Add(Repeated(iDp, HeaderCell(lColumns(c).Entries(y - 1), lFirstX + c, y, Parts(lColumnAxis(y - 1))(0)), lColumns, c, y - 1))
                     End If
                 Next
             Next
@@ -444,7 +458,7 @@ Namespace BackendStandIn
             For r As Integer = 0 To lRows.Count - 1
                 Dim lY As Integer = lFirstY + r
                 For x As Integer = 1 To lHeaderColumns.Count
-                    lResult.Cells.Add(HeaderCell(lRows(r).Entries(lHeaderColumns(x - 1).Key), x, lY, lHeaderColumns(x - 1).Value))
+                    lResult.Cells.Add(Repeated(iDp, HeaderCell(lRows(r).Entries(lHeaderColumns(x - 1).Key), x, lY, lHeaderColumns(x - 1).Value), lRows, r, lHeaderColumns(x - 1).Key))
                 Next
                 For c As Integer = 0 To lColumns.Count - 1
                     lResult.Cells.Add(DataCell(iDp, lRows(r), lColumns(c), lFacts, lFirstX + c, lY, r + 1, c + 1))
@@ -492,9 +506,11 @@ Namespace BackendStandIn
                 lCell.Data = iEntry.Text
                 lCell.ChavlExt = iEntry.Key
             ElseIf iEntry.IsResult Then
+                ' The library passes over SUMME cells to find the characteristics of an axis
+                ' whose results come first.
                 lCell.CellType = "CT"
                 lCell.Data = iEntry.Text
-                lCell.ChavlExt = ""
+                lCell.ChavlExt = "SUMME"
             Else
                 lCell.CellType = If(iPart = "K", "CK", "CT")
                 lCell.Data = If(iPart = "K", iEntry.Key, iEntry.Text)
@@ -503,6 +519,41 @@ Namespace BackendStandIn
                 lCell.Drillstate = iEntry.DrillState
             End If
             Return lCell
+        End Function
+
+        ''' <summary>
+        ''' With repeated keys suppressed (query property 0000000100), the cell of a characteristic
+        ''' value shows nothing when the position before it has the same values up to this one.
+        ''' </summary>
+        Private Shared Function Repeated(ByVal iDp As DataProviderState, ByVal cCell As GridCell, ByVal iTuples As List(Of AxisTuple), ByVal iIndex As Integer, ByVal iEntry As Integer) As GridCell
+            If PropertyFlag(iDp, "0000000100") <> "X" OrElse iIndex = 0 OrElse (cCell.CellType <> "CK" AndAlso cCell.CellType <> "CT") Then Return cCell
+            For i As Integer = 0 To iEntry
+                Dim lEntry As AxisEntry = iTuples(iIndex).Entries(i)
+                Dim lBefore As AxisEntry = iTuples(iIndex - 1).Entries(i)
+                If lEntry.IsResult OrElse lEntry.IsEmpty OrElse lBefore.IsResult OrElse lBefore.IsEmpty OrElse lEntry.Key <> lBefore.Key Then Return cCell
+            Next
+            cCell.Data = ""
+            Return cCell
+        End Function
+
+        ''' <summary>
+        ''' Zero suppression (query property 0000000108: X, 2 and 6 active, 4, 1 and 3 on all
+        ''' values; for both axes, the columns, the rows): the positions of the axis whose values
+        ''' are all 0 go; when active, only their values in the results of the other axis count,
+        ''' if it has results. Positions of structure members go only when the suppression applies
+        ''' to the structure (0000000120).
+        ''' </summary>
+        Private Function SuppressZeros(ByVal iDp As DataProviderState, ByVal iTuples As List(Of AxisTuple), ByVal iOthers As List(Of AxisTuple), ByVal iFacts As List(Of FactRow), ByVal iRows As Boolean) As List(Of AxisTuple)
+            Dim lCode As String = Nothing
+            iDp.Navigation.Properties.TryGetValue("0000000108", lCode)
+            If Array.IndexOf(If(iRows, New String() {"X", "6", "4", "3"}, New String() {"X", "2", "4", "1"}), lCode) < 0 Then Return iTuples
+            Dim lOthers As List(Of AxisTuple) = iOthers
+            If Array.IndexOf(New String() {"X", "2", "6"}, lCode) >= 0 AndAlso iOthers.Exists(Function(o) o.IsResult()) Then lOthers = iOthers.FindAll(Function(o) o.IsResult())
+            Return iTuples.FindAll(Function(t) (t.Member() IsNot Nothing AndAlso PropertyFlag(iDp, "0000000120") <> "X") OrElse _
+                                       lOthers.Exists(Function(o)
+                                                          Dim lCell As GridCell = If(iRows, DataCell(iDp, t, o, iFacts, 0, 0, 0, 0), DataCell(iDp, o, t, iFacts, 0, 0, 0, 0))
+                                                          Return lCell.CellType <> "D" OrElse lCell.Value <> 0D
+                                                      End Function))
         End Function
 
         Private Function DataCell(ByVal iDp As DataProviderState, ByVal iRow As AxisTuple, ByVal iColumn As AxisTuple, ByVal iFacts As List(Of FactRow), ByVal iX As Integer, ByVal iY As Integer, ByVal iResultRow As Integer, ByVal iResultColumn As Integer) As GridCell
