@@ -43,6 +43,7 @@ Public Class ResultGridTests
         Assert.Equal("#NU", lGrid.GetData(New String() {"REVENUE", "DE", "Helmet"}))
         Assert.Equal("#NAME", lApp.BExGetCellData("REVENUE", "DE;BIKE", "DP_9"))
         Assert.Equal("Sales Planning", lDp.Result.TextElements.Cast(Of BExTextElement)().First(Function(t) t.ID = "REPTXTLG").Value)
+        Assert.Equal("2025", lDp.Result.TextElements.GetStaticFilterText("0CALYEAR"))
         Dim lFormat As BExFormat = lDp.Result.Formats.Cast(Of BExFormat)().First(Function(f) f.X1 = 3 AndAlso f.Y1 = 2)
         Assert.Equal("#,##0.00", lFormat.VBFormat)
 

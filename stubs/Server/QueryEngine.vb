@@ -615,7 +615,7 @@ Namespace BackendStandIn
         End Sub
 
         ''' <summary>
-        ''' Constants of the query and the filters of its free characteristics.
+        ''' Constants of the query, its fixed filters and the filters of its characteristics.
         ''' </summary>
         Private Sub AddTextElements(ByVal iWorkbook As WorkbookState, ByVal iDp As DataProviderState, ByVal cResult As ResultSet)
             Dim lProvider As InfoProvider = Model.InfoProviders(iDp.Query.InfoProvider)
@@ -624,6 +624,10 @@ Namespace BackendStandIn
             cResult.TextElements.Add(New ResultTextElement With {.Type = "C", .Name = "INFOCUBE", .Caption = "InfoProvider", .Value = lProvider.Text})
             cResult.TextElements.Add(New ResultTextElement With {.Type = "C", .Name = "ROLLUPTIME", .Caption = "Last Refreshed", _
                                                                  .Value = iDp.LastRefreshed.ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture)})
+            For Each lFilter As KeyValuePair(Of String, String) In iDp.Query.Filters
+                Dim lCha As Characteristic = Model.Characteristics(lFilter.Key)
+                cResult.TextElements.Add(New ResultTextElement With {.Type = "F", .Name = "FILTER_" & lFilter.Key, .Caption = lCha.Text, .Value = NodeOrValueText(lCha, lFilter.Value)})
+            Next
             For Each lDimension As DimensionState In iDp.Navigation.Dimensions.Values
                 If Not lDimension.IsStructure AndAlso lDimension.Filters.Count > 0 Then
                     Dim lCha As Characteristic = Model.Characteristics(lDimension.Name)
