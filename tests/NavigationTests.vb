@@ -271,9 +271,10 @@ Public Class NavigationTests
         Assert.Equal(BExProperties.BExZeroSuppressionAxis.Rows, lProperties().ZeroSuppressionAxis)
         Assert.True(lProperties().ApplyZeroSuppressionToMembersOfStructure1)
 
-        ' The result applies them: no rows of zeros, each country on its first row only, and
-        ' the results above the values they sum up.
-        Dim lHeads As Func(Of IEnumerable(Of String)) = Function() GridLines(lDp).Skip(1).Select(Function(l) l.Substring(0, l.IndexOf(" | ", l.IndexOf(" | ") + 1)))
+        ' The result applies them: a row of scaling factors above the data, no rows of zeros,
+        ' each country on its first row only, and the results above the values they sum up.
+        Assert.Equal(FactSum("0REVENUE", "0CALYEAR=2025", "0COUNTRY=DE", "0PRODUCT=BIKE"), lDp.Result.Grid.GetData({"REVENUE", "DE", "BIKE"}))
+        Dim lHeads As Func(Of IEnumerable(Of String)) = Function() GridLines(lDp).Skip(2).Select(Function(l) l.Substring(0, l.IndexOf(" | ", l.IndexOf(" | ") + 1)))
         Assert.Equal({"Germany | Bicycle", "' | Helmet", "' | Helmet", "' | Result", "France | Bicycle", "' | Gloves", "' | Result", _
                       "United States | Bicycle", "' | Gloves", "' | Helmet", "' | Result", "Overall Result | '"}, lHeads())
         lProperties().SetResultPositionColumns(BExProperties.BExResultPositionColumns.Top)

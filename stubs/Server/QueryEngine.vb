@@ -423,11 +423,14 @@ Namespace BackendStandIn
                     lHeaderColumns.Add(New KeyValuePair(Of Integer, String)(i, lPart))
                 Next
             Next
+            ' With the scaling factors displayed (query property 0000000101) a row of them
+            ' follows, above the first data row.
             Dim lHeaderRows As Integer = Math.Max(1, lColumnAxis.Count)
+            Dim lScalingRows As Integer = If(PropertyFlag(iDp, "0000000101") = "X", 1, 0)
             Dim lFirstX As Integer = lHeaderColumns.Count + 1
-            Dim lFirstY As Integer = lHeaderRows + 1
+            Dim lFirstY As Integer = lHeaderRows + lScalingRows + 1
             lResult.MaxX = lHeaderColumns.Count + lColumns.Count
-            lResult.MaxY = lHeaderRows + lRows.Count
+            lResult.MaxY = lFirstY - 1 + lRows.Count
 
             ' Corner: empty cells, the captions of the row characteristics in the last header row.
             For y As Integer = 1 To lHeaderRows
@@ -453,6 +456,12 @@ Namespace BackendStandIn
                         lResult.Cells.Add(Repeated(iDp, HeaderCell(lColumns(c).Entries(y - 1), lFirstX + c, y, Parts(lColumnAxis(y - 1))(0)), lColumns, c, y - 1))
                     End If
                 Next
+            Next
+            For x As Integer = 1 To lResult.MaxX * lScalingRows
+                Dim lMember As StructureMember = If(x < lFirstX, Nothing, lColumns(x - lFirstX).Member())
+                Dim lScaling As Integer = If(lMember Is Nothing, 0, iDp.Navigation.Settings(lMember.Name).Scaling)
+                lResult.Cells.Add(New GridCell With {.X = x, .Y = lFirstY - 1, .CellType = "EMT", _
+                                                     .Data = If(lScaling > 0, "*" & (10D ^ lScaling).ToString("#,##0", CultureInfo.InvariantCulture), "")})
             Next
             ' Data rows: row headers, then the data cells.
             For r As Integer = 0 To lRows.Count - 1
