@@ -447,10 +447,8 @@ Namespace BackendStandIn
                 Case "SET_RESULT_POSITION"
                     ' 0000000104 holds both: 1 bottom/right, 2 top/left, 3 bottom/left, 4 top/right
                     ' (results of the columns / of the rows).
-                    Dim lCode As String = Nothing
-                    If Not lProperties.TryGetValue("0000000104", lCode) Then lCode = "1"
-                    Dim lBottom As Boolean = lCode = "1" OrElse lCode = "3"
-                    Dim lRight As Boolean = lCode = "1" OrElse lCode = "4"
+                    Dim lBottom As Boolean = Not ResultsFirst(iDp, "Y")
+                    Dim lRight As Boolean = Not ResultsFirst(iDp, "X")
                     If lRequest("AXIS") = "Y" Then lBottom = lRequest("RESULT_POSITION") <> "TOP" Else lRight = lRequest("RESULT_POSITION") <> "TOP"
                     lProperties("0000000104") = If(lBottom, If(lRight, "1", "3"), If(lRight, "4", "2"))
                 Case Else
