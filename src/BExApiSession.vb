@@ -230,7 +230,7 @@ Friend Class BExAPITexts
     ''' </summary>
     Friend Shared ReadOnly Property DataProviderNotOnline(ByVal iDataProviderName As String) As String
         Get
-            Return BExTextPool.BWTextReport("RSR_BEXANALYZER_TEXT", "708", "The DataProvider " + iDataProviderName + "is not online.", iDataProviderName)
+            Return BExTextPool.BWTextReport("RSR_BEXANALYZER_TEXT", "708", "The DataProvider " + iDataProviderName + " is not online.", iDataProviderName)
         End Get
     End Property
 
