@@ -366,7 +366,7 @@ Public NotInheritable Class BExApplicationProperties
                     Case "#NU" : NotUniqueValue = CStr(Propty.VALUE)
                     Case "NO_WRAP" : NoWrap = CBool(IIf(Propty.VALUE = "X", True, False))
                     Case "SUPPORT_SINGLE_DP_REFRESH" : SupportSingleDataProviderRefresh = CBool(IIf(Propty.VALUE = "X", True, False))
-                    Case "USE_OPTIMIZE_STORAGE" : UseOptimizeStorage = True
+                    Case "USE_OPTIMIZE_STORAGE" : UseOptimizeStorage = CBool(IIf(Propty.VALUE = "X", True, False))
                     Case "OPTIMIZE_LARGE_WORKBOOK" : OptimizeForLargeWorkbook = CBool(IIf(Propty.VALUE = "X", True, False))
                 End Select
             Next
