@@ -83,6 +83,7 @@ Imports System.Xml
         ' With ANA_SERIALIZE_PARTS active, only visible attributes are written, and the array
         ' is sized to exactly that number.
         If BExUtil.isActiveANA_SERIALIZE_PARTS Then
+            Synchonrize()
             Dim oVisAttr As New ArrayList
             For Each oAttribute In Me
                 If oAttribute.Visible Then
