@@ -32,7 +32,8 @@ Public Class BExCharacteristicRestrictions
 #Region "Properties"
     Default Public ReadOnly Property Item(ByVal iIndex As Integer) As BExCharacteristicRestriction
         Get
-            Return CType(pDic.Item(iIndex), BExCharacteristicRestriction)
+            Dim Values As New ArrayList(pDic.Values)
+            Return CType(Values(iIndex), BExCharacteristicRestriction)
         End Get
     End Property
 
