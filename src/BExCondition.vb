@@ -329,14 +329,12 @@ Public Class BExCondition
                 End Select
 
                 p.Add("ACTIVE", td, strActive)
-                ' An Independent entry writes ALL_IOBJNM on row 0 and restarts the numbering, so
-                ' the entry after it uses row 1 again. Hashtable order decides which rows the
-                ' entries get.
+                ' An Independent entry writes ALL_IOBJNM on row 0 and uses no numbered row.
+                ' Hashtable order decides which rows the entries get.
                 td = 1
                 For Each Cond In pDimensions
                     If Cond.InfoObject = BExConditionCharacteristic.BExConditionInfoObject.Independent Then
-                        td = 0
-                        p.Add("ALL_IOBJNM", td, "X")
+                        p.Add("ALL_IOBJNM", 0, "X")
                     Else
                         Select Case Cond.InfoObject
                             Case BExConditionCharacteristic.BExConditionInfoObject.Independent
@@ -351,9 +349,8 @@ Public Class BExCondition
                                 CharText = Cond.Dimension.InfoObject
                         End Select
                         p.Add("IOBJNM", td, CharText)
+                        td += 1
                     End If
-
-                    td += 1
                 Next
 
                 ' Factor rows reuse the row numbers of the characteristic rows under different
