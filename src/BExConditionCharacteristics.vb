@@ -25,7 +25,8 @@ Public Class BExConditionCharacteristics
 
     Default ReadOnly Property Item(ByVal iIndex As Integer) As BExConditionCharacteristic
         Get
-            Return DirectCast(pDic(iIndex), BExConditionCharacteristic)
+            Dim lValues As New ArrayList(pDic.Values)
+            Return DirectCast(lValues(iIndex), BExConditionCharacteristic)
         End Get
     End Property
 
