@@ -14,7 +14,7 @@ Imports com.sap.bi.et.Communication
 Public Class BExCurrencyTranslation
 
 	Private Shared psCurrencies() As BExCurrency
-	Private Shared psTranslation() As BExTranslation
+	Private Shared psTranslation() As BExTranslation = New BExTranslation() {}
 
     Public Class BExTranslation
         Private pName, pText, pTargetCurrency As String
