@@ -1154,7 +1154,7 @@ Imports System.Globalization
                             chainus.CharacteristicValueInternal = chi.InnerText
                         ElseIf chi.Name = CharacteristicValue.CHAVL_INT_NC Then
                             chainus.CharacteristicValueInternalNotCompounded = chi.InnerText
-                        ElseIf chi.Name.EndsWith("EXT") Then
+                        ElseIf chi.Name.EndsWith("EXT") AndAlso Not chi.Name.EndsWith(CharacteristicValue.CHATEXT) Then
                             chainus.CharacteristicValueExternal = chi.InnerText
                         ElseIf chi.Name = CharacteristicValue.CHAVL_EXT_NC Then
                             chainus.CharacteristicValueExternalNotCompounded = chi.InnerText
@@ -1665,11 +1665,10 @@ Imports System.Globalization
             Me.pPresentation = iPresentation
         End Sub
         ''' <summary>
-        ''' Declared Overloads rather than Overrides, so this hides Object.ToString only for calls
-        ''' made through a CharacteristicValue reference. A call through an Object reference, such
-        ''' as a DataTable cell, runs Object.ToString instead.
+        ''' Overrides Object.ToString, so a call through an Object reference, such as a DataTable
+        ''' cell, also returns this description.
         ''' </summary>
-        Public Overloads Function ToString() As String
+        Public Overrides Function ToString() As String
             'cast to Text
             Dim t As String = ""
             Dim k As String
