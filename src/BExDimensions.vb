@@ -257,11 +257,13 @@ Public Class BExDimensions
     Friend Sub CreateFromDeSer(ByVal iDim() As BExDeSer_Dim, ByVal iAtr() As BExDeSer_Atr, ByVal iCon() As BExDeSer_Con, ByVal iFac() As BExDeSer_Fac, ByVal iMem() As BExDeSer_Mem, ByVal iState As BExDeSer_State)
         Dim iDimTmp As BExDimension
         Dim iDeSerDim As BExDeSer_Dim
-        ' Replaces the dictionary and clears both structures, so a repeated load does not mix
-        ' in dimensions from an earlier one.
+        ' Replaces the dictionary and clears all structure fields, so a repeated load does not
+        ' mix in dimensions from an earlier one.
         pDic = New Hashtable
         pStructure1 = Nothing
         pStructure2 = Nothing
+        pStructureColumns = Nothing
+        pStructureRows = Nothing
         For Each myDeSerDim As BExDeSer_Dim In iDim
             iDimTmp = New BExDimension(pRequest)
             iDeSerDim = myDeSerDim
