@@ -169,6 +169,7 @@ Public Class BExFactor
 	Public Sub CreateFromDeSer(ByVal iFacRow As BExDeSer_Fac, ByRef iFac() As BExDeSer_Fac)
 		' Cleared first so that a reload keeps no member from an earlier load.
 		pMember1 = Nothing : pMember2 = Nothing
+		pTerm = iFacRow.TERM
 		pLow = iFacRow.LOW
 		pHigh = iFacRow.HIGH
 		pLowExt = iFacRow.LOWEXT
@@ -188,8 +189,8 @@ Public Class BExFactor
 				Else ' exceptional case
 					Trace.WriteLine("Exception case - BExFactor.CreateFromDeser:01 " & lFacRow.ATTRINM)
 				End If
-				' Term is set only from a matching "1STRUC" row, so a factor without one keeps
-				' Term as Nothing. A later match for the same structure overwrites an earlier
+				' Term is taken from the "1VALUE" row, and a matching "1STRUC" row carries the
+				' same term. A later match for the same structure overwrites an earlier
 				' one.
 				pTerm = lFacRow.TERM
 			End If
@@ -271,7 +272,8 @@ Public Class BExFactors
 
 	Default Public ReadOnly Property Item(ByVal iIndex As Integer) As BExFactor
 		Get
-			Return DirectCast(pDic.Item(iIndex), BExFactor)
+			Dim lValues As New ArrayList(pDic.Values)
+			Return DirectCast(lValues(iIndex), BExFactor)
 		End Get
 	End Property
 
