@@ -102,7 +102,7 @@ Public Class BExHelpWindows
                 BExApplication.SendProcessDialogStartEvent("OPEN_DIALOG")
                 Thread.CurrentThread.CurrentCulture = BExApiSession.OriginalCultureInfo
                 lResult = os.OpenObject(common.BExObjects.BExObjectType.Sequence, Nothing, Nothing, "")
-                ' Here the culture is restored only when OpenObject returns normally.
+                ' The culture is restored here, and again in Finally when OpenObject throws.
                 Thread.CurrentThread.CurrentCulture = BExApiSession.SpecialCultureInfo
                 BExApplication.SendProcessDialogEndEvent()
             Catch ex As OpenSaveServices.OSServerErrorException
@@ -118,6 +118,8 @@ Public Class BExHelpWindows
             Catch ex As Exception
                 Throw New Exception("CriticalProgramError", ex)
 
+            Finally
+                Thread.CurrentThread.CurrentCulture = BExApiSession.SpecialCultureInfo
             End Try
             Return lResult
 
@@ -744,13 +746,15 @@ Public Class BExHelpWindows
 
             If CType(lDialog.SelectorContext.SelectionObject, selector.api.ISelAttribute).AllowValueHelp Then
                 If lDialog.ShowSelector Then
-                    For Each lvalue As selector.api.ISelSelectedValue In lDialog.Selections
-                        If iText Then
-                            lArrayList.Add(lvalue.ValueLowText)
-                        Else
-                            lArrayList.Add(lvalue.ValueLowExt)
-                        End If
-                    Next
+                    If Not lDialog.Selections Is Nothing Then
+                        For Each lvalue As selector.api.ISelSelectedValue In lDialog.Selections
+                            If iText Then
+                                lArrayList.Add(lvalue.ValueLowText)
+                            Else
+                                lArrayList.Add(lvalue.ValueLowExt)
+                            End If
+                        Next
+                    End If
                 End If
             End If
 
