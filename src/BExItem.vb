@@ -195,7 +195,9 @@ Public MustInherit Class BExItem
         Dim lNewBExItem As BExItem = Application.Items(lName)
 
         ' Datenprovider entfernen.
-        lNewBExItem.RemoveTargetDataProvider(Me.DataProvider)
+        If Not Me.DataProvider Is Nothing Then
+            lNewBExItem.RemoveTargetDataProvider(Me.DataProvider)
+        End If
         Return lNewBExItem
     End Function
 
