@@ -1023,7 +1023,7 @@ Public Class BExMembers
                                     Return "(" + Me.Operand1.ToString(Me.Operator, True) + "-" + Me.Operand2.ToString(Me.Operator) + ")"
                                 End If
                             Else
-                                Return Me.Operand1.ToString(Me.Operator, True) + "-" + Me.Operand2.ToString(Me.Operator)
+                                Return "(" + Me.Operand1.ToString(Me.Operator, True) + "-" + Me.Operand2.ToString(Me.Operator) + ")"
                             End If
                         Case BExOperator.Times
                             Return Me.Operand1.ToString(Me.Operator) + "*" + Me.Operand2.ToString(Me.Operator)
@@ -1076,7 +1076,7 @@ Public Class BExMembers
                                 Return "(" + Me.Operand1.ToString(Me.Operator, True) + "-" + Me.Operand2.ToString(Me.Operator) + ")"
                             End If
                         Case BExOperator.Times
-                            Return Me.Operand1.ToString(Me.Operator) + "*" + Me.Operand2.ToString(Me.Operator)
+                            Return "(" + Me.Operand1.ToString(Me.Operator) + "*" + Me.Operand2.ToString(Me.Operator) + ")"
                         Case BExOperator.By
                             If BExUtil.ResolveParameter("ANA_FORMULA_BODMAS", False, False) Then
                                 If iLeft Then
