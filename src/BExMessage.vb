@@ -320,7 +320,9 @@ Public Class BExMessages
         End If
 
         ' lMessageDes is created once above and its fields are overwritten for every entry.
+        ' Entries without a type are skipped.
         For Each lMsg_Ori In itMessage
+            If lMsg_Ori.Msgty Is Nothing Then Continue For
             lMessage = New BExMessage(Me)
             lMessageDes.ARBGB = lMsg_Ori.Msgid
             lMessageDes.TXTNR = lMsg_Ori.Msgno
