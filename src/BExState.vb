@@ -476,7 +476,7 @@ Public Class BExTexts
 
         For Each lCurrText In iTexts
             lConvertedText = ConvertToDeSer(lCurrText)
-            pDic.Add(lCurrText)
+            pDic.Add(lConvertedText)
         Next
     End Sub
 
@@ -744,9 +744,9 @@ Public Class BExChangeLog
             If CType(iDataType, String) = cDataTypeTime Then
                 Try
                     Dim lTempValue As Double = Convert.ToDouble(iValue)
-                    ' Only a fraction of one day is accepted as a time; 1 or more is rejected,
-                    ' with nValueSyntaxCorrect still False.
-                    If lTempValue >= 1 Then
+                    ' Only a fraction of one day is accepted as a time; a negative value or one
+                    ' that rounds to a full day is rejected, with nValueSyntaxCorrect still False.
+                    If lTempValue < 0 OrElse lTempValue >= 1 OrElse lTempValue * 3600 * 24 >= 3600 * 24 - 0.5 Then
                         Return lReturn
                     End If
                     ' time always includes date 000001.01.1900; year smaller than 1901 indicates this situation 
@@ -840,7 +840,7 @@ Public Class BExChangeLog
         ' Without force, the log is kept while the state is invalid or the worst message is an
         ' error, so edits survive a pending or failed transfer.
         If Not iForceClear Then
-            If pDataProvider.Request IsNot Nothing Then
+            If pDataProvider.Request IsNot Nothing AndAlso pDataProvider.Request.State IsNot Nothing Then
                 If pDataProvider.Request.State.Invalid Then
                     'no clearing because of async
                     Return
