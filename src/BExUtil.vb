@@ -550,6 +550,7 @@ Public Class BExUtil
                 If lRegBEx.GetValue(iFlag) IsNot Nothing Then
                     lNewValue = lRegBEx.GetValue(iFlag).ToString
                 End If
+                lRegBEx.Close()
             End If
         Catch secEx As SecurityException
             Trace.WriteLine("BExUtil.GetRegistryValue: System.Security.SecurityException" & secEx.Message)
@@ -768,7 +769,7 @@ Public Class BExUtil
                 ' i starts at 0, so the first candidate ends in "_0".
                 Dim i As Integer
                 pFileName = TraceDirectory & "\" & lTraceFileName & "_" & i.ToString
-                While System.IO.File.Exists(pFileName & ".xls") 'Excel renames to xls
+                While System.IO.File.Exists(pFileName & ".xls") OrElse System.IO.File.Exists(pFileName & cExtension) 'Excel renames to xls
                     i += 1
                     pFileName = TraceDirectory & "\" & lTraceFileName & "_" & i.ToString
                 End While
@@ -776,12 +777,14 @@ Public Class BExUtil
                 pFullFileName = pFileName & cExtension
             End If
 
-            If TraceActive Then
-                LogHeader()
-            End If
-
-            pInitialized = True
-            pInitializing = False
+            Try
+                If TraceActive AndAlso Not System.IO.File.Exists(pFullFileName) Then
+                    LogHeader()
+                End If
+            Finally
+                pInitialized = True
+                pInitializing = False
+            End Try
         End Sub
 
         Private Shared Sub ReadTraceOptions()
@@ -805,8 +808,9 @@ Public Class BExUtil
                 ' FreeFile returns the next unused file number. The file is opened and closed on
                 ' every write, so no handle is held between traces.
                 i = CShort(FreeFile())
+                Dim lExists As Boolean = System.IO.File.Exists(pFullFileName)
                 FileOpen(i, pFullFileName, OpenMode.Append)
-                If System.IO.File.Exists(pFullFileName) Then
+                If lExists Then
                     PrintLine(i)
                 End If
                 PrintLine(i, "TraceLevel" & cSeparator & "Class" & cSeparator & "Method" & cSeparator & _
