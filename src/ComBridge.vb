@@ -359,6 +359,8 @@ Public Class BExParameter
                     Throw New BExParameterOutOfMemoryException
                 End If
             End Try
+        Finally
+            oSynchronization.Close()
         End Try
         Return oString
     End Function
