@@ -120,10 +120,10 @@ Namespace variables
                 Case SELTPresentation.KeyAndText
                     GetAsText = "[" & pExternal & "] " & GetAsText(SELTPresentation.Text)
                     ' A key of a single space is shown as the text alone, so no "[ ]" appears.
-                    If pExternal.Equals(" ") Then GetAsText = GetAsText(SELTPresentation.Text)
+                    If String.Equals(pExternal, " ") Then GetAsText = GetAsText(SELTPresentation.Text)
                 Case SELTPresentation.TextAndKey
                     GetAsText = GetAsText(SELTPresentation.Text) & " [" & pExternal & "]"
-                    If pExternal.Equals(" ") Then GetAsText = GetAsText(SELTPresentation.Text)
+                    If String.Equals(pExternal, " ") Then GetAsText = GetAsText(SELTPresentation.Text)
                 ' Any other mode is shown as Text.
                 Case Else
                     Return GetAsText(SELTPresentation.Text)
