@@ -62,10 +62,10 @@ Namespace variables
                     End If
                 Case SELTPresentation.KeyAndText
                     GetAsText = "[" & pLowExt & "] " & GetAsText(SELTPresentation.Text)
-                    If pLowExt.Equals(" ") Then GetAsText = GetAsText(SELTPresentation.Text)
+                    If pLowExt = " " Then GetAsText = GetAsText(SELTPresentation.Text)
                 Case SELTPresentation.TextAndKey
                     GetAsText = GetAsText(SELTPresentation.Text) & " [" & pLowExt & "]"
-                    If pLowExt.Equals(" ") Then GetAsText = GetAsText(SELTPresentation.Text)
+                    If pLowExt = " " Then GetAsText = GetAsText(SELTPresentation.Text)
                 Case Else
                     Return GetAsText(SELTPresentation.Text)
             End Select
