@@ -71,10 +71,10 @@ Namespace variables
                     End If
                 Case SELTPresentation.KeyAndText
                     GetAsText = "[" & pHierKey & "] " & GetAsText(SELTPresentation.Text)
-                    If pHierKey.Equals(" ") Then GetAsText = GetAsText(SELTPresentation.Text)
+                    If pHierKey = " " Then GetAsText = GetAsText(SELTPresentation.Text)
                 Case SELTPresentation.TextAndKey
                     GetAsText = GetAsText(SELTPresentation.Text) & " [" & pHierKey & "]"
-                    If pHierKey.Equals(" ") Then GetAsText = GetAsText(SELTPresentation.Text)
+                    If pHierKey = " " Then GetAsText = GetAsText(SELTPresentation.Text)
                 Case Else
                     Return GetAsText(SELTPresentation.Text)
             End Select
