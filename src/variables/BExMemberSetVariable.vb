@@ -35,15 +35,15 @@ Public Class BExMemberSetVariable
 
 			Dim lObjectValue As BExDeSer_ObjectValue
 			For Each lObjectValue In iObjectValues
-				'sort objects on display key
+				'sort objects on display text
 				lIDValue = New BExDeSer_Value
 				lIDValue.LOW_EXT = lObjectValue.NAME
 				lIDValue.LOWTXT = lObjectValue.TEXT
 				lMemValue = New BExMemberSetValue(lIDValue)
 				lMemValue.SetPresentation(SELTPresentation.Text)
-				' A NAME equal to cEmptyKey or to an earlier NAME makes Add throw and ends the
+				' A TEXT equal to the text of an earlier entry makes Add throw and ends the
 				' fill.
-				pObjectValues.Add(lMemValue.Key, lMemValue)
+				pObjectValues.Add(lMemValue.Presentation, lMemValue)
 			Next lObjectValue
 
 			pLastSortOrder = SELTPresentation.Text
@@ -68,12 +68,19 @@ Public Class BExMemberSetVariable
 		' Create sets Text, so a first call with Text changes nothing.
 		If pLastSortOrder = iPresentation Then Exit Sub
 
-		For Each lValue In pObjectValues.Values
-			lValue.SetPresentation(iPresentation)
-			' Add throws when two values render to the same text; the old list and order are then
-			' kept, but values already visited keep the new presentation.
-			lObjValues.Add(lValue.Presentation, lValue)
-		Next
+		Try
+			For Each lValue In pObjectValues.Values
+				lValue.SetPresentation(iPresentation)
+				' Add throws when two values render to the same text; every value then gets its
+				' old presentation back and the old list and order are kept.
+				lObjValues.Add(lValue.Presentation, lValue)
+			Next
+		Catch
+			For Each lValue In pObjectValues.Values
+				lValue.SetPresentation(pLastSortOrder)
+			Next
+			Throw
+		End Try
 
 		pObjectValues = lObjValues
 
