@@ -148,8 +148,8 @@ Namespace variables
         ''' </summary>
         Public Overrides Function GetAsText(ByRef iPresentationMode As Com.Sap.Bi.Et.Selector.Api.SELTPresentation) As String
             Dim lOperand As String = Nothing
-            ' NotEqual, NotBetween and ContainsPattern are not matched here. For them lOperand
-            ' stays Nothing, so no "!" is added and Nothing is returned.
+            ' NotEqual shows as "<>" before the low value, NotBetween as "!low - high", and
+            ' ContainsPattern as the low value, which carries its own wildcards.
             Select Case [Operator]
                 Case BExValue.BExOperator.Between
                     lOperand = LowValue.GetAsText(iPresentationMode) & " - " & HighValue.GetAsText(iPresentationMode)
@@ -163,6 +163,12 @@ Namespace variables
                     lOperand = "<" & LowValue.GetAsText(iPresentationMode)
                 Case BExValue.BExOperator.LowerOrEqual
                     lOperand = "<=" & LowValue.GetAsText(iPresentationMode)
+                Case BExValue.BExOperator.NotEqual
+                    lOperand = "<>" & LowValue.GetAsText(iPresentationMode)
+                Case BExValue.BExOperator.NotBetween
+                    lOperand = "!" & LowValue.GetAsText(iPresentationMode) & " - " & HighValue.GetAsText(iPresentationMode)
+                Case BExValue.BExOperator.ContainsPattern
+                    lOperand = LowValue.GetAsText(iPresentationMode)
 
             End Select
 
