@@ -1480,6 +1480,8 @@ Public Class BExVariables
                 lRetVal = True
                 BExApplication.SendProcessDialogEndEvent()
             End If
+        ElseIf iDoNotShow = False Then
+            BExApplication.SendProcessDialogEndEvent()
         End If
 
         ' The close request is sent even when the open request returned nothing or reported an
@@ -1626,6 +1628,7 @@ Public Class BExVariables
         Dim err As Boolean = False
         Dim cErroneousVar As BExVariables.ErroneousVar = New BExVariables.ErroneousVar
         For Each jVariableValues In iVariable.VariableValues
+            VarValueHigh = Nothing
             VarValue = jVariableValues.GetValue().VarLowExt
             If VarValue Is Nothing Or VarValue = "" Then
                 Return Not err
