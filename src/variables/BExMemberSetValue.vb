@@ -75,10 +75,10 @@ Public Class BExMemberSetValue
 			' cEmptyKey entry shows only its text.
 			Case com.sap.bi.et.selector.api.SELTPresentation.KeyText
 				lText = "[" & pKey & "] " & GetAsText(com.sap.bi.et.selector.api.SELTPresentation.Text)
-				If pKey.Equals(BExMemberSetVariable.cEmptyKey) Then lText = GetAsText(com.sap.bi.et.selector.api.SELTPresentation.Text)
+				If pKey = BExMemberSetVariable.cEmptyKey Then lText = GetAsText(com.sap.bi.et.selector.api.SELTPresentation.Text)
 			Case com.sap.bi.et.selector.api.SELTPresentation.TextKey
 				lText = GetAsText(com.sap.bi.et.selector.api.SELTPresentation.Text) & " [" & pKey & "]"
-				If pKey.Equals(BExMemberSetVariable.cEmptyKey) Then lText = GetAsText(com.sap.bi.et.selector.api.SELTPresentation.Text)
+				If pKey = BExMemberSetVariable.cEmptyKey Then lText = GetAsText(com.sap.bi.et.selector.api.SELTPresentation.Text)
 			Case Else
 				lText = GetAsText(com.sap.bi.et.selector.api.SELTPresentation.Text)
 		End Select
