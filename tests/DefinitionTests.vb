@@ -41,6 +41,9 @@ Public Class DefinitionTests
         Dim lMember As BExMember = KeyFigures(lDp)("NET_PRICE")
         Assert.Equal(BExMember.BExMemberType.Calculation, lMember.Type)
         Assert.Equal("('Revenue'-100)/'Quantity'", lMember.FormulaString)
+        ' A difference or a product on the right of a difference or a quotient keeps its brackets.
+        Assert.Equal("'Revenue'-('Quantity'-100)", New BExMembers.BExTerm(lMembers("REVENUE")).Substract(New BExMembers.BExTerm(lMembers("QUANTITY")).Substract(New BExMembers.BExTerm(100))).ToString())
+        Assert.Equal("'Revenue'/('Quantity'*2)", New BExMembers.BExTerm(lMembers("REVENUE")).Divide(New BExMembers.BExTerm(lMembers("QUANTITY")).Mulitply(New BExMembers.BExTerm(2))).ToString())
         Assert.Equal(Math.Round((FactSum("0REVENUE", "0COUNTRY=DE") - 100) / FactSum("0QUANTITY", "0COUNTRY=DE"), 2), lDp.GetCellDataFromXY("NET_PRICE", "DE"))
 
         KeyFigures(lDp).SetMembers(New String() {"NET_PRICE", "QUANTITY"})
@@ -130,6 +133,8 @@ Public Class DefinitionTests
         lApp.FrontendUpdate()
         lCondition = lDp.Request.Conditions(lCondition.ElementUId)
         Assert.Equal(New String() {"0COUNTRY"}, lCondition.CharacteristicsList.Cast(Of String)().ToArray())
+        Assert.Equal("0COUNTRY", lCondition.Characteristics(0).Dimension.InfoObject)
+        Assert.Equal("5000", lCondition.Factors(0).Low)
         Assert.Equal(lCondition.ElementUId, lDp.Request.Dimensions("0COUNTRY").ActiveCondition)
         Assert.Equal(New String() {"Country", "United States", "Overall Result"}, RowCaptions(lDp))
 
@@ -211,6 +216,7 @@ Public Class DefinitionTests
         Assert.True(lAdded.Active)
         Assert.True(lAdded.ExceptionAfterListCalc)
         Assert.Equal(BExCharacteristicRestriction.BExChaRestrictionOperator.EverythingExceptTotals, lAdded.Restrictions.Cast(Of BExCharacteristicRestriction)().Single().Operator)
+        Assert.Same(lAdded.Restrictions.Cast(Of BExCharacteristicRestriction)().Single(), lAdded.Restrictions(0))
         Assert.Equal(New String() {"Germany/Quantity/07", "France/Quantity/07", "United States/Revenue/01", "United States/Quantity/07", "Overall Result/Revenue/01"}, Alerts(lDp))
 
         lDp.Request.Exceptions.Remove(lException)

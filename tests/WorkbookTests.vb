@@ -55,6 +55,10 @@ Public Class GridItem
 
     Protected Overrides Sub OnDispose()
     End Sub
+
+    Public Function CopyAs(ByVal iName As String) As BExItem
+        Return Copy(iName, New Hashtable)
+    End Function
 End Class
 
 ''' <summary>
@@ -205,6 +209,10 @@ Public Class WorkbookTests
         Assert.True(lGrid1.Deleted)
         Assert.Null(lApp.Items("GRID_1"))
         Assert.Equal(1, lApp.Items.Count)
+        ' An item whose data provider was removed is copied too.
+        Command(lApp, "CMD", "SET_ITEM", "ITEM_NAME", "TEXT_1", "RENDER_CLASS", GetType(GridItem).FullName, "DATA_PROVIDER", "DP_2", "TARGET_DATA_PROVIDER", "DP_1")
+        Command(lApp, "CMD", "REMOVE_DATA_PROVIDER", "DATA_PROVIDER", "DP_2")
+        Assert.Equal("TEXT_2", CType(lApp.Items("TEXT_1"), GridItem).CopyAs("TEXT_2").Name)
     End Sub
 
     <Fact>
@@ -229,6 +237,7 @@ Public Class WorkbookTests
         lApp.Properties.ParentValue = "DP_1"
         lApp.Properties.Theme = "Blue"
         lApp.Properties.RefreshWBOnOpen = True
+        lApp.Properties.UseOptimizeStorage = False
         Dim lKept As New HostWorkbook(lApp.Keep())
 
         Assert.Equal(4, lChanges)
@@ -239,6 +248,7 @@ Public Class WorkbookTests
         Assert.Equal("SALES_OVERVIEW", lKept.ParentName)
         Assert.Equal("Blue", lKept.Properties.Theme)
         Assert.True(lKept.Properties.RefreshWBOnOpen)
+        Assert.False(lKept.Properties.UseOptimizeStorage)
     End Sub
 
     <Fact>
@@ -361,7 +371,7 @@ Public Class WorkbookTests
             Dim lTraces As String() = Directory.GetFiles(Path.Combine(lTemp, "BW", "Analyzer", "Traces"))
             Assert.Equal(Path.GetFileName(lFile.Replace("\", "/")), Path.GetFileName(lTraces.Single()))
             Dim lLines As String() = File.ReadAllLines(lTraces.Single())
-            Assert.StartsWith("TraceLevel;Class;Method;", lLines.First(Function(l) l <> ""))
+            Assert.StartsWith("TraceLevel;Class;Method;", lLines(0))
             Assert.Contains(lLines, Function(l) l.StartsWith("2;BExApplication.Refresh - Backend Call;"))
             Assert.Contains(lLines, Function(l) l.StartsWith("3;BExApplication.GetTemplate;"))
             Assert.Contains(lLines, Function(l) l.StartsWith("2;BExApplication.Refresh - Synchronize with Backend;"))
