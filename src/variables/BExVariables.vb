@@ -1787,14 +1787,13 @@ Public Class BExVariables
                 ' "AB". For single and multiple values, VarLowExt must not be Nothing because
                 ' Replace is called on it directly.
                 If iVariable.ParameterSelection = BExVariable.VariableParameterSelection.SingleValue Then
-                    '2990265 2009 rc1 { is getting passed in the variable submit
+                    ' Braces are removed, so none is passed in the variable submit.
                     cParameter.Add("VAR_VALUE_EXT", pId, cDeser_Value.GetValue.VarLowExt.Replace("{", "").Replace("}", ""))
 
                     If cDeser_Value.GetValue.HighInt <> "" Then
                         cParameter.Add("VAR_NODE_IOBJNM", pId, cDeser_Value.GetValue.HighInt)
                     End If
                 ElseIf iVariable.ParameterSelection = BExVariable.VariableParameterSelection.ValueSet Then
-                    '2991250 0 MM is not working in workbook
                     If cDeser_Value.GetValue.VarLowExt IsNot Nothing Then
                         ' A value set entry of exactly one blank sends no VAR_VALUE_EXT, although
                         ' VAR_ID and VAR_LINES for this pId are already added. A Nothing value
@@ -1806,7 +1805,7 @@ Public Class BExVariables
                         cParameter.Add("VAR_VALUE_EXT", pId, "")
                     End If
                 ElseIf iVariable.ParameterSelection = BExVariable.VariableParameterSelection.SelectOption Then
-                    '2990265 2009 rc1 { is getting passed in the variable submit
+                    ' Braces are removed, so none is passed in the variable submit.
                     cParameter.Add("VAR_VALUE_LOW_EXT", pId, cDeser_Value.GetValue.VarLowExt.Replace("{", "").Replace("}", ""))
                     ' Replace cannot be called on Nothing, so a missing high value is passed
                     ' through unchanged.
@@ -1818,13 +1817,13 @@ Public Class BExVariables
                     cParameter.Add("VAR_OPERATOR", pId, cDeser_Value.GetValue.Operator)
                     cParameter.Add("VAR_SIGN", pId, cDeser_Value.GetValue.Sign)
                 ElseIf iVariable.ParameterSelection = BExVariable.VariableParameterSelection.MultipleValue Then
-                    '2990265(2009 rc1) { } is getting passed in the variable submit all the subsiquesnt releases,
+                    ' Braces are removed, so none is passed in the variable submit.
                     cParameter.Add("VAR_VALUE_EXT", pId, cDeser_Value.GetValue.VarLowExt.Replace("{", "").Replace("}", ""))
                     If cDeser_Value.GetValue.HighInt <> "" Then
                         cParameter.Add("VAR_NODE_IOBJNM", pId, cDeser_Value.GetValue.HighInt)
                     End If
                 ElseIf iVariable.ParameterSelection = BExVariable.VariableParameterSelection.Interval Then
-                    '2990265(2009 rc1) { } is getting passed in the variable submit all the subsiquesnt releases,
+                    ' Braces are removed, so none is passed in the variable submit.
                     cParameter.Add("VAR_VALUE_LOW_EXT", pId, cDeser_Value.GetValue.VarLowExt.Replace("{", "").Replace("}", ""))
                     If cDeser_Value.GetValue.VarHighExt Is Nothing Then
                         cParameter.Add("VAR_VALUE_HIGH_EXT", pId, cDeser_Value.GetValue.VarHighExt)
