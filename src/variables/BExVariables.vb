@@ -262,18 +262,16 @@ Public Class BExVariables
         cParameters.Add("APPNAME", Application.ParentName)
         ' A Nothing entry is sent as an empty VariableDetails; entries are numbered from 0.
         If Not iExcludedVarValues Is Nothing AndAlso iExcludedVarValues.Count > 0 Then
-            Dim i As VariableDetails
+            Dim lDetails As VariableDetails
             For idx As Integer = 0 To iExcludedVarValues.Count - 1
-                Dim j As VariableDetails = Nothing
-                Dim j0 As Object = iExcludedVarValues.Item(idx)
-                If j0 Is Nothing Then
-                    j = New VariableDetails
+                Dim lEntry As Object = iExcludedVarValues.Item(idx)
+                If lEntry Is Nothing Then
+                    lDetails = New VariableDetails
                 Else
-                    j = CType(j0, VariableDetails)
+                    lDetails = CType(lEntry, VariableDetails)
                 End If
-                i = CType(j, VariableDetails)
-                cParameters.Add("EXCLUDE_VAR", idx, i.VariableName)
-                cParameters.Add("EXCLUDE_DP", idx, i.DataProviderName)
+                cParameters.Add("EXCLUDE_VAR", idx, lDetails.VariableName)
+                cParameters.Add("EXCLUDE_DP", idx, lDetails.DataProviderName)
             Next
         End If
         pApplication.BackendCall(cParameters.ToString, Result, lMessage, False)
@@ -1228,18 +1226,16 @@ Public Class BExVariables
         lParam.Add("APPNAME", Application.ParentName)
         lParam.Add("MELT_VARIABLES", Me.MeltVariables)
         If Not iExcludedVarValues Is Nothing AndAlso iExcludedVarValues.Count > 0 Then
-            Dim i As VariableDetails
+            Dim lDetails As VariableDetails
             For idx As Integer = 0 To iExcludedVarValues.Count - 1
-                Dim j As VariableDetails = Nothing
-                Dim j0 As Object = iExcludedVarValues.Item(idx)
-                If j0 Is Nothing Then
-                    j = New VariableDetails
+                Dim lEntry As Object = iExcludedVarValues.Item(idx)
+                If lEntry Is Nothing Then
+                    lDetails = New VariableDetails
                 Else
-                    j = CType(j0, VariableDetails)
+                    lDetails = CType(lEntry, VariableDetails)
                 End If
-                i = CType(j, VariableDetails)
-                lParam.Add("EXCLUDE_VAR", idx, i.VariableName)
-                lParam.Add("EXCLUDE_DP", idx, i.DataProviderName)
+                lParam.Add("EXCLUDE_VAR", idx, lDetails.VariableName)
+                lParam.Add("EXCLUDE_DP", idx, lDetails.DataProviderName)
             Next
         End If
         cycleParams = lParam.ToString()
