@@ -189,10 +189,7 @@ Public Class BExFactor
 				Else ' exceptional case
 					Trace.WriteLine("Exception case - BExFactor.CreateFromDeser:01 " & lFacRow.ATTRINM)
 				End If
-				' Term is taken from the "1VALUE" row, and a matching "1STRUC" row carries the
-				' same term. A later match for the same structure overwrites an earlier
-				' one.
-				pTerm = lFacRow.TERM
+				' A later match for the same structure overwrites an earlier one.
 			End If
 		Next
 	End Sub
