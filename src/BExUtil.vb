@@ -808,11 +808,9 @@ Public Class BExUtil
                 ' FreeFile returns the next unused file number. The file is opened and closed on
                 ' every write, so no handle is held between traces.
                 i = CShort(FreeFile())
-                Dim lExists As Boolean = System.IO.File.Exists(pFullFileName)
+                ' Init calls this only for a file that does not exist yet, so the header is its
+                ' first line.
                 FileOpen(i, pFullFileName, OpenMode.Append)
-                If lExists Then
-                    PrintLine(i)
-                End If
                 PrintLine(i, "TraceLevel" & cSeparator & "Class" & cSeparator & "Method" & cSeparator & _
                               "StartTime" & cSeparator & "EndTime" & cSeparator & "Duration (sec.)" & cSeparator & _
                               "Start PhysicalMemory" & cSeparator & "End PhysicalMemory" & cSeparator & "PhysicalMemory Consumed" & _
