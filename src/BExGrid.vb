@@ -1550,8 +1550,9 @@ Partial Public Class BExGrid
     End Function
 
     ''' <summary>
-    ''' Adds a sort symbol to key and text caption cells (HK, HT) and structure cells (S) when
-    ''' sort symbols apply, and raises the cell's level by one to make room for it.
+    ''' Adds a sort symbol to key and text caption cells (HK, HT), attribute caption cells (ACK,
+    ''' ACT) of a characteristic without an active hierarchy and structure cells (S) when sort
+    ''' symbols apply, and raises the cell's level by one to make room for it.
     ''' </summary>
     Private Sub ModifyGridIcons(ByVal iHasSortSymbols As Boolean, ByRef cGrid As RRX_XLS_GRID)
 
@@ -1574,10 +1575,10 @@ Partial Public Class BExGrid
                     type = SymbolType.SortText
 
                 Case "ACK"
-                    IIf(Me.DataProvider.Request.Dimensions.Item(cGrid.Iobjnm).HierarchyActive, type = "", type = SymbolType.SortAttributeKey)
+                    type = IIf(Me.DataProvider.Request.Dimensions.Item(cGrid.Iobjnm).HierarchyActive, "", SymbolType.SortAttributeKey)
 
                 Case "ACT"
-                    IIf(Me.DataProvider.Request.Dimensions.Item(cGrid.Iobjnm).HierarchyActive, type = "", type = SymbolType.SortAttributeText)
+                    type = IIf(Me.DataProvider.Request.Dimensions.Item(cGrid.Iobjnm).HierarchyActive, "", SymbolType.SortAttributeText)
 
                 Case "S"
                     type = SymbolType.SortValue

@@ -161,6 +161,8 @@ Public Class NavigationTests
         lApp.FrontendUpdate()
         Assert.True(lDp.Request.Dimensions("0COUNTRY").Attributes("0REGION").Visible)
         Assert.Equal(Line("Germany | Europe", "0COUNTRY=DE"), GridLines(lDp)(1))
+        ' The attribute's caption carries a sort symbol, as the characteristic's does.
+        Assert.Contains(BExSymbol.SymbolType.SortAttributeText, lDp.Result.Symbols.Cast(Of BExSymbol)().Select(Function(y) y.Type))
         Dim lRegion As BExAttribute = lDp.Request.Dimensions("0COUNTRY").Attributes("0REGION")
         Assert.True(lRegion.SupportsText)
         lRegion.SetPresentation(BExAttribute.BExPresentation.Key)
