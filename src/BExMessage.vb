@@ -218,8 +218,8 @@ Public Class BExMessage
     ''' <remarks></remarks>
     Public Function GetLongText() As String
         ' The long text is fetched from the server only while the cached text is empty. An empty
-        ' server answer is therefore requested again on the next call. This needs the owning
-        ' collection to have an application.
+        ' server answer is therefore requested again on the next call. A collection without an
+        ' application asks the server directly.
         Dim lResultXML As String = ""
         Dim lParams As BExParameter
         Dim lResult As Byte() = New Byte(1) {}
@@ -239,7 +239,11 @@ Public Class BExMessage
             lParams.Add("MSGV3", 0, MSGV3)
             lParams.Add("MSGV4", 0, MSGV4)
 
-            pMessages.Application.BackendCall(lParams.ToString, lResultXML, lResult, True)
+            If pMessages.Application Is Nothing Then
+                BExApplication.BExConnectionLostException.BackendCall(lParams.ToString, lResultXML, lResult)
+            Else
+                pMessages.Application.BackendCall(lParams.ToString, lResultXML, lResult, True)
+            End If
             If lResultXML <> "" Then
                 lDOM.LoadXml(lResultXML)
                 ' Joins the inner text of every child of every "item" element in document order,

@@ -163,6 +163,12 @@ Public Class JumpTests
 
         Dim lMessage As BExMessage = lApp.Messages.Cast(Of BExMessage)().First(Function(m) m.TextNR = "001")
         Assert.Equal("The query NO_SUCH_QUERY is not known on this server. Check the technical name.", lMessage.GetLongText())
+
+        ' A collection the host builds from the messages of a call has no application.
+        Dim lTable As New Communication.RSR_XLS_RFC.BICS_PROV_T_MESSAGE
+        lTable.Add(New Communication.RSR_XLS_RFC.BICS_PROV_MESSAGE With {.Msgid = lMessage.Arbgb, .Msgno = "001", .Msgty = "E", .Text = lMessage.Text, .Msgv1 = "SALES_PLAN"})
+        Dim lHostMessage As BExMessage = New BExMessages(lTable).Cast(Of BExMessage)().Single()
+        Assert.Equal("The query SALES_PLAN is not known on this server. Check the technical name.", lHostMessage.GetLongText())
     End Sub
 
 End Class
