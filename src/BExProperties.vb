@@ -276,11 +276,11 @@ Public Class BExProperties
         Dim vParameter As New BExParameter
         Dim lCurrencyModifier As String
         ' This overload sends only the command, the mode and the workbook name, without a data
-        ' provider, target currency or method. True sends "0" and false sends "1".
+        ' provider, target currency or method. True sends "1" and false sends "0".
         If iConsiderQueryDefinition Then
-            lCurrencyModifier = "0"
-        Else
             lCurrencyModifier = "1"
+        Else
+            lCurrencyModifier = "0"
         End If
         vParameter.Add("CMD", "CURRENCY_CONVERSION")
         vParameter.Add("CUR_CONV_TYPE", lCurrencyModifier)
